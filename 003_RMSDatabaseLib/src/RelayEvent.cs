@@ -1,0 +1,9 @@
+namespace RMSDatabaseLib
+{
+    public class RelayEvent
+    {
+        public string ReportType;
+        public string Json;
+
+    }
+}

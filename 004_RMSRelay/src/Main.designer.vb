@@ -1,0 +1,52 @@
+Partial Class Main
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents mnuFile As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuProperties As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuExit As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuView As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuLogs As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuHelp As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuHelpContents As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuHelpIndex As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripMenuItem2 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents mnuAbout As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents lstConnectedCalls As System.Windows.Forms.ListView
+    Friend WithEvents sbrMain As System.Windows.Forms.StatusStrip
+    Friend WithEvents lblCount As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents lblStatus As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents tmrStartup As System.Windows.Forms.Timer
+    Friend WithEvents tmrPoll As System.Windows.Forms.Timer
+    Friend WithEvents lblForwarding As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents mnuMessageSettings As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuSessionLogs As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuExceptionLogs As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuLinkTest As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripMenuItem4 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents lblUptime As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents mnuSetOperatingMode As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator1 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents ToolStripSeparator2 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents mnuRadioNetworkSettings As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents lblForwardingNeeded As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents mnuConnectionControl As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator4 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents mnuBeginForwarding As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuRoutingLogs As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents btnNetworkRoutingParameters As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuViewMessagesWaitingToBeSent As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuMessagesWaitingForLocalPickup As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator5 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents mnuRMSStatus As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuSimulateRoute As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuAutoForwardToCMS As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuRadioReports As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuViewMessagesForwardedViaHF As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuCoLocatedRMS As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuPropagationOverride As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuSMTPPop As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator9 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents mnuUsageStatistics As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuFrequencyRestrictions As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuPoSync As ToolStripMenuItem
+End Class

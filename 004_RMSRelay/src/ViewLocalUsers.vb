@@ -1,0 +1,15 @@
+Public Class ViewLocalUsers
+    Private Sub ViewLocalUsers_Load(sender As System.Object, e As System.EventArgs) Handles MyBase.Load
+        ' Any failure, including a Nothing list, stops filling silently and leaves what was added
+        ' so far.
+        Try
+            Dim lstStrings As List(Of String)
+            lstStrings = objLocalDatabase.LocalUsersList()
+            lstDisplayUsers.Items.Clear()
+            For Each str As String In lstStrings
+                lstDisplayUsers.Items.Add(str)
+            Next
+        Catch
+        End Try
+    End Sub
+End Class
