@@ -12,9 +12,6 @@ using System.Numerics;
 using System.Runtime.InteropServices;
 using System.Collections.Generic;
 using System.Linq;
-using WL2KLib;
-using Datalib;
-using WLServiceClasses;
 using System.Globalization;
 
 namespace RoutingLib

@@ -1289,7 +1289,7 @@ namespace RoutingLib
         }
 
         /// <summary>
-        /// Only entries with BlockReason.Previous count; other entries for the same callsign are
+        /// Only entries with BlockReason.PreviousPath count; other entries for the same callsign are
         /// passed over. With blnAllowBacktrack set, a station whose failure count is below 2 may be
         /// revisited at m_dblHopDelayPreviousPath; otherwise it is closed off.
         /// </summary>
@@ -1302,7 +1302,7 @@ namespace RoutingLib
             {
                 if (objA.m_strItem == strRMS)
                 {
-                    if (objA.m_enmReason == BlockReason.Previous)
+                    if (objA.m_enmReason == BlockReason.PreviousPath)
                     {
                         if (blnAllowBacktrack && objA.m_intFailureCount < 2 )          // Be aggressive on the 1st backtrack
                             return m_dblHopDelayPreviousPath;

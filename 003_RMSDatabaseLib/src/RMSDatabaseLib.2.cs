@@ -223,7 +223,7 @@ CREATE TABLE IF NOT EXISTS RelayEvent (TransactionID INTEGER PRIMARY KEY AUTOINC
             try
             {
                 objSQLconnection = new SQLiteConnection();
-                objSQLconnection.ConnectionString = "Data Source=" + strFilePath + ";";
+                objSQLconnection.ConnectionString = "Data Source=" + strFilePath.Replace('\\', System.IO.Path.DirectorySeparatorChar) + ";";
                 objSQLconnection.Open();
             }
             catch (Exception ex)
@@ -548,7 +548,7 @@ CREATE TABLE IF NOT EXISTS RelayEvent (TransactionID INTEGER PRIMARY KEY AUTOINC
             try
             {
                 SQLiteCommand command = new SQLiteCommand("SELECT Count(*) FROM Mps", objSQLconnection);
-                SQLiteDataReader reader = command.ExecuteReader();
+                using SQLiteDataReader reader = command.ExecuteReader();
                 if (reader.Read())
                 {
                     intReturn = (int)(Int64)reader[0];
@@ -916,7 +916,7 @@ CREATE TABLE IF NOT EXISTS RelayEvent (TransactionID INTEGER PRIMARY KEY AUTOINC
             string strSQL = @"SELECT Callsign FROM RMSMaster WHERE Callsign=@Callsign;";
             SQLiteCommand command = new SQLiteCommand(strSQL, objSQLconnection);
             command.Parameters.AddWithValue("@Callsign", strCallsign);
-            SQLiteDataReader reader = command.ExecuteReader();
+            using SQLiteDataReader reader = command.ExecuteReader();
             if (reader.HasRows)
             {
                 //-- Already present.
@@ -959,7 +959,7 @@ CREATE TABLE IF NOT EXISTS RelayEvent (TransactionID INTEGER PRIMARY KEY AUTOINC
 
             string strSQL = @"SELECT Callsign,Enabled,LastUpdate FROM RMSMaster;";
             SQLiteCommand command = new SQLiteCommand(strSQL, objSQLconnection);
-            SQLiteDataReader reader = command.ExecuteReader();
+            using SQLiteDataReader reader = command.ExecuteReader();
             while (reader.Read())
             {
                 MasterRMS objEntry = new MasterRMS();
@@ -989,7 +989,7 @@ CREATE TABLE IF NOT EXISTS RelayEvent (TransactionID INTEGER PRIMARY KEY AUTOINC
             string strSQL = @"SELECT Callsign FROM RMSMaster WHERE Callsign=@Callsign;";
             SQLiteCommand command = new SQLiteCommand(strSQL, objSQLconnection);
             command.Parameters.AddWithValue("@Callsign", strCallsign);
-            SQLiteDataReader reader = command.ExecuteReader();
+            using SQLiteDataReader reader = command.ExecuteReader();
             if (reader.HasRows)
             {
                 return true;
@@ -1004,7 +1004,7 @@ CREATE TABLE IF NOT EXISTS RelayEvent (TransactionID INTEGER PRIMARY KEY AUTOINC
 
             string strSQL = @"SELECT Timestamp,Callsign,Param,Value FROM RadioNetworkParams WHERE Param='RMSRelayVersion';";
             SQLiteCommand command = new SQLiteCommand(strSQL, objSQLconnection);
-            SQLiteDataReader reader = command.ExecuteReader();
+            using SQLiteDataReader reader = command.ExecuteReader();
             while (reader.Read())
             {
                 string strCallsign = (string)reader["Callsign"];
@@ -1265,7 +1265,7 @@ CREATE TABLE IF NOT EXISTS RelayEvent (TransactionID INTEGER PRIMARY KEY AUTOINC
             string strSQL = @"SELECT TransactionID,Timestamp,Callsign,Sequence,SQLCommand FROM Transactions WHERE TransactionID > @LastTransactionID ORDER BY TransactionID;";
             SQLiteCommand command = new SQLiteCommand(strSQL, objSQLconnection);
             command.Parameters.AddWithValue("@LastTransactionID", intLastTransaction);
-            SQLiteDataReader reader = command.ExecuteReader();
+            using SQLiteDataReader reader = command.ExecuteReader();
             if (!reader.HasRows)
             {
                 return "";
@@ -1385,7 +1385,7 @@ CREATE TABLE IF NOT EXISTS RelayEvent (TransactionID INTEGER PRIMARY KEY AUTOINC
             SQLiteCommand command = new SQLiteCommand(strSQL, objSQLconnection);
             command.Parameters.AddWithValue("@Callsign", strCallsign);
 
-            SQLiteDataReader reader = command.ExecuteReader();
+            using SQLiteDataReader reader = command.ExecuteReader();
             if (reader.HasRows && reader.Read())
             {
                 strReturn = (string)reader["TransactionTimestamp"];
@@ -1403,7 +1403,7 @@ CREATE TABLE IF NOT EXISTS RelayEvent (TransactionID INTEGER PRIMARY KEY AUTOINC
 
             string strSQL = @"SELECT Callsign,TransactionID FROM RMSMaster;";
             SQLiteCommand command = new SQLiteCommand(strSQL, objSQLconnection);
-            SQLiteDataReader reader = command.ExecuteReader();
+            using SQLiteDataReader reader = command.ExecuteReader();
 
             //-- Find the lowest transaction ID sent to any master.
             long intLowestTransactionID = 9223372036854775806; //-- 2^63-2; one less than max value of a 64-bit signed int, so that we can test:  if
@@ -1428,7 +1428,7 @@ CREATE TABLE IF NOT EXISTS RelayEvent (TransactionID INTEGER PRIMARY KEY AUTOINC
             string strSQL = @"SELECT Callsign,LastTransactionID FROM RMSMaster WHERE Callsign=@Callsign;";
             SQLiteCommand command = new SQLiteCommand(strSQL, objSQLconnection);
             command.Parameters.AddWithValue("@Callsign", strRMSCallsign);
-            SQLiteDataReader reader = command.ExecuteReader();
+            using SQLiteDataReader reader = command.ExecuteReader();
             if (!reader.HasRows)
             {
                 return -1;
@@ -1545,7 +1545,7 @@ CREATE TABLE IF NOT EXISTS RelayEvent (TransactionID INTEGER PRIMARY KEY AUTOINC
 
             string strSQL = @"SELECT Timestamp, Callsign, BaseCallsign, GridSquare, Frequency, Mode, Baud, Hours, ServiceCode FROM RMSChannels";
             SQLiteCommand command = new SQLiteCommand(strSQL, objSQLconnection);
-            SQLiteDataReader reader = command.ExecuteReader();
+            using SQLiteDataReader reader = command.ExecuteReader();
             //-- Read all RMSChannels entries and pick all that match the required mode and Service code.
 
             while (reader.Read())
@@ -1645,7 +1645,7 @@ CREATE TABLE IF NOT EXISTS RelayEvent (TransactionID INTEGER PRIMARY KEY AUTOINC
 
             string strSQL = @"SELECT Callsign, EMail, SysopName FROM SysopRecords";
             SQLiteCommand command = new SQLiteCommand(strSQL, objSQLconnection);
-            SQLiteDataReader reader = command.ExecuteReader();
+            using SQLiteDataReader reader = command.ExecuteReader();
             while (reader.Read())
             {
                 string strBaseCallsign = BaseCallsign((string)reader["Callsign"]);
@@ -2025,7 +2025,7 @@ CREATE TABLE IF NOT EXISTS RelayEvent (TransactionID INTEGER PRIMARY KEY AUTOINC
             SQLiteCommand command = new SQLiteCommand(strSQL, objSQLconnection);
             command.Parameters.AddWithValue("@Callsign", strCallsign ?? "");
 
-            SQLiteDataReader reader = command.ExecuteReader();
+            using SQLiteDataReader reader = command.ExecuteReader();
             PasswordEntry objReturn = null;
 
             if (reader.Read())
@@ -2049,7 +2049,7 @@ CREATE TABLE IF NOT EXISTS RelayEvent (TransactionID INTEGER PRIMARY KEY AUTOINC
 
             string strSQL = @"SELECT * FROM Callsigns ORDER BY Callsign;";
             SQLiteCommand command = new SQLiteCommand(strSQL, objSQLconnection);
-            SQLiteDataReader reader = command.ExecuteReader();
+            using SQLiteDataReader reader = command.ExecuteReader();
             while (reader.Read())
             {
                 CallsignEntry objEntry = new CallsignEntry();
@@ -2095,7 +2095,7 @@ CREATE TABLE IF NOT EXISTS RelayEvent (TransactionID INTEGER PRIMARY KEY AUTOINC
             SQLiteCommand command = new SQLiteCommand(strSQL, objSQLconnection);
             command.Parameters.AddWithValue("@Callsign", strCallsign ?? "");
 
-            SQLiteDataReader reader = command.ExecuteReader();
+            using SQLiteDataReader reader = command.ExecuteReader();
             CallsignEntry objReturn = null;
             if (reader.Read())
             {
@@ -2127,7 +2127,7 @@ CREATE TABLE IF NOT EXISTS RelayEvent (TransactionID INTEGER PRIMARY KEY AUTOINC
 
             string strSQL = @"SELECT Callsign, GatewayAccess FROM Callsigns WHERE GatewayAccess='1';";
             SQLiteCommand command = new SQLiteCommand(strSQL, objSQLconnection);
-            SQLiteDataReader reader = command.ExecuteReader();
+            using SQLiteDataReader reader = command.ExecuteReader();
             while (reader.Read())
             {
                 string strCallsign = (string)reader["Callsign"];
@@ -2145,7 +2145,7 @@ CREATE TABLE IF NOT EXISTS RelayEvent (TransactionID INTEGER PRIMARY KEY AUTOINC
             SQLiteCommand command = new SQLiteCommand(strSQL, objSQLconnection);
             command.Parameters.AddWithValue("@Callsign", strCallsign ?? "");
 
-            SQLiteDataReader reader = command.ExecuteReader();
+            using SQLiteDataReader reader = command.ExecuteReader();
             bool blnReturn = false;
 
             while (reader.Read())
@@ -2216,7 +2216,7 @@ CREATE TABLE IF NOT EXISTS RelayEvent (TransactionID INTEGER PRIMARY KEY AUTOINC
             string strSQL = @"SELECT Callsign,PasswordHash,PasswordChallenge,SecureLogin FROM Callsigns;";
             SQLiteCommand command = new SQLiteCommand(strSQL, objSQLconnection);
 
-            SQLiteDataReader reader = command.ExecuteReader();
+            using SQLiteDataReader reader = command.ExecuteReader();
             while (reader.Read())
             {
                 string strHashcode = (string)reader["PasswordHash"];
@@ -2243,7 +2243,7 @@ CREATE TABLE IF NOT EXISTS RelayEvent (TransactionID INTEGER PRIMARY KEY AUTOINC
             string strSQL = @"SELECT * FROM GroupAddresses;";
             SQLiteCommand command = new SQLiteCommand(strSQL, objSQLconnection);
 
-            SQLiteDataReader reader = command.ExecuteReader();
+            using SQLiteDataReader reader = command.ExecuteReader();
             while (reader.Read())
             {
                 objEntry = new GroupAddressRecord();

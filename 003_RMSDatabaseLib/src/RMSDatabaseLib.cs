@@ -1086,7 +1086,7 @@ namespace RMSDatabaseLib
                 strSQL = "SELECT * FROM PoSyncServers WHERE Callsign=@Callsign;";
                 SQLiteCommand command = new SQLiteCommand(strSQL, objSQLconnection);
                 command.Parameters.AddWithValue("@Callsign", strCallsign ?? "");
-                SQLiteDataReader reader = command.ExecuteReader();
+                using SQLiteDataReader reader = command.ExecuteReader();
                 if (reader.Read())
                 {
                     strReturn = (string)reader["Attributes"];
@@ -1115,7 +1115,7 @@ namespace RMSDatabaseLib
             {
                 try
                 {
-                    SQLiteDataReader reader = command.ExecuteReader();
+                    using SQLiteDataReader reader = command.ExecuteReader();
                     while (reader.Read())
                     {
                         string strAttributes;
@@ -1155,7 +1155,7 @@ namespace RMSDatabaseLib
 
             lock (objPoSyncDbLock)
             {
-                SQLiteDataReader reader = command.ExecuteReader();
+                using SQLiteDataReader reader = command.ExecuteReader();
                 if (reader.Read())
                 {
                     objReturn = new PoSyncStats();
@@ -1191,7 +1191,7 @@ namespace RMSDatabaseLib
             try
             {
                 SQLiteCommand command = new SQLiteCommand(strSQL, objSQLconnection);
-                SQLiteDataReader reader = command.ExecuteReader();
+                using SQLiteDataReader reader = command.ExecuteReader();
                 if (reader.Read())
                 {
                     intReturn = (Int64)reader[0];
@@ -1627,7 +1627,7 @@ namespace RMSDatabaseLib
             {
                 try
                 {
-                    SQLiteDataReader reader = command.ExecuteReader();
+                    using SQLiteDataReader reader = command.ExecuteReader();
                     while (reader.Read())
                     {
                         string strTransactionID;
@@ -1658,7 +1658,7 @@ namespace RMSDatabaseLib
             {
                 try
                 {
-                    SQLiteDataReader reader = command.ExecuteReader();
+                    using SQLiteDataReader reader = command.ExecuteReader();
                     while (reader.Read())
                     {
                         string strTransactionID;
@@ -1698,7 +1698,7 @@ namespace RMSDatabaseLib
             {
                 try
                 {
-                    SQLiteDataReader reader = command.ExecuteReader();
+                    using SQLiteDataReader reader = command.ExecuteReader();
                     if (reader.Read())
                     {
                         strReturn = (string)reader["Xml"];
@@ -1738,7 +1738,7 @@ namespace RMSDatabaseLib
             {
                 try
                 {
-                    SQLiteDataReader reader = command.ExecuteReader();
+                    using SQLiteDataReader reader = command.ExecuteReader();
                     if (reader.Read())
                     {
                         long intMimeLength;
@@ -1773,7 +1773,7 @@ namespace RMSDatabaseLib
             {
                 try
                 {
-                    SQLiteDataReader reader = command.ExecuteReader();
+                    using SQLiteDataReader reader = command.ExecuteReader();
                     if (reader.Read())
                     {
                         strReturn = (string)reader["ReceivedFrom"];
@@ -1843,7 +1843,7 @@ namespace RMSDatabaseLib
             string strSQL = "SELECT NextTransactionNumber FROM PoSync;";
             long intReturn;
             SQLiteCommand command = new SQLiteCommand(strSQL, objSQLconnection);
-            SQLiteDataReader reader = command.ExecuteReader();
+            using SQLiteDataReader reader = command.ExecuteReader();
             if (reader.HasRows)
             {
                 reader.Read();

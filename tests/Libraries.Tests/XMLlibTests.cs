@@ -1,0 +1,32 @@
+using XMLlib;
+using Xunit;
+
+namespace Libraries.Tests
+{
+    public class XMLlibTests
+    {
+        [Fact]
+        public void RecordBuiltByXMLclassParsesBack()
+        {
+            XMLclass objXML = new XMLclass();
+            objXML.BeginRecord();
+            objXML.BeginBlock("po_sync");
+            objXML.BeginBlock("transaction", "type", "add_message");
+            objXML.AddElement("mid", "ABC123DEF456");
+            objXML.AddElement("subject", "Weekly net report");
+            objXML.AddElement("size", "4096");
+            objXML.EndBlock();
+            objXML.EndBlock();
+            string strXml = objXML.EndRecord();
+
+            XMLelement objRoot = new XMLclass().Parse(strXml);
+            Assert.Equal("po_sync", objRoot.strName);
+            XMLelement objBlock = objRoot.Find("transaction");
+            Assert.NotNull(objBlock);
+            Assert.Equal("ABC123DEF456", objBlock.ValueOf("mid"));
+            Assert.Equal("Weekly net report", objBlock.ValueOf("subject"));
+            Assert.Equal(4096, objBlock.dblValueOf("size", 0));
+            Assert.Equal("none", objBlock.ValueOf("missing", "none"));
+        }
+    }
+}
