@@ -7,15 +7,15 @@ Option Explicit On
 ''' </summary>
 Public Class DialogAddCallsign
 
-    Private objCallsign As TortatraInterop.Enumerations.CallsignEntry
+    Private objCallsign As WinlinkInterop.Enumerations.CallsignEntry
     Private blnNewCallsign As Boolean
 
-    Public Sub SetCallsign(ByVal objCallsignArg As TortatraInterop.Enumerations.CallsignEntry, ByVal blnNewCallsignArg As Boolean)
+    Public Sub SetCallsign(ByVal objCallsignArg As WinlinkInterop.Enumerations.CallsignEntry, ByVal blnNewCallsignArg As Boolean)
         objCallsign = objCallsignArg
         blnNewCallsign = blnNewCallsignArg
     End Sub
 
-    Public Function GetCallsignObject() As TortatraInterop.Enumerations.CallsignEntry
+    Public Function GetCallsignObject() As WinlinkInterop.Enumerations.CallsignEntry
 
         GetCallsignObject = objCallsign
 

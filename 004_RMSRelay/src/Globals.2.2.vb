@@ -315,7 +315,7 @@ Partial Public Module Globals
     Public objSMTPPort As SMTPPort = Nothing
     Public objPOP3Port As POP3Port = Nothing
     Public objImapServer As MailIMAPMain = Nothing
-    Public objLogRadioOnly As LogRadioOnlyMessages = Nothing
+    Public objLogRadioOnly As SendPendingMQTTEvents = Nothing
 
     Public lstTooCloseRMS As New List(Of String)
     Public objCurrentMainMessage As MessageEntry = Nothing

@@ -29,20 +29,9 @@ Partial Public Module Globals
 
     Public objConnectionTracking As ConnectionTracking                                      ' Busy advice received from RMS
 
-    ''' <summary>
-    ''' Read by ConvertDoubleToString, which swaps this separator for a period so that Val can parse
-    ''' its output.
-    ''' </summary>
-    Public strDecimalSeparator As String                                                    ' Windows regional decimal separator
 
-    ''' <summary>
-    ''' Keyed by callsign. A record stays here after AllowRMSRetry, so its failure count survives;
-    ''' RecordRechableRMS removes it.
-    ''' </summary>
-    Public dicUnreachableRMS As Dictionary(Of String, structUnreachableRMS)                 ' Outer RMS not reachable via this RMS
 
     ' Busy avoidance configuration
-    Public intIgnoreBusyMin As Integer                      ' minutes we need to persist in using a busy RMS before we will use it anyway
 
 
 #End Region

@@ -21,99 +21,15 @@ Partial Public Module Globals
     Public strExecutionDirectory As String
     Public strPassword As String                    'Node password
     Public objWL2KInterop As WinlinkInterop.WinlinkInterop     'Handles interface to Winlink services
-    ''' <summary>
-    ''' ANDed with each Trimode channel's mode flags in CheckTrimodeChannelMode. A channel only
-    ''' counts if it shares at least one bit with this mask.
-    ''' </summary>
-    Public ChanMode_BitFlags As Int32                       'Controls usage of channel modes
-    ''' <summary>
-    ''' "RMS Trimode.ini" and "RMS Trimode.exe" are appended directly to this path, so it must end
-    ''' with a backslash.
-    ''' </summary>
-    Public strTrimodeFolder As String
 
-    ''' <summary>
-    ''' Applied as the routing flag of a generated message only when the message is radio-only.
-    ''' </summary>
-    Public strHFOnlyFlag As String
-    ''' <summary>
-    ''' A dotted four-part pattern in which any part may be "*". IsValidEmailIP checks client
-    ''' addresses against it.
-    ''' </summary>
-    Public strSmtpIPRestriction As String
-    ''' <summary>
-    ''' Age limit in whole days. ExpireOldLogFiles deletes a log once its file-name date is strictly
-    ''' older than this.
-    ''' </summary>
-    Public intLogFileExpiration As Integer
 
-    ''' <summary>
-    ''' Holds -1 when the program is not known to be running. StartTrimode sets it from StartProgram
-    ''' and KillTrimode resets it.
-    ''' </summary>
-    Public intTrimodeProcessID As Integer
-    ''' <summary>
-    ''' Compared against Trimode's "RMS Relay Host" setting to detect a mismatch in the listen
-    ''' address.
-    ''' </summary>
-    Public strIncomingConnectionIP As String
 
-    ''' <summary>
-    ''' Passed to SchedulePropagationUpdate at the end of ConfigureAsHybridNode.
-    ''' </summary>
-    Public intPropagationBuildDelaySeconds As Integer
 
-    Public blnUpdateNotify As Boolean       'True if we are to notify the user when updates are available
-    Public blnPactorBusy As Boolean         'True if we are allowed to check for PACTOR channel busy
-    Public blnAllowPactorBusy As Boolean
-    Public blnAllowAutoForward As Boolean   'True if we are allowed to forward messages automatically (vs operator control)
-    Public blnAutoNetworkEnable As Boolean  'True if we are to enable network messaging and network services without asking
-    Public blnAutoCheckBusy As Boolean      'True if we are to automatically check busy state without asking
-    Public blnForwardViaPactor As Boolean   'True if we are to forward via Pactor vs Telnet
-    Public blnForwardViaVara As Boolean
-    Public blnTrimodeAutoControl As Boolean 'True if Trimode can be control (started and stopped) automatically
-    Public blnTrimodeMinimize As Boolean    'True if Trimode should be minimized when started
-    Public blnPostVersionRecord As Boolean  'True if we are register/change version string on Winlink
-    Public blnAutoNetFileGen As Boolean    'True if automatic generation of PacketNodes and ChannelSelector files is enabled (for Trimode)
-    Public blnPactorEnabled As Boolean      'True is the Pactor TNC is enabled in Trimode
-    Public blnVaraEnabled As Boolean        'True if the Vara TNC is enabled in Trimode
-    Public blnSetOperatingMode As Boolean   'True if we are to set the operating mode in the Winlink CMS (register as a relay vs PO)
-    Public dttTrimodeStartTime As Date      'Absolute time that we start trimode (used in deciding if trimode is safe to kill or not)
 
-    Public blnEnableForwardToCMS As Boolean 'True if we are to enable sending RMS->CMS forwarding
-    Public blnAutoForwardToCMS As Boolean 'True if we are to configure RMS->CMS forwarding without asking
-    Public blnForwardToSelectedRMS As Boolean       'True is we are to forward traffic to the RMSes selected by the site
-    Public blnRoForwardToSelectedRMS As Boolean
     'True if we are to forward Radio-only traffic to parent RMSes selected by the site; the Radio-only traffic would otherwise be forwarded normally
 
-    Public blnDoIoTrace As Boolean          'True if we are tracing data IO to the RMS
-    Public blnImapTrace As Boolean       'True if we are tracing all IMAP traffic
-    ''' <summary>
-    ''' Every log-folder existence check and directory scan here is done under SyncLock on this
-    ''' object. It must be assigned before those calls, because SyncLock on Nothing throws.
-    ''' </summary>
-    Public objLogLock As Object
 
-    ''' <summary>
-    ''' PostOffice makes ConfigureTrimodeForRMSRelay return at once. ConfigureAsHybridNode rewrites
-    ''' this value and saves it as an integer in the INI file.
-    ''' </summary>
-    Public enmOperatingMode As OperatingMode
-    Public enmHFForwardMode As HFForwardMode        'Way in which HF forwarding (AKA to Trimode incoming) will be done
-    ''' <summary>
-    ''' Sent to the server together with the maximum as "min;max", for example "1;4".
-    ''' </summary>
-    Public intMinPactorLevel As Integer             'The minimum PACTOR level we'll use
-    Public intMaxPactorLevel As Integer             'The maximum PACTOR level we'll use
 
-    ''' <summary>
-    ''' Written verbatim into AllowedFrequencies.txt by ConfigureAsHybridNode for US ham sites.
-    ''' </summary>
-    Private strUSHamDigitalBands As String
-    ''' <summary>
-    ''' Written verbatim into P3P4Frequencies.txt for US ham sites.
-    ''' </summary>
-    Private strAutoTransmitBands As String
 
     ''' <summary>
     ''' Converts a grid square to the centre of its square or subsquare. Every failure returns LL

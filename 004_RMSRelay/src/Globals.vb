@@ -46,35 +46,8 @@ Partial Public Module Globals
     ''' </summary>
     Public IotTopic() As String
 
-    Public blnNeedMessageQueueScan As Boolean
-    Public dttLastMessageQueueScan As Date
     Public dttLastMQTTconnectFail As Date                   ' The last time a connect to mqtt server failed
-    ''' <summary>
-    ''' Held while LoadNetworkParameters and SetFrequencyRestriction work with objRouting, so
-    ''' parameter changes do not interleave with other users of the lock.
-    ''' </summary>
-    Public objPropagationLock As Object                     ' Lock used for route calculations
-    Public objNetParametersFile As INIFile                  ' The network parameters file
-    Public objMessageTrace As MessageTrace                  ' The message trace log file
-    Public dicBusyRMS As Dictionary(Of String, structBusyRMS)   ' List of RMS that are reporting busy
-    Public dicHoldMessage As Dictionary(Of String, structHoldMessage)   ' List of messages to be held for retry
-    Public dicMessageFailure As Dictionary(Of String, structHoldMessage)    ' List of message send failures
-    Public lstExcludedRMS As List(Of String)                ' RMS list - we don't use for Peer-to-peer
-    ''' <summary>
-    ''' Maps station to block expiry; entries are compared against DateTime.UtcNow, and this map is
-    ''' mirrored to TemporaryBlock.txt by FlushTemporaryBlocks.
-    ''' </summary>
-    Public dicTempBlockRMS As Dictionary(Of String, Date)   ' List of temporarily blocked RMS
-    Public lstRMStoCMS As List(Of String)                   ' The list of RMS that can only be accessed through CMS
 
-    Public intBestChanChannelSettleTime As Integer          ' Time to wait for channel to settle during frequency scan
-    Public intBestChanFreeSeconds As Integer                ' Time to wait before rechecking a frequency to see if it is clear
-    Public intBusyBaseTimeout As Integer                    ' Base amount of time to block an RMS that is repeatedly busy (minutes)
-    Public intBusyIncTimeout As Integer                     ' Additional amount for each subsequent failure (minutes)
-    Public intUnreachableBaseTimeout As Integer             ' Base amount of time to block an unreachable RMS (minutes)
-    Public intUnreachableIncTimeout As Integer              ' Additional amount for each subsequent failure (minutes)
-    Public intDelayAfterSendOrReceive As Integer            ' Seconds to wait after failed to send or receive a message
-    Public intManualStopTime As Integer                     ' Seconds to delay the message queue after manual channel stop
 
     ''' <summary>
     ''' Applies only the routing parameters that are present in the file, so absent keys leave the
