@@ -133,7 +133,7 @@ Public Class DialogUpdateMeshNodes
                     fSelectedEntry = True    ' no filters selected so pass everthing
                 Else
                     '*** Check to see if any filters pass
-                    For Each filter In strFilter
+                    For Each filter As String In strFilter
                         ' The text box upper-cases filters, so the name is upper-cased before the
                         ' substring test. An empty segment, as from a trailing semicolon, trims to
                         ' an empty string that Contains matches in every name.

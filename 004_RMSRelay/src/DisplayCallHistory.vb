@@ -44,7 +44,7 @@ Public Class DisplayCallHistory
         ' Switched off first so the history is loaded only once.
         tmrStart.Enabled = False
 
-        Dim dataTable As List(Of ChannelStats) = objRouting.GetCallHistory
+        Dim dataTable As List(Of ChannelStats) = objRouting.GetCallHistory(strSiteCallsign)
 
         dgvHistory.Rows.Clear()
 
@@ -55,14 +55,14 @@ Public Class DisplayCallHistory
             newRow.CreateCells(dgvHistory)
 
             With newRow
-                .Cells.Item(cxRMS).Value = item.strCallsign
+                .Cells.Item(cxRMS).Value = item.strOtherCallsign
                 ' Incoming calls are not part of the total. For example, 3 successes and 2 fails
                 ' show 5.
                 .Cells.Item(cxNumTotal).Value = item.intNumSuccess + item.intNumFail
                 .Cells.Item(cxNumSuccess).Value = item.intNumSuccess
                 .Cells.Item(cxNumFail).Value = item.intNumFail
                 .Cells.Item(cxNumIncoming).Value = item.intNumIncoming
-                .Cells.Item(cxPropBias).Value = objRouting.ConnectionBias(item)
+                .Cells.Item(cxPropBias).Value = objRouting.ConnectionBias(item.strReportingCallsign, item.strOtherCallsign)
                 .Cells.Item(cxLastCall).Value = FormatLastDate(item.GetLastCall)
                 .Cells.Item(cxLastSuccess).Value = FormatLastDate(item.GetLastSuccess)
                 .Cells.Item(cxLastFail).Value = FormatLastDate(item.GetLastFail)

@@ -448,7 +448,7 @@ Partial Public Module Globals
     ''' Merges five sources into one list, in this order: static exclusions, unexpired temporary
     ''' blocks, unreachable holds, busy holds and tracked busy stations. AddExcludeItem keeps one
     ''' entry per item, so the first source sets the reason and the longest delay wins. A callsign
-    ''' that is both excluded and unreachable for 3600 seconds keeps RMSAdvice with 166.65 minutes.
+    ''' that is both excluded and unreachable for 3600 seconds keeps Excluded with 166.65 minutes.
     ''' </summary>
     Public Function UnreachableRMSList(Optional blnIncludeBusy As Boolean = True, Optional blnIncludeReported As Boolean = True, Optional strConnectedRMS As String = "") As List(Of BlockClass)
         ' returns list of excluded, blocked, unreachable and (optionally) busy RMS callsigns
@@ -461,13 +461,13 @@ Partial Public Module Globals
 #Region " Build List of Unreachable Outer RMS "
 
         For Each strItem In lstExcludedRMS
-            AddExcludeItem(lstFinal, strItem, BlockReason.RMSAdvice, 9999)
+            AddExcludeItem(lstFinal, strItem, BlockReason.Excluded, 9999)
         Next
 
         For Each kvp In dicTempBlockRMS
             ' Only blocks whose expiry is still ahead of the current UTC time are listed.
             If kvp.Value > Date.UtcNow Then
-                AddExcludeItem(lstFinal, kvp.Key, BlockReason.RMSAdvice, 9999)
+                AddExcludeItem(lstFinal, kvp.Key, BlockReason.Excluded, 9999)
             End If
         Next
 
@@ -478,13 +478,13 @@ Partial Public Module Globals
             'first check that timeout has expired
             Dim strCallsign As String = kvp.Key
             ' This figure also includes the busy hold when that is longer, but the entry still
-            ' gets RMSFailure as its reason. RMSHoldTime may write to dicBusyRMS, but it does not
+            ' gets Unreachable as its reason. RMSHoldTime may write to dicBusyRMS, but it does not
             ' write to dicUnreachableRMS, the dictionary being looped over.
             Dim dblHoldTime As Double = RMSHoldTime(strCallsign)
 
             'if not, put entry in the list
             If dblHoldTime > 0 Then
-                AddExcludeItem(lstFinal, strCallsign, BlockReason.RMSFailure, dblHoldTime)
+                AddExcludeItem(lstFinal, strCallsign, BlockReason.Unreachable, dblHoldTime)
             End If
         Next
 #End Region
@@ -503,7 +503,7 @@ Partial Public Module Globals
                 If dblRemainingBusyHold > 0 Then
                     ' The busy report count is passed on, so the entry carries how many reports
                     ' the station has made.
-                    AddExcludeItem(lstFinal, strCallsign, BlockReason.RMSBusy, dblRemainingBusyHold, objBusy.intFailureCount)
+                    AddExcludeItem(lstFinal, strCallsign, BlockReason.Busy, dblRemainingBusyHold, objBusy.intFailureCount)
                 End If
             Next
 
@@ -525,7 +525,7 @@ Partial Public Module Globals
                     If String.Equals(strCallsign, strConnectedRMS, StringComparison.OrdinalIgnoreCase) = False Then
                         ' Tracked busy stations get a fixed 180 seconds, which AddExcludeItem
                         ' stores as 3 minutes.
-                        AddExcludeItem(lstFinal, strCallsign, BlockReason.RMSBusy, 3 * 60)
+                        AddExcludeItem(lstFinal, strCallsign, BlockReason.Busy, 3 * 60)
                     End If
                 Next
             End If
@@ -551,7 +551,7 @@ Partial Public Module Globals
             Dim dblRemainingBusyHold As Double = BusyTimeRemaining(objBusy)
             If dblRemainingBusyHold > 0 Then
                 ' No failure count is passed, so each entry starts at the default of 1.
-                AddExcludeItem(lstFinal, objBusy.strFrequency, BlockReason.RMSBusy, dblRemainingBusyHold)
+                AddExcludeItem(lstFinal, objBusy.strFrequency, BlockReason.Busy, dblRemainingBusyHold)
             End If
         Next
 
@@ -561,7 +561,7 @@ Partial Public Module Globals
             ' The tracked integer is divided by 1000 before FormatDouble turns it into the item
             ' string. It merges with an entry from above only when the two strings are equal.
             Dim strFrequency As String = FormatDouble(intFrequency / 1000, 0, 1, True)
-            AddExcludeItem(lstFinal, strFrequency, BlockReason.RMSBusy, 3 * 60)
+            AddExcludeItem(lstFinal, strFrequency, BlockReason.Busy, 3 * 60)
         Next
 
 #End Region
@@ -667,7 +667,7 @@ Partial Public Module Globals
 
     ''' <summary>
     ''' Each space-separated token of the form callsign@timestamp adds one hit to that callsign's
-    ''' PacketPath entry, which keeps the timestamp of its last token. For "A@t1 B@t2 A@t3" the list
+    ''' PreviousPath entry, which keeps the timestamp of its last token. For "A@t1 B@t2 A@t3" the list
     ''' holds A with a count of 2 and time t3, and B with a count of 1 and time t2.
     ''' </summary>
     Public Function RMSPathToList(strPath As String) As List(Of BlockClass)
@@ -714,7 +714,7 @@ Partial Public Module Globals
                 ' When a match is found, Exit For leaves objBlockClass pointing at that entry, so
                 ' the increment below updates the existing item.
                 For Each objBlockClass In lstReturn
-                    If objBlockClass.m_enmReason = BlockReason.PacketPath And objBlockClass.m_strItem = strCallsign Then
+                    If objBlockClass.m_enmReason = BlockReason.PreviousPath And objBlockClass.m_strItem = strCallsign Then
                         blnFound = True
                         Exit For
                     End If
@@ -723,7 +723,7 @@ Partial Public Module Globals
                     ' New entries start at count 0 and reach 1 on the increment below. The 9999
                     ' goes straight to BlockClass, without AddExcludeItem's seconds-to-minutes
                     ' conversion.
-                    objBlockClass = New BlockClass(strCallsign, BlockReason.PacketPath, 9999, 0)
+                    objBlockClass = New BlockClass(strCallsign, BlockReason.PreviousPath, 9999, 0)
                     lstReturn.Add(objBlockClass)
                 End If
                 objBlockClass.m_intFailureCount += 1

@@ -317,11 +317,11 @@ Partial Public Module Globals
         End If
 
         'Trace the message
-        objMessageTrace.RecordMessageRouting(ThisMessage.MessageId, "GenerateMessage",
+        objMessageTrace.TraceEvent(ThisMessage.MessageId, "GenerateMessage",
                 "Generate message: " & ThisMessage.MessageId &
                 " (ForceRouting=" & blnForceRouting.ToString & ", RadioOnly=" & blnRadioOnly.ToString & ")",
                        strSiteCallsign, strRecipient, "", "", "", 0, 0)
-        objMessageTrace.RecordMessageRouting(ThisMessage.MessageId, "QueueMessage",
+        objMessageTrace.TraceEvent(ThisMessage.MessageId, "QueueMessage",
                   "Post message " & strMID, ThisMessage.RMSOriginator, "", "", ThisMessage.Subject, strRecipient, 0, 0)
         RoutingLog("Queue internally generated message to " & strRecipient & ", Subject=" & strSubject &
                 ", ForceRouting=" & blnForceRouting.ToString & ", RadioOnly=" & blnRadioOnly.ToString, False)

@@ -469,7 +469,7 @@ Partial Public Module Globals
                         RoutingLog("Finished creating the propagation matrix", False)
                         If objRouting.HavePropagationMatrix Then
                             strRoutingStep = "Call MessageTrace"
-                            objMessageTrace.az("", "MakePropMatrix", "Successfully created propagation matrix", strBaseCallsign, "", "", "Service code = " & strServiceCodes & "; Grid square = " & strGridSquare, "", 0, 0)
+                            objMessageTrace.TraceEvent("", "MakePropMatrix", "Successfully created propagation matrix", strBaseCallsign, "", "", "Service code = " & strServiceCodes & "; Grid square = " & strGridSquare, "", 0, 0)
                             blnHaveRoutingTable = True
                             ' With SQL or Internet access the MPS table is rebuilt. Otherwise the
                             ' existing MPS file is loaded. Either way strResult now reports the

@@ -16,6 +16,21 @@ Partial Public Module Globals
     Public objSQLdatabase As RMSDatabaseLib.RMSDatabaseLib
     Public blnDebug As Boolean
 
+#Region "Fields the code reads that no file declared"
+    Public dttNextNotifyMsgCheck As Date                    ' When pending-message notifications are next sent
+    Public intNotifyCheckMinutes As Integer = 5             ' Minutes between pending-message notification passes
+    Public dttPurgeOldDB As Date                            ' Local time of the last daily database purge
+    Public blnPoSyncPasswordReady As Boolean = False        ' True once LoadPostOfficeSyncPassword has the sync password
+    Public blnUseTestCMS As Boolean = False                 ' [Properties] "Test CMS"
+    Public blnStoreAllCallHistoryReports As Boolean = False ' [Properties] "All Call History Reports"
+    Public objSendPendingMQTTEvents As SendPendingMQTTEvents = Nothing
+    Public queMQTTreports As Queue = Queue.Synchronized(New Queue)   ' MQTTreport items from the broker
+    Public objQueueLock As New Object                       ' Held while queMQTTreports is read or written
+    Public intBusyFreqPropBias As Integer = 10              ' Quality added before a reported frequency counts as busy
+    Public strITSHFBCDirectory As String = "C:\itshfbc\"    ' Folder of the propagation program (RoutingLib's default)
+    Public objDicPoSyncStationsLock As New Object           ' Held while dicPoSyncStations is read or written
+#End Region
+
     Public Function SetUpRoutingInformation() As String
         Dim strErrorMsg As String
         Dim strSection As String = "Starting"

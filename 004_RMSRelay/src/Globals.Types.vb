@@ -221,6 +221,8 @@ Partial Public Module Globals
     Public Structure RangeBearing
         Public intRange As Integer
         Public intBearing As Integer
+        Public dblRange As Double
+        Public dblBearing As Double
     End Structure
 
     ''' <summary>

@@ -506,7 +506,7 @@ Partial Public Module Globals
             dicHoldMessage(strMessageId) = objHoldMessage
             RoutingLog("Hold message for retry: " & strMessageId & " Failures=" & objHoldMessage.intFailureCount.ToString &
                                            ", RMS=" & strRMS & ", Freq= " & strFrequency & ", Reason=" & objHoldMessage.strReason, True)
-            objMessageTrace.Log(strMessageId, "HoldMessage", "Hold message for retry. Failures=" & objHoldMessage.intFailureCount.ToString &
+            objMessageTrace.TraceEvent(strMessageId, "HoldMessage", "Hold message for retry. Failures=" & objHoldMessage.intFailureCount.ToString &
                                            ", RMS=" & strRMS & ", Freq= " & strFrequency & ", Reason=" & objHoldMessage.strReason,
                                 "", "", strRMS, "", "", 0, 0)
         Else
@@ -526,7 +526,7 @@ Partial Public Module Globals
             objHoldMessage.blnEnableRetry = False
             dicHoldMessage.Add(strMessageId, objHoldMessage)
             RoutingLog("Hold message for retry: " & strMessageId & " Failures=1, RMS=" & strRMS & ", Reason=" & strReason, True)
-            objMessageTrace.Log(strMessageId, "HoldMessage", "Hold message for retry. Failures=1, RMS=" & strRMS & ", Reason=" & strReason,
+            objMessageTrace.TraceEvent(strMessageId, "HoldMessage", "Hold message for retry. Failures=1, RMS=" & strRMS & ", Reason=" & strReason,
                                 "", "", strRMS, "", "", 0, 0)
         End If
 

@@ -474,11 +474,11 @@ Public Class HFConnection
             If blnSendViaTelnet = True Then
                 'Mark message as sent via Telnet
                 RoutingLog("Message sent via Telnet to " & strCurrentCallsign, False)
-                objMessageTrace.AppendTo(strMid, "TelnetSentMsg", "Message sent via Telnet to " & strCurrentCallsign, "", "", "", "", "", 0, 0)
+                objMessageTrace.TraceEvent(strMid, "TelnetSentMsg", "Message sent via Telnet to " & strCurrentCallsign, "", "", "", "", "", 0, 0)
             Else
                 'Mark message as sent via radio
                 RoutingLog("Message sent via radio to " & strCurrentCallsign, False)
-                objMessageTrace.AppendTo(strMid, "HFSentMsg", "Message sent via radio to " & strCurrentCallsign, "", "", "", "", "", 0, 0)
+                objMessageTrace.TraceEvent(strMid, "HFSentMsg", "Message sent via radio to " & strCurrentCallsign, "", "", "", "", "", 0, 0)
                 ' Traceroute and IPING messages only get a forwarding report when they leave over
                 ' radio, not over telnet.
                 If IsTraceRoute(objMessage.Subject) = True Or objMessage.Subject.ToUpper.Contains("/IPING/") = True Then
@@ -570,8 +570,8 @@ Public Class HFConnection
         strBody = strBody & strMsgType & " message for " & strDestinationRMS & " was forwarded by " & strSiteCallsign & " to " & strDeliveredTo & " at " & Format(Date.UtcNow, "yyyy/MM/dd HH:mm:ss UTC") & vbCr & vbCr
         objReply.SetBody(strBody)
         'Trace message
-        objMessageTrace.AppendTo(objMessage.MessageId, "GenerateReply", "Generate " & strMsgType & " forwarding report message: " & objReply.MessageId & " Send via Internet", objMessage.RMSOriginator, "", "", "", "", 0, 0)
-        objMessageTrace.AppendTo(objReply.MessageId, "QueueReply", "Post " & strMsgType & " forwarding report for " & objMessage.MessageId & " Send via Internet", objReply.RMSOriginator, "", "", objReply.Subject, objReply.Sender.RadioAddress, 0, 0)
+        objMessageTrace.TraceEvent(objMessage.MessageId, "GenerateReply", "Generate " & strMsgType & " forwarding report message: " & objReply.MessageId & " Send via Internet", objMessage.RMSOriginator, "", "", "", "", 0, 0)
+        objMessageTrace.TraceEvent(objReply.MessageId, "QueueReply", "Post " & strMsgType & " forwarding report for " & objMessage.MessageId & " Send via Internet", objReply.RMSOriginator, "", "", objReply.Subject, objReply.Sender.RadioAddress, 0, 0)
         RoutingLog("Queue " & strMsgType & " forwarding report " & objReply.MessageId & " to " & strReportToAddress & " via Internet for " & strMsgType & " message " & objMessage.MessageId & " to " & strDestinationRMS, False)
         ' Saved with every option flag False, so the report enters the normal outgoing flow rather
         ' than this session's pending proposals.
@@ -713,7 +713,7 @@ Public Class HFConnection
                     If (partialOffset >= 250) Then
                         ' We have an incomplete partial message file for this message
                         sbdResponse.Append("!" & partialOffset.ToString)
-                        objMessageTrace.AppendTo(strItems2(2), "PartialMsgHfRequest", "Partial message requested from " & strCurrentCallsign &
+                        objMessageTrace.TraceEvent(strItems2(2), "PartialMsgHfRequest", "Partial message requested from " & strCurrentCallsign &
                                                    " Offset = " & partialOffset.ToString & ", Size = " & proposalRecord.compressedSize.ToString, "", "", "", "", "", 0, 0)
                         RoutingLog("Partial message " & strItems2(2) & " requested from " & strCurrentCallsign &
                                    " Offset = " & partialOffset.ToString & ", Size = " & proposalRecord.compressedSize.ToString, False)
@@ -844,7 +844,7 @@ Public Class HFConnection
                         RoutingLog("[HFConnection] Successfully decompressed message with partial file injected", False)
                     End If
                 Else
-                    objMessageTrace.AppendTo(objMessageInbound.MessageIdRMS, "DecompError", "Error decompressing message", "", "", "", "", "", 0, 0)
+                    objMessageTrace.TraceEvent(objMessageInbound.MessageIdRMS, "DecompError", "Error decompressing message", "", "", "", "", "", 0, 0)
                     If blnUsedPartial Then
                         RoutingLog("Error decompressing message with partial file injected in HFConnection " & objMessageInbound.MessageIdRMS, False)
                         ReportEvent("DecodeError", objMessageInbound.MessageIdRMS, "", "", "", "Error decompressing message with partial file injected", "", "", "", "")
@@ -860,7 +860,7 @@ Public Class HFConnection
                 If objMessageInbound.DecodeB2Message = False Then
                     'Warn the other end if we're having trouble
                     ReportEvent("DecodeError", objMessageInbound.MessageIdRMS, "", "", "", "Error decoding message", "", "", "", "")
-                    objMessageTrace.AppendTo(objMessageInbound.MessageIdRMS, "DecodeError", "Error decoding message", "", "", "", "", "", 0, 0)
+                    objMessageTrace.TraceEvent(objMessageInbound.MessageIdRMS, "DecodeError", "Error decoding message", "", "", "", "", "", 0, 0)
                     RoutingLog("Error decoding message in HFConnection " & objMessageInbound.MessageIdRMS, False)
                     Send("[208] Protocol Error - Unable to decode received binary compressed message...", True)
                     Disconnect(15000)
@@ -926,7 +926,7 @@ Public Class HFConnection
                 ' A positive return is the position reached after the splice. Anything else means
                 ' the partial file cannot be used, so it is deleted and the session ends.
                 If intPositionAfterInject > 0 Then
-                    objMessageTrace.AppendTo(objMessageInbound.MessageIdRMS, "PartialMsgInject", "Injected partial message.  Size = " & intPositionAfterInject.ToString, "", "", "", "", "", 0, 0)
+                    objMessageTrace.TraceEvent(objMessageInbound.MessageIdRMS, "PartialMsgInject", "Injected partial message.  Size = " & intPositionAfterInject.ToString, "", "", "", "", "", 0, 0)
                     RoutingLog("[HFConnection] Injected partial message for " & objMessageInbound.MessageIdRMS & "  Size = " & intPositionAfterInject.ToString, False)
                 Else
                     RoutingLog("Error injecting partial message. Deleting partial file: " & objMessageInbound.MessageIdRMS, False)
@@ -1300,7 +1300,7 @@ Public Class HFConnection
                                 Disconnect(15000)
                                 Exit Sub
                             End If
-                            objMessageTrace.AppendTo(strMid, "PartialMsgHfSend", "Partial message delivered via radio to " & strCurrentCallsign &
+                            objMessageTrace.TraceEvent(strMid, "PartialMsgHfSend", "Partial message delivered via radio to " & strCurrentCallsign &
                                                    " Offset = " & intPartialOffset.ToString, "", "", "", "", "", 0, 0)
                             RoutingLog("Partial message " & strMid & " delivered via radio to " & strCurrentCallsign &
                                        " Offset = " & intPartialOffset.ToString, False)

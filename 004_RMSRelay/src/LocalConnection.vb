@@ -203,7 +203,7 @@ Public Class LocalConnection
                         Globals.blnSuppressEcho = False
                         If intOffset > 0 Then
                             strCurrent = "Offset > 0"
-                            Globals.objMessageTrace.az(objMessage.MessageIdRMS, "PartialMsgLocalSend", "Partial message delivered via radio to " & strLoginCallsign & " Offset = " & intOffset.ToString & ", Size = " & objMessage.CompressedSize.ToString, "", "", "", "", "", 0, 0)
+                            Globals.objMessageTrace.TraceEvent(objMessage.MessageIdRMS, "PartialMsgLocalSend", "Partial message delivered via radio to " & strLoginCallsign & " Offset = " & intOffset.ToString & ", Size = " & objMessage.CompressedSize.ToString, "", "", "", "", "", 0, 0)
                             Globals.RoutingLog("Partial message " & objMessage.MessageIdRMS & " delivered via radio to " & strLoginCallsign & " Offset = " & intOffset.ToString & ", Size = " & objMessage.CompressedSize.ToString, False)
                         End If
 
@@ -449,7 +449,7 @@ Public Class LocalConnection
                         intOffset = Globals.IsPartialMessage(objProposal.msgID, objProposal.compressedSize)
                         If intOffset > 0 Then
                             sbdFS.Append("!" & intOffset.ToString)
-                            Globals.objMessageTrace.az(strToken(2), "PartialMsgLocalRequest", "Partial message requested from " & strRemoteBaseCallsign & " Offset = " & intOffset.ToString, "", "", "", "", "", 0, 0)
+                            Globals.objMessageTrace.TraceEvent(strToken(2), "PartialMsgLocalRequest", "Partial message requested from " & strRemoteBaseCallsign & " Offset = " & intOffset.ToString, "", "", "", "", "", 0, 0)
                             Globals.RoutingLog("Partial message " & strToken(2) & " requested from " & strRemoteBaseCallsign & " Offset = " & intOffset.ToString, False)
                         Else
                             sbdFS.Append("Y")
@@ -554,7 +554,7 @@ Public Class LocalConnection
                         Globals.RoutingLog("Error decompressing message in LocalConnection " & objMessageInbound.MessageIdRMS, False)
                     End If
 
-                    Globals.objMessageTrace.az(objMessageInbound.MessageIdRMS, "DecompError", "Error decompressing message", "", "", "", "", "", 0, 0)
+                    Globals.objMessageTrace.TraceEvent(objMessageInbound.MessageIdRMS, "DecompError", "Error decompressing message", "", "", "", "", "", 0, 0)
                     Globals.ReportEvent("DecompError", objMessageInbound.MessageIdRMS, "", "", "", "Error decompressing message", "", "", strTelemetryConnectionAttemptID, "")
                     ErrorDisconnect("[107] RMS Relay Unable to decompress received binary compressed message: " & objMessageInbound.MessageIdRMS, 5000)
                     Exit Sub
@@ -567,7 +567,7 @@ Public Class LocalConnection
                         Globals.RoutingLog("Error decoding message in LocalConnection " & objMessageInbound.MessageIdRMS, False)
                     End If
                     Globals.ReportEvent("DecodeError", objMessageInbound.MessageIdRMS, "", "", "", "Error decoding message", "", "", strTelemetryConnectionAttemptID, "")
-                    Globals.objMessageTrace.az(objMessageInbound.MessageIdRMS, "DecodeError", "Error decoding message", "", "", "", "", "", 0, 0)
+                    Globals.objMessageTrace.TraceEvent(objMessageInbound.MessageIdRMS, "DecodeError", "Error decoding message", "", "", "", "", "", 0, 0)
                     ErrorDisconnect("[108] RMS Relay Unable to decode received binary compressed message: " & objMessageInbound.MessageIdRMS, 5000)
                     Exit Sub
                 End If
@@ -584,7 +584,7 @@ Public Class LocalConnection
                 msgRadioOnly = True
             End If
 
-            Globals.objMessageTrace.az(objMessageInbound.MessageIdRMS, "ReceiveMessage", "Receive message from " & strRemoteBaseCallsign & " RadioRequest=" & blnRadioNetworkRequest.ToString & ", RadioOnly=" & msgRadioOnly.ToString,
+            Globals.objMessageTrace.TraceEvent(objMessageInbound.MessageIdRMS, "ReceiveMessage", "Receive message from " & strRemoteBaseCallsign & " RadioRequest=" & blnRadioNetworkRequest.ToString & ", RadioOnly=" & msgRadioOnly.ToString,
                                        objMessageInbound.RMSOriginator, Globals.GetMidRMS(objMessageInbound.MessageIdRMS), "", objMessageInbound.Subject, objMessageInbound.Sender.RadioAddress,
                                        objMessageInbound.UncompressedSize, objMessageInbound.CompressedSize)
             Globals.ReportEvent("MessageReceived", objMessageInbound.MessageIdRMS, strRemoteBaseCallsign, objMessageInbound.RMSPath, Globals.GetMidRMS(objMessageInbound.MessageIdRMS), "Receive from=" & strRemoteBaseCallsign & " Sender=" &
@@ -633,12 +633,12 @@ Public Class LocalConnection
             blnUsedPartial = True
             Dim intPartialSize As Integer = objMessageInbound.InjectPartialMessage
             If intPartialSize > 0 Then
-                Globals.objMessageTrace.az(objMessageInbound.MessageIdRMS, "PartialMsgInject", "Injected partial message.  Size = " & intPartialSize.ToString, "", "", "", "", "", 0, 0)
+                Globals.objMessageTrace.TraceEvent(objMessageInbound.MessageIdRMS, "PartialMsgInject", "Injected partial message.  Size = " & intPartialSize.ToString, "", "", "", "", "", 0, 0)
                 Globals.RoutingLog("[LocalConnection] Injected partial message for " & objMessageInbound.MessageIdRMS & "  Size = " & intPartialSize.ToString, False)
                 Exit Sub
             Else
                 Globals.RoutingLog("[LocalConnection] Error injecting partial message.  Deleting partial message file: " & objMessageInbound.MessageIdRMS, False)
-                Globals.objMessageTrace.az(objMessageInbound.MessageIdRMS, "PartialMsgInjectError", "Partial message injection error", "", "", "", "", "", 0, 0)
+                Globals.objMessageTrace.TraceEvent(objMessageInbound.MessageIdRMS, "PartialMsgInjectError", "Partial message injection error", "", "", "", "", "", 0, 0)
                 Globals.DeletePartialMessage(objMessageInbound.MessageIdRMS)
                 Dim strError As String = "Unexpected result from inserting partial recovery message" & vbCr
                 ErrorDisconnect(strError)
@@ -1435,7 +1435,7 @@ Public Class LocalConnection
                         Send("This is an RMS Post Office. Messages will be stored in the local database.  Messages are not sent to the Winlink network.", True)
                     ElseIf Globals.enmOperatingMode = Globals.OperatingMode.RadioOnlyIfNoInternet And Globals.InternetAvailable(15) = False Then
                         ErrorDisconnect("RMS Relay No CMS connection is currently available. Please connect to some other RMS.", 1000, True)
-                        Globals.objMessageTrace.az("", "NoCMS", "Rejecting connection from " & strLoginCallsign & ", because there is no Internet connection available.", strLoginCallsign, "", "", "", "", 0, 0)
+                        Globals.objMessageTrace.TraceEvent("", "NoCMS", "Rejecting connection from " & strLoginCallsign & ", because there is no Internet connection available.", strLoginCallsign, "", "", "", "", 0, 0)
                     ElseIf Globals.RadioNetwork Then
                         Send("This is a radio network hub. Messages will be forwarded to the recipient via HF radio.", True)
                     ElseIf Globals.RadioNetworkNode Then

@@ -317,8 +317,8 @@ Public Class LocalMessage
                 RoutingLog("Unable to find file for reply: " & strFileName, False)
             End If
         End If
-        Globals.objMessageTrace.az(MessageId, "GenerateReply", "Generate reply message: " & thisReply.MessageId & " (ForceRouting=" & blnForceRouting.ToString & ", RadioOnly=" & blnRadioOnly.ToString & ")", RMSOriginator, RMSDestination, "", "", "", 0, 0)
-        Globals.objMessageTrace.az(thisReply.MessageId, "QueueReply", "Post reply for " & MessageIdRMS, thisReply.RMSOriginator, "", "", thisReply.Subject, thisReply.Sender.RadioAddress, 0, 0)
+        Globals.objMessageTrace.TraceEvent(MessageId, "GenerateReply", "Generate reply message: " & thisReply.MessageId & " (ForceRouting=" & blnForceRouting.ToString & ", RadioOnly=" & blnRadioOnly.ToString & ")", RMSOriginator, RMSDestination, "", "", "", 0, 0)
+        Globals.objMessageTrace.TraceEvent(thisReply.MessageId, "QueueReply", "Post reply for " & MessageIdRMS, thisReply.RMSOriginator, "", "", thisReply.Subject, thisReply.Sender.RadioAddress, 0, 0)
         RoutingLog("Queue internally generated reply to " & Sender.RadioAddress & " for " & MessageId & " ForceRouting=" & blnForceRouting.ToString & ", RadioOnly=" & blnRadioOnly.ToString, False)
         trace = thisReply.SaveNewMessage(blnForceRouting, blnForceRouting, blnRadioOnly)
         Return strReply
@@ -359,8 +359,8 @@ Public Class LocalMessage
             strBody = strBody & "Traceroute message received by " & strSiteCallsign & " RMS at " & Format(Date.UtcNow, "yyyy/MM/dd HH:mm:ss UTC") & vbCr & vbCr
         End If
         thisReply.SetBody(strBody)
-        Globals.objMessageTrace.az(MessageId, "GenerateReply", "Generate traceroute report message: " & thisReply.MessageId & " Send via Internet", RMSOriginator, "", "", "", "", 0, 0)
-        Globals.objMessageTrace.az(thisReply.MessageId, "QueueReply", "Post traceroute report for " & MessageId & " Send via Internet", thisReply.RMSOriginator, "", "", thisReply.Subject, thisReply.Sender.RadioAddress, 0, 0)
+        Globals.objMessageTrace.TraceEvent(MessageId, "GenerateReply", "Generate traceroute report message: " & thisReply.MessageId & " Send via Internet", RMSOriginator, "", "", "", "", 0, 0)
+        Globals.objMessageTrace.TraceEvent(thisReply.MessageId, "QueueReply", "Post traceroute report for " & MessageId & " Send via Internet", thisReply.RMSOriginator, "", "", thisReply.Subject, thisReply.Sender.RadioAddress, 0, 0)
         RoutingLog("Queue traceroute report " & thisReply.MessageId & " via Internet for " & MessageId, False)
         trace = thisReply.SaveNewMessage(False, False, False)
         ' Records a "Received" event with the path and the destination RMS.
@@ -475,15 +475,15 @@ Public Class LocalMessage
         '
         Dim strReply As String = ""
         If blnRadioMessage Then
-            objMessageTrace.az(MessageId, "GenerateReply", "Generate " & strMsgType & " reply message: " & thisReply.MessageId, RMSOriginator, RMSDestination, "", "", "", 0, 0)
-            objMessageTrace.az(thisReply.MessageId, "QueueReply", "Post " & strMsgType & " reply for " & MessageId & " Send via radio", thisReply.RMSOriginator, "", "", thisReply.Subject, thisReply.Sender.RadioAddress, 0, 0)
+            objMessageTrace.TraceEvent(MessageId, "GenerateReply", "Generate " & strMsgType & " reply message: " & thisReply.MessageId, RMSOriginator, RMSDestination, "", "", "", 0, 0)
+            objMessageTrace.TraceEvent(thisReply.MessageId, "QueueReply", "Post " & strMsgType & " reply for " & MessageId & " Send via radio", thisReply.RMSOriginator, "", "", thisReply.Subject, thisReply.Sender.RadioAddress, 0, 0)
             RoutingLog("Queue " & strMsgType & " radio-only reply " & thisReply.MessageId & " to " & Sender.RadioAddress & " for " & MessageId & " Send via radio", False)
             ' Radio replies skip SaveNewMessage's classification and go directly into routed
             ' queuing for the sender.
             strReply = thisReply.SaveRoutedMessageToGroup(Sender, True)
         Else
-            objMessageTrace.az(MessageId, "GenerateReply", "Generate " & strMsgType & " reply message: " & thisReply.MessageId & " Send via Internet", RMSOriginator, "", "", "", "", 0, 0)
-            objMessageTrace.az(thisReply.MessageId, "QueueReply", "Post " & strMsgType & " reply for " & MessageId & " Send via Internet", thisReply.RMSOriginator, "", "", thisReply.Subject, thisReply.Sender.RadioAddress, 0, 0)
+            objMessageTrace.TraceEvent(MessageId, "GenerateReply", "Generate " & strMsgType & " reply message: " & thisReply.MessageId & " Send via Internet", RMSOriginator, "", "", "", "", 0, 0)
+            objMessageTrace.TraceEvent(thisReply.MessageId, "QueueReply", "Post " & strMsgType & " reply for " & MessageId & " Send via Internet", thisReply.RMSOriginator, "", "", thisReply.Subject, thisReply.Sender.RadioAddress, 0, 0)
             RoutingLog("Queue " & strMsgType & " reply " & thisReply.MessageId & " via Internet for " & MessageId, False)
             strReply = thisReply.SaveNewMessage(False, False, False)
         End If
@@ -532,8 +532,8 @@ Public Class LocalMessage
         strBody = strBody & "Traceroute reply by " & strSiteCallsign & " queued with message ID " & strReplyID & " at " & Format(Date.UtcNow, "yyyy/MM/dd HH:mm:ss UTC") & vbCr & vbCr
         thisReply.SetBody(strBody)
 
-        objMessageTrace.az(objMessage.MessageId, "GenerateReply", "Generate traceroute reply report message: " & thisReply.MessageId & " Send via Internet", objMessage.RMSOriginator, "", "", "", "", 0, 0)
-        objMessageTrace.az(thisReply.MessageId, "QueueReply", "Post traceroute reply report for " & objMessage.MessageId & " Send via Internet", thisReply.RMSOriginator, "", "", thisReply.Subject, thisReply.Sender.RadioAddress, 0, 0)
+        objMessageTrace.TraceEvent(objMessage.MessageId, "GenerateReply", "Generate traceroute reply report message: " & thisReply.MessageId & " Send via Internet", objMessage.RMSOriginator, "", "", "", "", 0, 0)
+        objMessageTrace.TraceEvent(thisReply.MessageId, "QueueReply", "Post traceroute reply report for " & objMessage.MessageId & " Send via Internet", thisReply.RMSOriginator, "", "", thisReply.Subject, thisReply.Sender.RadioAddress, 0, 0)
         RoutingLog("Queue traceroute reply report to " & strCaller & " Reply ID " & thisReply.MessageId & " via Internet in response to " & GetBaseMid(objMessage.MessageId), False)
         trace = thisReply.SaveNewMessage(False, False, False)
         '
@@ -1438,11 +1438,11 @@ Public Class LocalMessage
             If intPartialMessageStart > 0 Then
                 If blnReturn Then
                     RoutingLog(strCaller & ": Partial message decompression successful. MID = " & MessageIdRMS & ", Start = " & intPartialMessageStart.ToString, False)
-                    objMessageTrace.az(MessageIdRMS, "PartialMsgSuccess", "Partial successfully used.  Partial size = " & intPartialMessageStart.ToString, "", "", "", "", "", 0, 0)
+                    objMessageTrace.TraceEvent(MessageIdRMS, "PartialMsgSuccess", "Partial successfully used.  Partial size = " & intPartialMessageStart.ToString, "", "", "", "", "", 0, 0)
                 Else
                     RoutingLog(strCaller & ": Partial message decompression error. MID = " & MessageIdRMS & ", Start = " & intPartialMessageStart.ToString, False)
                     Exception(strCaller & ": Partial message decompression error. MID = " & MessageIdRMS & ", Start = " & intPartialMessageStart.ToString, False)
-                    objMessageTrace.az(MessageIdRMS, "PartialMsgDecompError", "Partial message decompression error. Start = " & intPartialMessageStart.ToString, "", "", "", "", "", 0, 0)
+                    objMessageTrace.TraceEvent(MessageIdRMS, "PartialMsgDecompError", "Partial message decompression error. Start = " & intPartialMessageStart.ToString, "", "", "", "", "", 0, 0)
                     If System.IO.File.Exists(strPartialsDirectory & MessageIdRMS & ".bin") Then
                         DeletePartialMessage(MessageIdRMS)
                     End If
@@ -1475,11 +1475,11 @@ Public Class LocalMessage
             If intPartialMessageStart > 0 Then
                 If blnReturn Then
                     RoutingLog(strCaller & ": Partial message decompression successful. MID = " & MessageIdRMS & ", Start = " & intPartialMessageStart.ToString, False)
-                    objMessageTrace.az(MessageIdRMS, "PartialMsgSuccess", "Partial successfully used.  Partial size = " & intPartialMessageStart.ToString, "", "", "", "", "", 0, 0)
+                    objMessageTrace.TraceEvent(MessageIdRMS, "PartialMsgSuccess", "Partial successfully used.  Partial size = " & intPartialMessageStart.ToString, "", "", "", "", "", 0, 0)
                 Else
                     RoutingLog(strCaller & ": Partial message decompression error. MID = " & MessageIdRMS & ", Start = " & intPartialMessageStart.ToString, False)
                     Exception(strCaller & ": Partial message decompression error. MID = " & MessageIdRMS & ", Start = " & intPartialMessageStart.ToString, False)
-                    objMessageTrace.az(MessageIdRMS, "PartialMsgDecompError", "Partial message decompression error. Start = " & intPartialMessageStart.ToString, "", "", "", "", "", 0, 0)
+                    objMessageTrace.TraceEvent(MessageIdRMS, "PartialMsgDecompError", "Partial message decompression error. Start = " & intPartialMessageStart.ToString, "", "", "", "", "", 0, 0)
                     If System.IO.File.Exists(strPartialsDirectory & MessageIdRMS & ".bin") Then
                         DeletePartialMessage(MessageIdRMS)
                     End If
@@ -2876,7 +2876,7 @@ Public Class LocalMessage
             Else
                 ' With no MPS the message is traced, reported and logged, an error reply is sent
                 ' when allowed, and the message is still stored unrouted.
-                objMessageTrace.az(MessageId, "NoMPS", "There are no MPS for " & objToAddress.RadioAddress, RMSOriginator, "", "", Subject, Sender.RadioAddress, 0, 0)
+                objMessageTrace.TraceEvent(MessageId, "NoMPS", "There are no MPS for " & objToAddress.RadioAddress, RMSOriginator, "", "", Subject, Sender.RadioAddress, 0, 0)
                 ReportEvent("NoMPS", MessageId, "", "", "", "No MPS for message to " & objToAddress.RadioAddress, "", "", "", "")
                 RoutingLog("There is no registered MPS for " & objToAddress.RadioAddress & " for message " & MessageId & " sent by " & Sender.RadioAddress, False)
                 'generate a reply indicating that the error was returned
@@ -3060,13 +3060,13 @@ Public Class LocalMessage
         thisReply.SetMessageID(strNewMID)
         thisReply.SetBody(strBody)
         If objParam.RadioOnly Then
-            objMessageTrace.az(objParam.MessageID, "GenerateReply", "Generate web service reply message: " & thisReply.MessageId, objParam.RMSOriginator, objParam.RMSDestination, "", "", "", 0, 0)
-            objMessageTrace.az(thisReply.MessageId, "QueueReply", "Post web service reply for " & MessageId & " Send via radio", thisReply.RMSOriginator, "", "", thisReply.Subject, thisReply.Sender.RadioAddress, 0, 0)
+            objMessageTrace.TraceEvent(objParam.MessageID, "GenerateReply", "Generate web service reply message: " & thisReply.MessageId, objParam.RMSOriginator, objParam.RMSDestination, "", "", "", 0, 0)
+            objMessageTrace.TraceEvent(thisReply.MessageId, "QueueReply", "Post web service reply for " & MessageId & " Send via radio", thisReply.RMSOriginator, "", "", thisReply.Subject, thisReply.Sender.RadioAddress, 0, 0)
             RoutingLog("Queue web service reply " & thisReply.MessageId & " to " & objParam.Sender & " for " & objParam.MessageID & " Send via radio", False)
             trace = thisReply.SaveRoutedMessageToGroup(thisAddress, True)
         Else
-            objMessageTrace.az(objParam.MessageID, "GenerateReply", "Generate web service reply message: " & thisReply.MessageId & " Send via Internet", objParam.RMSOriginator, "", "", "", "", 0, 0)
-            objMessageTrace.az(thisReply.MessageId, "QueueReply", "Post web service reply for " & objParam.MessageID & " Send via Internet", thisReply.RMSOriginator, "", "", thisReply.Subject, thisReply.Sender.RadioAddress, 0, 0)
+            objMessageTrace.TraceEvent(objParam.MessageID, "GenerateReply", "Generate web service reply message: " & thisReply.MessageId & " Send via Internet", objParam.RMSOriginator, "", "", "", "", 0, 0)
+            objMessageTrace.TraceEvent(thisReply.MessageId, "QueueReply", "Post web service reply for " & objParam.MessageID & " Send via Internet", thisReply.RMSOriginator, "", "", thisReply.Subject, thisReply.Sender.RadioAddress, 0, 0)
             RoutingLog("Queue web service reply " & thisReply.MessageId & " via Internet for " & objParam.MessageID, False)
             trace = thisReply.SaveNewMessage(False, False, False)
         End If
@@ -3197,14 +3197,14 @@ Public Class LocalMessage
                     'destination MPS is known
                     'but no link from sender to destination
                     '
-                    objMessageTrace.az(MessageIdRMS, "NoRoute", "No route to " & RMSDestination & ", AutoForward = " & AutoForward.ToString & ", Path = " & RMSPath, RMSOriginator, RMSDestination, "", Subject, Sender.RadioAddress, 0, 0)
+                    objMessageTrace.TraceEvent(MessageIdRMS, "NoRoute", "No route to " & RMSDestination & ", AutoForward = " & AutoForward.ToString & ", Path = " & RMSPath, RMSOriginator, RMSDestination, "", Subject, Sender.RadioAddress, 0, 0)
                     RoutingLog("There is no route to the destination RMS: " & RMSDestination & " for " & MessageIdRMS, False)
                     ReportEvent("NoRoute", MessageIdRMS, RMSDestination, "", "No route to " & RMSDestination, "", "", "", "", "")
                 Else
                     '
                     'destination MPS is unknown
                     '
-                    objMessageTrace.az(MessageIdRMS, "UnknownMPS", "MPS is unknown " & RMSDestination & ", AutoForward = " & AutoForward.ToString & ", Path = " & RMSPath, RMSOriginator, RMSDestination, "", Subject, Sender.RadioAddress, 0, 0)
+                    objMessageTrace.TraceEvent(MessageIdRMS, "UnknownMPS", "MPS is unknown " & RMSDestination & ", AutoForward = " & AutoForward.ToString & ", Path = " & RMSPath, RMSOriginator, RMSDestination, "", Subject, Sender.RadioAddress, 0, 0)
                     ReportEvent("UnknownMPS", MessageIdRMS, "", "", RMSDestination, "", "", "", "", "")
                     RoutingLog("The MPS RMS is not known: " & RMSDestination & " for " & MessageId, False)
                 End If
@@ -3265,7 +3265,7 @@ Public Class LocalMessage
             ' unchanged.
             strMID = MessageId
         End If
-        objMessageTrace.az(strMID, "RouteMessage", "Route message for " & objToAddress.RadioAddress & " to MPS " & strMPS, RMSOriginator, strMPS, "", Subject, Sender.RadioAddress, UncompressedSize, CompressedSize)
+        objMessageTrace.TraceEvent(strMID, "RouteMessage", "Route message for " & objToAddress.RadioAddress & " to MPS " & strMPS, RMSOriginator, strMPS, "", Subject, Sender.RadioAddress, UncompressedSize, CompressedSize)
         '
         '	Here to report TraceRoute_Complete, or other parameters depending on orientation within path
         '   Then do nothing else - because TraceRoute Reply will be generated from receiving end of path (TraceRoute_Step_Reached)

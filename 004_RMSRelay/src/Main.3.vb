@@ -52,7 +52,7 @@ Partial Public Class Main
         blnUpdatePropogationAndMPS = False
 
         RoutingLog("---  RMS Relay is stopping due to " & e.CloseReason.ToString & "  ---", False)
-        objMessageTrace.az("", "RelayStopping", "RMS Relay is shutting down due to " & e.CloseReason.ToString, "", "", "", "", "", 0, 0)
+        objMessageTrace.TraceEvent("", "RelayStopping", "RMS Relay is shutting down due to " & e.CloseReason.ToString, "", "", "", "", "", 0, 0)
 
         ' Only a Windows shutdown sets this flag; a close from the menu, the user or the task
         ' manager leaves it False.
@@ -344,8 +344,8 @@ Partial Public Class Main
         Dim objTransition As BandHoldChangedEventArgs = Nothing
         While queBandHoldTransitions.TryDequeue(objTransition)
             Dim strEventType As String
-            ' Any change type other than HoldStarted is reported as BandHoldReleased.
-            If objTransition.ChangeType = BandHoldChangeType.HoldStarted Then
+            ' Any change type other than Started is reported as BandHoldReleased.
+            If objTransition.ChangeType = BandHoldChangeType.Started Then
                 strEventType = "BandHoldStarted"
             Else
                 strEventType = "BandHoldReleased"
@@ -364,7 +364,7 @@ Partial Public Class Main
                 ", HoldUntilUtc=" & FormatStationHealthTime(objTransition.HoldUntilUtc) &
                 ", TransitionTimeUtc=" & FormatStationHealthTime(objTransition.TransitionTimeUtc)
             ' Release details add the reason and the time that was left on the hold when it ended.
-            If objTransition.ChangeType = BandHoldChangeType.HoldReleased Then
+            If objTransition.ChangeType = BandHoldChangeType.Released Then
                 ' Example: a hold released 20 minutes before HoldUntilUtc gives 20.0; released 5
                 ' minutes after it, the difference is -5, which Math.Max clamps to 0.0.
                 Dim dblRemainingMinutes As Double = Math.Max(0, (objTransition.HoldUntilUtc - objTransition.TransitionTimeUtc).TotalMinutes)

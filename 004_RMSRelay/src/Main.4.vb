@@ -34,7 +34,7 @@ Partial Public Class Main
 
         ' This exit comes before the timer is stopped, so the timer keeps ticking and the flag is
         ' tested again on every interval until it is set.
-        If blnEnableTimer = False Then Exit Sub
+        If blnFinishedInitialization = False Then Exit Sub
 
         ' These Static locals keep their values between ticks for the life of the form and record
         ' when each periodic job last ran.

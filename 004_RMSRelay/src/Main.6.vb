@@ -105,7 +105,7 @@ Partial Public Class Main
                     ' a new 24-hour wait.
                     dttUsedBootstrapFile = DateTime.UtcNow
                     RoutingLog("Unable to reach any Hybrid RMS.  Using information from bootstrap file", False)
-                    objMessageTrace.Event("", "NoHybridPath", "No path to Hybrid RMS.  Setting up bootstrap information.", "", "", "", "", "", 0, 0)
+                    objMessageTrace.TraceEvent("", "NoHybridPath", "No path to Hybrid RMS.  Setting up bootstrap information.", "", "", "", "", "", 0, 0)
                     Dim strMsg As String = SetupBootstrapFile(True)
                     ' An empty return string means success. Any other text is the error, which is
                     ' logged through both DebugRouting and Exception.
@@ -609,7 +609,7 @@ Partial Public Class Main
             WarnIfVoacapNotInstalled()
         End If
 
-        objMessageTrace.Event("", "RelayStart", "RMS Relay started. Operating mode = " & GetRmsRelayOptions(False) & "  Windows = " & GetWindowsVersion(), "", "", "", "", "", 0, 0)
+        objMessageTrace.TraceEvent("", "RelayStart", "RMS Relay started. Operating mode = " & GetRmsRelayOptions(False) & "  Windows = " & GetWindowsVersion(), "", "", "", "", "", 0, 0)
         ReportEvent("RelayStart", "", "", "", "", "RMS Relay " & Application.ProductVersion & " starting", "", "", "", "")
 
         objAutoupdate = New Autoupdate

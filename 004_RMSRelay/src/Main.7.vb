@@ -652,7 +652,7 @@ Partial Public Class Main
         ' written, so a failed send can be retried once the throttle period has passed.
         If strResult = "" Then
             blnSentForwardingEmail = True
-            Globals.objMessageTrace.az("", "SentFwdEmail", "Sent forwarding e-mail to " & Globals.strForwardingEmail, "", "", "", "", "", 0, 0)
+            Globals.objMessageTrace.TraceEvent("", "SentFwdEmail", "Sent forwarding e-mail to " & Globals.strForwardingEmail, "", "", "", "", "", 0, 0)
         End If
     End Sub
     Private Sub ResetPendingNotification()

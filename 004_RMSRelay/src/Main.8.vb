@@ -148,7 +148,7 @@ Partial Public Class Main
         End If
 
         ' show dialog
-        dlgUseBackupIniFile = New UseBackupIniFile(strBackupFiles, True)
+        dlgUseBackupIniFile = New UseBackupIniFile(strBackupFiles)
         ' OK means a backup was accepted; any other result keeps the current run going without a
         ' settings file.
         If dlgUseBackupIniFile.ShowDialog = DialogResult.OK Then
@@ -225,7 +225,7 @@ Partial Public Class Main
         dtConnect = Date.UtcNow
 
         ' try to connect
-        If Not objSELSALORInterop.TestInternet("Manual test CMS connection", True) Then
+        If Not objWL2KInterop.TestInternet("Manual test CMS connection", True) Then
             ' The cursor is restored before the error box so the user is not left with a wait
             ' cursor behind it.
             Cursor = Cursors.Default
@@ -286,7 +286,7 @@ Partial Public Class Main
         End If
 
         If blnBackupsExist Then
-            dlg = New UseBackupIniFile(strBackupFiles, False)
+            dlg = New UseBackupIniFile(strBackupFiles)
             ' Only an OK result restarts; cancelling keeps the running settings unchanged.
             If dlg.ShowDialog = DialogResult.OK Then
                 ' restart the app

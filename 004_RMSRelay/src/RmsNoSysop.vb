@@ -19,15 +19,15 @@ Public Class RmsNoSysop
         If UseSQLdatabase() Then
             dctSysops = objSQLdatabase.GetSysops()
         Else
-            dctSysops = objSELSALORInterop.GetSysops()
+            dctSysops = objWL2KInterop.GetSysops()
         End If
         Dim dctMissing As New SortedDictionary(Of String, String)
 
         Dim strServices As String
         strServices = "PUBLIC EMCOMM MARS211576 BPQNET CFARS2012 FRO NH-ARES PRIVATE SESQLD SHARES121013 SHARES121213 SKMM UKCADET WTEQLD APPTESTING"
 
-        Dim lstGateways As List(Of GatewayChannelReportRecord) = objSELSALORInterop.GatewayChannelReportHF(strServices, "")
-        Dim lstGateways2 As List(Of GatewayChannelReportRecord) = objSELSALORInterop.GatewayChannelReportVHF(strServices, "")
+        Dim lstGateways As List(Of GatewayChannelReportRecord) = objWL2KInterop.GatewayChannelReportHF(strServices, "")
+        Dim lstGateways2 As List(Of GatewayChannelReportRecord) = objWL2KInterop.GatewayChannelReportVHF(strServices, "")
         ' HF entries come first, so a callsign on both bands is reported with its HF service code.
         lstGateways.AddRange(lstGateways2)
         For Each objGateway As GatewayChannelReportRecord In lstGateways

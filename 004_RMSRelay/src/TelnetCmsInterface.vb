@@ -230,7 +230,7 @@ Public Class TelnetCmsInterface
         If IsNothing(objCMSconnection) Then
             queTelnetDisplay.Enqueue("")
             queTelnetDisplay.Enqueue("*** Unable to connect to CMS")
-            objMessageTrace.MessageTrace("", "TelnetCmsSendFail", "Unable to connect to CMS", "", "", "", "", "", 0, 0)
+            objMessageTrace.TraceEvent("", "TelnetCmsSendFail", "Unable to connect to CMS", "", "", "", "", "", 0, 0)
             objTelnetCmsSession.UpdateSessionDisplay()
             RoutingLog("Telnet unable to connect to CMS", False)
             objTelnetConnection.Close()

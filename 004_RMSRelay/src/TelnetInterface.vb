@@ -290,7 +290,7 @@ Public Class TelnetInterface
         Catch
             queTelnetDisplay.Enqueue("")
             queTelnetDisplay.Enqueue("*** Unable to connect to " & objCoLocatedRMS.strCallsign & " at " & objCoLocatedRMS.strIPAddress & " (" & objCoLocatedRMS.intPort.ToString & ")")
-            objMessageTrace.az("", "TelnetSendFail", ("Unable to connect to " & objCoLocatedRMS.strCallsign & " at " & objCoLocatedRMS.strIPAddress & " (" & objCoLocatedRMS.intPort.ToString & ")"), "", "", "", "", "", 0, 0)
+            objMessageTrace.TraceEvent("", "TelnetSendFail", ("Unable to connect to " & objCoLocatedRMS.strCallsign & " at " & objCoLocatedRMS.strIPAddress & " (" & objCoLocatedRMS.intPort.ToString & ")"), "", "", "", "", "", 0, 0)
             If objTelnetSession IsNot Nothing Then
                 objTelnetSession.UpdateSessionDisplay()
             Else

@@ -478,7 +478,7 @@ strTask = "Call startconnection"
                             ' gives 2 minutes, 30 seconds gives 0.
                             Dim intHoldMinutes As Integer = Convert.ToInt32(dblDelay / 60)
                             Globals.ReportEvent("LookForAlternate", strFirstMessageId, strCallsign, "", "", "Holding for " & intHoldMinutes.ToString & " minutes")
-                            objMessageTrace.AddEvent(strFirstMessageId, "LookForAlternate", _
+                            objMessageTrace.TraceEvent(strFirstMessageId, "LookForAlternate", _
                                      "Look for alternate route for message, because " & strCallsign & " is being held for " & _
                                      intHoldMinutes.ToString & " minutes.", "", "", strCallsign, "", "", 0, 0)
                         End If

@@ -140,7 +140,7 @@ Public Class ViewRMSstatus
         For Each itmX In lstHeldRMS
             reason = itmX.m_enmReason
             ' Permanent exclusions are neither shown nor counted in the status line.
-            If Not reason = BlockReason.EXCLUDED_BY_USER_PERMANENTLY Then
+            If Not reason = BlockReason.Excluded Then
                 intCount += 1
                 rowX = New DataGridViewRow
                 rowX.CreateCells(grdRMSList)
@@ -148,22 +148,22 @@ Public Class ViewRMSstatus
                     .Cells(intColRMS).Value = itmX.m_strItem
                     Select Case reason
 
-                        Case BlockReason.EXCLUDED_BY_USER_PERMANENTLY
+                        Case BlockReason.Excluded
                             .Cells(intColStatus).Value = "Excluded"
                             .Cells(intColFailures).Value = ""
                             .Cells(intColNotes).Value = "Permanently excluded by this RMS"
 
-                        Case BlockReason.EXCLUDED_BY_REMOTE_USER
+                        Case BlockReason.ExcludedOther
                             .Cells(intColStatus).Value = "Excluded"
                             .Cells(intColFailures).Value = ""
                             .Cells(intColNotes).Value = strBaseCallsign & " is being excluded by " & itmX.m_strItem
 
-                        Case BlockReason.RMS_IS_BUSY
+                        Case BlockReason.Busy
                             .Cells(intColStatus).Value = "Busy"
                             .Cells(intColFailures).Value = RMSBusyFailures(itmX.m_strItem).ToString
                             .Cells(intColNotes).Value = "Holding time remaining = " & FormatHoldTime(itmX.m_dblDelay)
 
-                        Case BlockReason.RMS_NOT_REACHABLE
+                        Case BlockReason.Unreachable
                             .Cells(intColStatus).Value = "No answer"
                             .Cells(intColFailures).Value = RMSUnreachableCount(itmX.m_strItem).ToString
                             .Cells(intColNotes).Value = "Holding time remaining = " & FormatHoldTime(itmX.m_dblDelay)
