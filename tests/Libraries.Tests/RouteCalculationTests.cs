@@ -1,0 +1,138 @@
+using System.IO;
+using System.Linq;
+using RoutingLib;
+using Xunit;
+
+namespace Libraries.Tests
+{
+    // RouteCalculation on small data files the tests write: W1AAA and N3CCC reach each other only
+    // through K2BBB.
+    public class RouteCalculationTests
+    {
+        private static RouteCalculation NewRouting(string strData)
+        {
+            RouteCalculation objRouting = new RouteCalculation();
+            objRouting.SetProgramFolder(strData);
+            objRouting.SetDataFolder(strData);
+            objRouting.SetLogsFolder(TestFolder.Create("routing-logs"));
+            return objRouting;
+        }
+
+        private static string Link(string strPath, string strFrequency, string strHour)
+        {
+            return strPath + "!HARANNNN!10;10:4@" + strFrequency + "#4=" + string.Join("|", Enumerable.Repeat(strHour, 24));
+        }
+
+        // Writes the network parameters given, the channels and the propagation matrix, and loads them.
+        private static RouteCalculation LoadNetwork(string strNetworkParameters, out string strResult)
+        {
+            string strData = TestFolder.Create("routing-data");
+            File.WriteAllText(strData + "NetworkParameters.dat", strNetworkParameters);
+            File.WriteAllLines(strData + "AllChannels.dat", new[] {
+                "W1AAA|FN42|7102000|18|00-23|PUBLIC", "K2BBB|FN20|7102000|18|00-23|PUBLIC", "N3CCC|FM18|14105000|18|00-23|PUBLIC" });
+            File.WriteAllLines(strData + "PropagationMatrix.dat", new[] {
+                Link("W1AAA/K2BBB", "7102000", "50;90"), Link("K2BBB/W1AAA", "7102000", "50;90"),
+                Link("K2BBB/N3CCC", "14105000", "60;95"), Link("N3CCC/K2BBB", "14105000", "60;95") });
+            RouteCalculation objRouting = NewRouting(strData);
+            strResult = objRouting.LoadPropagationMatrix("W1AAA", "PUBLIC", "*HARANNNN");
+            return objRouting;
+        }
+
+        private static RMSDatabaseLib.RMSDatabaseLib OpenDatabase()
+        {
+            RMSDatabaseLib.RMSDatabaseLib objDb = new RMSDatabaseLib.RMSDatabaseLib();
+            Assert.True(objDb.SetParameters("W1AAA", "PUBLIC", TestFolder.Create("routing-db")));
+            Assert.True(objDb.InitializeDatabase(), objDb.LastException());
+            return objDb;
+        }
+
+        [Fact]
+        public void BestFirstHopGoesThroughTheStationThatReachesTheDestination()
+        {
+            RouteCalculation objRouting = LoadNetwork("! no parameters", out string strResult);
+            Assert.Equal("", strResult);
+
+            double dblRouteTime = 0;
+            RMSnode objHop = objRouting.BestFirstHop("W1AAA", "N3CCC", true, ref dblRouteTime, 200, 12);
+            Assert.Equal("K2BBB", objHop.m_strCallsign);
+            Assert.Equal("W1AAA|K2BBB|N3CCC", objHop.m_strSelectedRoutePath);
+            Assert.Equal("7102.00", objHop.m_strFrequency);
+            Assert.Equal("FN20", objHop.m_strGridSquare);
+            // Each radio hop: call overhead, automatic forwarding delay and 200 bytes at Pactor 4 (minutes).
+            Assert.Equal(2 * (0.8 + 8 + 0.1 + 200 / 5200.0), dblRouteTime, 3);
+        }
+
+        [Fact]
+        public void NetworkParametersDecideWhoMayRelay()
+        {
+            // K2BBB is a radio-only endpoint: a message may end there, but it is not passed on.
+            RouteCalculation objRouting = LoadNetwork("K2BBB$HopDelay$0;True;False", out string strResult);
+            Assert.Equal("", strResult);
+
+            double dblRouteTime = 0;
+            Assert.Equal("", objRouting.BestFirstHop("W1AAA", "N3CCC", false, ref dblRouteTime, 200, 12).m_strCallsign);
+            Assert.Equal(-1, dblRouteTime);
+            Assert.Equal("K2BBB", objRouting.BestFirstHop("W1AAA", "K2BBB", false, ref dblRouteTime, 200, 12).m_strCallsign);
+        }
+
+        [Fact]
+        public void GoodConnectionsAreStoredAndReadBackAsARoutingBias()
+        {
+            RMSDatabaseLib.RMSDatabaseLib objDb = OpenDatabase();
+            RouteCalculation objRouting = NewRouting(TestFolder.Create("routing-data"));
+            objRouting.SetLocalSQLdatabase(objDb);
+            for (int intCall = 0; intCall < 3; intCall++)
+                objRouting.NoteGoodConnection("W1AAA", "K2BBB");
+
+            // A second instance knows only what the database holds.
+            RouteCalculation objReader = NewRouting(TestFolder.Create("routing-data"));
+            objReader.SetLocalSQLdatabase(objDb);
+            Assert.Equal(1, objReader.LoadCallHistory());
+            ChannelStats objStats = Assert.Single(objReader.GetCallHistory("W1AAA"));
+            Assert.Equal("K2BBB", objStats.strOtherCallsign);
+            Assert.Equal(3, objStats.intNumSuccess);
+            Assert.Equal(3, objReader.ConnectionBias("W1AAA", "K2BBB"));
+            Assert.Equal(0, objReader.ConnectionBias("K2BBB", "W1AAA"));
+            objDb.CloseDatabase();
+        }
+
+        [Fact]
+        public void MissingDataFilesAreReported()
+        {
+            string strData = TestFolder.Create("routing-data");
+            RouteCalculation objRouting = NewRouting(strData);
+            Assert.Equal("Unable to open " + strData + "NetworkParameters.dat", objRouting.LoadPropagationMatrix("W1AAA", "PUBLIC", "*HARANNNN"));
+
+            File.WriteAllText(strData + "NetworkParameters.dat", "");
+            File.WriteAllText(strData + "AllChannels.dat", "");
+            Assert.Equal("Unable to open " + strData + "PropagationMatrix.dat", objRouting.LoadPropagationMatrix("W1AAA", "PUBLIC", "*HARANNNN"));
+            Assert.False(objRouting.HavePropagationMatrix());
+            double dblRouteTime = 0;
+            Assert.Equal("", objRouting.BestFirstHop("W1AAA", "N3CCC", false, ref dblRouteTime).m_strCallsign);
+        }
+
+        [Fact]
+        public void ABadNetworkParameterIsReportedWhileTheOtherLinesLoad()
+        {
+            string strData = TestFolder.Create("routing-data");
+            File.WriteAllLines(strData + "NetworkParameters.dat", new[] { "K2BBB$VaraRegistered$perhaps", "K2BBB$HopDelay$0;True;False" });
+            RouteCalculation objRouting = NewRouting(strData);
+            Assert.StartsWith("LoadNetworkParameters. Loading K2BBB$VaraRegistered$perhaps:", objRouting.LoadNetworkParameters("W1AAA", "*HARANNNN"));
+            Assert.True(objRouting.RadioOnlyEndpoint("K2BBB"));
+        }
+
+        [Fact]
+        public void AnUnreadableCallHistoryRecordIsSkipped()
+        {
+            RMSDatabaseLib.RMSDatabaseLib objDb = OpenDatabase();
+            Assert.True(objDb.CallHistoryStore("W1AAA|K2BBB", "not a record", "20250101000000"));
+            RouteCalculation objRouting = NewRouting(TestFolder.Create("routing-data"));
+            objRouting.SetLocalSQLdatabase(objDb);
+            Assert.Equal(0, objRouting.LoadCallHistory());
+
+            objRouting.NoteGoodConnection("W1AAA", "K2BBB");
+            Assert.Equal(1, objRouting.LoadCallHistory());
+            objDb.CloseDatabase();
+        }
+    }
+}
