@@ -280,8 +280,12 @@ Partial Public Module Globals
                 End Try
             Else
                 strStep = "Construct new MQTT"
-                ' The password is read from the INI file only when a new client is built, so a
-                ' changed password takes effect after a failed connect has cleared objMQTT.
+                ' The [MQTT] settings are read from the INI file only when a new client is built,
+                ' so a changed setting takes effect after a failed connect has cleared objMQTT.
+                IotServer = objINIFile.GetString("MQTT", "Server", "127.0.0.1")
+                IotPort = objINIFile.GetInteger("MQTT", "Port", 1883)
+                IotAccount = objINIFile.GetString("MQTT", "Account", "")
+                IotTopic = {objINIFile.GetString("MQTT", "Topic", "winlink/programs/#")}
                 IotPassword = objINIFile.GetString("MQTT", "Password", "MQTT_PASSWORD_PLACEHOLDER")
                 objMQTT = New MQTT(IotServer, IotPort, IotAccount, IotPassword)
             End If

@@ -46,7 +46,7 @@ Public Class MQTT
 
         Try
             SyncLock (mqttLock)
-                client = New MqttClient(strHost)
+                client = New MqttClient(strHost, intPort)
                 ' register to message received 
                 AddHandler client.MqttMsgPublishReceived, AddressOf client_MqttMsgPublishReceived
 

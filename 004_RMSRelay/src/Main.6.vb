@@ -470,6 +470,7 @@ Partial Public Class Main
         ' The sync password and call history are loaded only when the SQL database initialized
         ' successfully.
         If InitializeSQLdatabase(True) Then
+            objRouting.SetLocalSQLdatabase(objSQLdatabase)
             LoadPostOfficeSyncPassword()
             objRouting.MigrateOldCallHistory()
             objRouting.LoadCallHistory()
@@ -520,6 +521,8 @@ Partial Public Class Main
         Catch
             Exception("[Main.tmrStartup_Tick] Exception creating LocalDatabase: " & Err.Description, False) 'This generates an error in the log when multihomed station is configured with alternatedomains
         End Try
+        objUserStations = New UserStations
+        objUserStations.ReadUserStations()
 
         'Make sure we haven't expired
         If Not CheckRMSRelayExpiration() Then
@@ -646,6 +649,7 @@ Partial Public Class Main
         If enmOperatingMode = OperatingMode.PostOffice Then blnDefault = True
         blnPoSyncEnable = objINIFile.GetBoolean("Post Office Sync", "Enable", blnDefault)
         objINIFile.WriteBoolean("Post Office Sync", "Enable", blnPoSyncEnable)
+        objPostOfficeSync = New PostOfficeSync
         If blnPoSyncEnable And Not IsNothing(objPostOfficeSync) Then
             ' Listening starts only when blnPoSyncPasswordReady is set. Otherwise the skipped
             ' start is logged.
