@@ -220,7 +220,7 @@ Partial Public Class Main
         ' Read directly from the INI "Properties" section, unlike the neighbouring values that go
         ' through GetPropertiesData.
         blnOverridePropagation = objINIFile.GetBoolean("Properties", "Override Propagation", False)
-        intHopDelayExtra = GetPropertiesDataInteger("Hop Delay", 0)
+        intHopDelayExtra = CInt(Val(objINIFile.GetString("Properties", "Hop Delay", "0")))   'Delay of "delay;radioOnly;noCMS" or of an older plain number
         blnSendDiagnosticInfo = GetPropertiesDataBoolean("Allow diagnostic sends", blnSendDiagnosticInfo)
 
         ' Mail-server settings. Port values default to the fields' current contents, so a missing
@@ -631,6 +631,9 @@ Partial Public Class Main
 
         ReportMode()
 
+        strOfflineWatchSiteID = objINIFile.GetString("Properties", "Notify SiteID", "")
+        strOfflineWatchEmails = objINIFile.GetString("Properties", "Notify Email", "")
+        intOfflineWatchHours = objINIFile.GetInteger("Properties", "Notify Hours", 0)
         StartOfflineWatch()
 
         'Start the message scan thread and the POP and SMTP servers if enabled

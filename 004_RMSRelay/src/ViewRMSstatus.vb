@@ -209,9 +209,6 @@ Public Class ViewRMSstatus
             objINIFile.WriteString("RMS Status Form", "Height", Me.Height.ToString)
         End If
 
-        ' And tell the main program we are no longer active
-        dlgViewMessages = Nothing
-
 
     End Sub
 
