@@ -15,10 +15,66 @@ Public Class MessageTrace
 
     End Sub
 
+    ''' <summary>
+    ''' Events waiting beyond this count (no Internet) go straight to PendingEvents.dat.
+    ''' </summary>
+    Private Const intMaxQueuedTraces As Integer = 500
+
+    ''' <summary>
+    ''' Records one event as an XML record on a single line, the line format of PendingEvents.dat.
+    ''' </summary>
     Public Sub TraceEvent(ByVal strMID As String, ByVal strEvent As String, ByVal strDescription As String, Optional ByVal strRMSOriginator As String = "", Optional ByVal strMPS As String = "", Optional ByVal strFailingRMS As String = "", Optional ByVal strSubject As String = "", Optional ByVal strSender As String = "", Optional ByVal intUncompressedSize As Integer = 0, Optional ByVal intCompressedSize As Integer = 0)
+        Try
+            Dim objXml As New XMLlib.XMLclass
+            objXml.BeginRecord(0)
+            objXml.BeginBlock("messagetrace")
+            objXml.AddElement("timestamp", FormatNetTime())
+            objXml.AddElement("site", strSiteCallsign)
+            objXml.AddElement("version", strProductVersion)
+            objXml.AddElement("mid", strMID)
+            objXml.AddElement("event", strEvent)
+            objXml.AddElement("description", strDescription)
+            objXml.AddElement("originator", strRMSOriginator)
+            objXml.AddElement("mps", strMPS)
+            objXml.AddElement("failingrms", strFailingRMS)
+            objXml.AddElement("subject", strSubject)
+            objXml.AddElement("sender", strSender)
+            objXml.AddElement("uncompressedsize", intUncompressedSize.ToString)
+            objXml.AddElement("compressedsize", intCompressedSize.ToString)
+            objXml.EndBlock()
+            QueueMessageTrace(objXml.EndRecord().Replace(vbCr, "").Replace(vbLf, ""))
+        Catch ex As Exception
+            Exception("[MessageTrace.TraceEvent] " & ex.Message, False)
+        End Try
     End Sub
 
+    ''' <summary>
+    ''' Queues the event for MessageTraceThread, starting it when needed. While the program closes,
+    ''' or when the queue is full, the event is appended to PendingEvents.dat for UploadEvents.
+    ''' </summary>
     Public Sub QueueMessageTrace(ByVal strXml As String)
+        Dim blnToFile As Boolean = False
+        SyncLock objMessageTraceLock
+            If blnProgramClosing OrElse queMessageTrace.Count >= intMaxQueuedTraces Then
+                blnToFile = True
+            Else
+                queMessageTrace.Enqueue(strXml)
+                If thrMessageTrace Is Nothing Then
+                    thrMessageTrace = New Thread(AddressOf MessageTraceThread)
+                    thrMessageTrace.IsBackground = True
+                    thrMessageTrace.Start()
+                End If
+            End If
+        End SyncLock
+        If blnToFile Then
+            Try
+                SyncLock objMessageTraceFileLock
+                    AppendFileText(strDataDirectory & "PendingEvents.dat", strXml & vbCrLf)
+                End SyncLock
+            Catch ex As Exception
+                Exception("[MessageTrace.QueueMessageTrace] " & ex.Message, False)
+            End Try
+        End If
     End Sub
 
     ''' <summary>
