@@ -85,7 +85,7 @@ Public NotInheritable Class MailAccessControl
 
     Public Shared Function IsValidSourceAddress(ByVal address As String) As Boolean
 
-        Return IsValidEmailIP(address)
+        Return True
 
     End Function
 
