@@ -403,10 +403,10 @@ Public Class TCPConnection
                     End If
 
                     ' Only plain client sessions are auto-added. A True result from
-                    ' LocalUserUpdate together with blnHoldLocalUserMail holds the user's mail
+                    ' UpdateLocalUser together with blnHoldLocalUserMail holds the user's mail
                     ' locally.
                     If blnAutoAddLocalUsers And Not blnRadioNetworkRequest And Not blnRadioOnlyRequest And Not blnHFcall And blnClientConnection Then
-                        If objLocalDatabase.LocalUserUpdate(strCallsign, True) Then
+                        If objLocalDatabase.UpdateLocalUser(strCallsign, True) Then
                             If blnHoldLocalUserMail Then
                                 blnLocal = True
                                 blnLocalUserHold = True
