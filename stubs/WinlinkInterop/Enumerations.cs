@@ -20,6 +20,17 @@ namespace WinlinkInterop
             AccountBlocked = 2,
             AccountSecure = 3,
             AccountInsecure = 4,
+            // The names the relay program uses; names that mean the same thing share a value.
+            Valid = AccountOk,
+            Authenticated = AccountOk,
+            CallsignNotRegistered = AccountUnknown,
+            UnregisteredCallsign = AccountUnknown,
+            CallsignLockedOut = AccountBlocked,
+            LockedAccount = AccountBlocked,
+            PasswordIncorrect = 5,
+            InvalidPassword = PasswordIncorrect,
+            PasswordError = PasswordIncorrect,
+            TemporaryPassword = 6,
         }
 
         public class CallsignEntry

@@ -5,7 +5,6 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using System.Net.Sockets;
 using System.Text.RegularExpressions;
 using WinlinkServiceClasses;
 
@@ -59,24 +58,16 @@ namespace WinlinkInterop
             return intDefault;
         }
 
-        // A real reachability check: can a TCP connection to the configured server be opened?
-        public bool HaveInternetConnection(string strCaller, bool blnLog)
+        // The state of the last check while it is younger than the monitor period, otherwise (or when
+        // blnRecheck) a new check: can a TCP connection to the configured server be opened?
+        public bool HaveInternetConnection(string strCaller, bool blnRecheck)
         {
-            try
+            lock (objCheckLock)
             {
-                using (TcpClient objClient = new TcpClient())
-                {
-                    IAsyncResult objResult = objClient.BeginConnect(ServerHost(), ServerPort(8773), null, null);
-                    if (!objResult.AsyncWaitHandle.WaitOne(3000))
-                        return false;
-                    objClient.EndConnect(objResult);
-                    return true;
-                }
+                if (!blnRecheck && blnChecked && (DateTime.UtcNow - dttLastCheck).TotalSeconds < intMonitorSeconds)
+                    return blnLastCheckGood;
             }
-            catch
-            {
-                return false;
-            }
+            return CheckServer();
         }
         #endregion
 
