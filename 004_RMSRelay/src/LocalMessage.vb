@@ -3482,10 +3482,11 @@ Public Class LocalMessage
     Public ReadOnly Property ToAddresses() As String()
         Get
             If cllToAddresses.Count > 0 Then
-                ReDim ToAddresses(cllToAddresses.Count - 1)
+                Dim strAddresses(cllToAddresses.Count - 1) As String
                 For i As Integer = 1 To cllToAddresses.Count
-                    ToAddresses(i - 1) = CType(cllToAddresses.Item(i), LocalAddress).RadioAddress
+                    strAddresses(i - 1) = CType(cllToAddresses.Item(i), LocalAddress).RadioAddress
                 Next
+                Return strAddresses
             Else
                 ReDim ToAddresses(-1)
             End If

@@ -6,33 +6,33 @@ Public Class MessageIdTests
 
     <Fact>
     Public Sub RoutedStorageIdSplitsBackIntoItsParts()
-        Dim strMid As String = Globals.GetNewRandomMid()
+        Dim strMid As String = RMS_Relay.Globals.GetNewRandomMid()
         Assert.Matches("^[A-Z0-9]{12}$", strMid)
-        Assert.True(Globals.IsValidMessageId(strMid))
+        Assert.True(RMS_Relay.Globals.IsValidMessageId(strMid))
 
         ' Built the way LocalMessage builds it: MID, destination RMS and radio-only flag.
         Dim objMessage As New LocalMessage
         objMessage.MessageId = strMid
         objMessage.RMSDestination = "W1AW-10"
-        objMessage.RoutingFlag = Globals.strHFOnlyFlag
+        objMessage.RoutingFlag = RMS_Relay.Globals.strHFOnlyFlag
         Dim strStorageId As String = objMessage.MessageIdRMS
 
-        Assert.True(Globals.IsValidRoutedMessageStorageId(strStorageId))
-        Assert.Equal(strMid, Globals.GetBaseMid(strStorageId))
-        Assert.Equal("W1AW-10", Globals.GetMidRMS(strStorageId))
-        Assert.Equal(Globals.strHFOnlyFlag, Globals.GetMidForwarding(strStorageId))
-        Assert.False(Globals.IsValidRoutedMessageStorageId(strMid & "@..\W1AW"))
+        Assert.True(RMS_Relay.Globals.IsValidRoutedMessageStorageId(strStorageId))
+        Assert.Equal(strMid, RMS_Relay.Globals.GetBaseMid(strStorageId))
+        Assert.Equal("W1AW-10", RMS_Relay.Globals.GetMidRMS(strStorageId))
+        Assert.Equal(RMS_Relay.Globals.strHFOnlyFlag, RMS_Relay.Globals.GetMidForwarding(strStorageId))
+        Assert.False(RMS_Relay.Globals.IsValidRoutedMessageStorageId(strMid & "@..\W1AW"))
     End Sub
 
     <Fact>
     Public Sub ChallengeResponseMatchesTheStoredPasswordHash()
-        Dim strChallenge As String = Globals.GetRandomChallengePhrase()
+        Dim strChallenge As String = RMS_Relay.Globals.GetRandomChallengePhrase()
         Assert.Matches("^[0-9]+$", strChallenge)
 
         ' The answering side compares the ";PR:" answer with the hash its password table holds.
         Dim strStoredHash As String = New MD5lib.MD5().ChallengedPasswordString(strChallenge, "secret")
-        Assert.Equal(strStoredHash, Globals.MakeChallengeResponse(strChallenge, "secret"))
-        Assert.NotEqual(strStoredHash, Globals.MakeChallengeResponse(strChallenge, "wrong"))
+        Assert.Equal(strStoredHash, RMS_Relay.Globals.MakeChallengeResponse(strChallenge, "secret"))
+        Assert.NotEqual(strStoredHash, RMS_Relay.Globals.MakeChallengeResponse(strChallenge, "wrong"))
     End Sub
 
     <Fact>
@@ -40,19 +40,19 @@ Public Class MessageIdTests
         Dim strFolder As String = Path.Combine(Path.GetTempPath(), "RMSRelayDb" & Guid.NewGuid.ToString("N")) & Path.DirectorySeparatorChar
         Directory.CreateDirectory(strFolder)
         Try
-            Globals.CloseSQLdatabase()
-            Globals.strBaseCallsign = "N0CALL"
-            Globals.strDataDirectory = strFolder & "Data\"
-            Globals.strLogsDirectory = strFolder & "Logs\"
+            RMS_Relay.Globals.CloseSQLdatabase()
+            RMS_Relay.Globals.strBaseCallsign = "N0CALL"
+            RMS_Relay.Globals.strDataDirectory = strFolder & "Data\"
+            RMS_Relay.Globals.strLogsDirectory = strFolder & "Logs\"
 
-            Assert.True(Globals.InitializeSQLdatabase(False))
-            Assert.NotNull(Globals.objSQLdatabase)
+            Assert.True(RMS_Relay.Globals.InitializeSQLdatabase(False))
+            Assert.NotNull(RMS_Relay.Globals.objSQLdatabase)
             Assert.True(File.Exists(Path.Combine(strFolder, "Data", "Network.db")))
 
-            Globals.CloseSQLdatabase()
-            Assert.Null(Globals.objSQLdatabase)
+            RMS_Relay.Globals.CloseSQLdatabase()
+            Assert.Null(RMS_Relay.Globals.objSQLdatabase)
         Finally
-            Globals.CloseSQLdatabase()
+            RMS_Relay.Globals.CloseSQLdatabase()
             Try
                 Directory.Delete(strFolder, True)
             Catch

@@ -20,12 +20,12 @@ Public Class SettingsTests
         strIniFile = strFolder & "RMS Relay.ini"
         If Not strIniFile.Contains(":\") Then strIniFile = strIniFile.Replace("/", "\")
 
-        Globals.objINIFile = New INIFile(strIniFile, True, False)
-        Globals.strExecutionDirectory = strFolder
+        RMS_Relay.Globals.objINIFile = New INIFile(strIniFile, True, False)
+        RMS_Relay.Globals.strExecutionDirectory = strFolder
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Globals.objINIFile = Nothing
+        RMS_Relay.Globals.objINIFile = Nothing
         Try
             Directory.Delete(strFolder, True)
         Catch
@@ -34,18 +34,18 @@ Public Class SettingsTests
 
     <Fact>
     Public Sub SavedSettingsAreReadBackThroughBothPaths()
-        Globals.SavePropertiesData("Base Callsign", "N0CALL")
-        Globals.SavePropertiesData("HF Message Size", 90000)
-        Globals.SavePropertiesData("HF Inbound Restrictions", True)
+        RMS_Relay.Globals.SavePropertiesData("Base Callsign", "N0CALL")
+        RMS_Relay.Globals.SavePropertiesData("HF Message Size", 90000)
+        RMS_Relay.Globals.SavePropertiesData("HF Inbound Restrictions", True)
 
-        Assert.Equal("N0CALL", Globals.GetPropertiesDataString("Base Callsign", ""))
-        Assert.Equal(90000, Globals.GetPropertiesDataInteger("HF Message Size", 120000))
-        Assert.True(Globals.GetPropertiesDataBoolean("HF Inbound Restrictions", False))
-        Assert.Equal("90000", Globals.objINIFile.GetString("Properties", "HF Message Size", ""))
+        Assert.Equal("N0CALL", RMS_Relay.Globals.GetPropertiesDataString("Base Callsign", ""))
+        Assert.Equal(90000, RMS_Relay.Globals.GetPropertiesDataInteger("HF Message Size", 120000))
+        Assert.True(RMS_Relay.Globals.GetPropertiesDataBoolean("HF Inbound Restrictions", False))
+        Assert.Equal("90000", RMS_Relay.Globals.objINIFile.GetString("Properties", "HF Message Size", ""))
 
         ' Written the other way round: a direct ini write is what GetPropertiesData reads.
-        Globals.objINIFile.WriteInteger("Properties", "OperatingMode", 4)
-        Assert.Equal(4, Globals.GetPropertiesDataInteger("OperatingMode", 1))
+        RMS_Relay.Globals.objINIFile.WriteInteger("Properties", "OperatingMode", 4)
+        Assert.Equal(4, RMS_Relay.Globals.GetPropertiesDataInteger("OperatingMode", 1))
 
         ' The values are in the file: a new INIFile on it (a restart) reads them.
         Dim objReloaded As New INIFile(strIniFile, True, True)
@@ -58,16 +58,16 @@ Public Class SettingsTests
     <Fact>
     Public Sub MissingOrBadValuesGiveTheDefault()
         ' A missing key gives the default, which is then stored under that key.
-        Assert.Equal(15, Globals.GetPropertiesDataInteger("Radio network start delay", 15))
-        Assert.Equal("15", Globals.objINIFile.GetString("Properties", "Radio network start delay", ""))
+        Assert.Equal(15, RMS_Relay.Globals.GetPropertiesDataInteger("Radio network start delay", 15))
+        Assert.Equal("15", RMS_Relay.Globals.objINIFile.GetString("Properties", "Radio network start delay", ""))
 
         ' A value that is not a number gives the integer default and stays as it was.
-        Globals.SavePropertiesData("Hop Delay", "30;True;False")
-        Assert.Equal(0, Globals.GetPropertiesDataInteger("Hop Delay", 0))
-        Assert.Equal("30;True;False", Globals.objINIFile.GetString("Properties", "Hop Delay", ""))
+        RMS_Relay.Globals.SavePropertiesData("Hop Delay", "30;True;False")
+        Assert.Equal(0, RMS_Relay.Globals.GetPropertiesDataInteger("Hop Delay", 0))
+        Assert.Equal("30;True;False", RMS_Relay.Globals.objINIFile.GetString("Properties", "Hop Delay", ""))
 
-        Globals.SavePropertiesData("Allow diagnostic sends", "maybe")
-        Assert.True(Globals.GetPropertiesDataBoolean("Allow diagnostic sends", True))
+        RMS_Relay.Globals.SavePropertiesData("Allow diagnostic sends", "maybe")
+        Assert.True(RMS_Relay.Globals.GetPropertiesDataBoolean("Allow diagnostic sends", True))
     End Sub
 
 End Class
