@@ -651,4 +651,15 @@ Partial Public Module Globals
 
 #End Region
 
+#Region "Session"
+    ''' <summary>
+    ''' True when a user can answer the program's dialogs. Environment.UserInteractive is always
+    ''' False under Mono; there a session with a display (DISPLAY set) counts as interactive.
+    ''' </summary>
+    Public Function UserInteractive() As Boolean
+        If Environment.UserInteractive Then Return True
+        Return Type.GetType("Mono.Runtime") IsNot Nothing AndAlso Not String.IsNullOrEmpty(Environment.GetEnvironmentVariable("DISPLAY"))
+    End Function
+#End Region
+
 End Module

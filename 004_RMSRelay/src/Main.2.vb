@@ -394,7 +394,7 @@ Partial Public Class Main
     ''' the reason as an exception, requests a close and returns True, so the caller can stop.
     ''' </summary>
     Private Function HaltNonInteractiveStartup(strReason As String) As Boolean
-        If Environment.UserInteractive Then Return False
+        If UserInteractive() Then Return False
 
         RoutingLog("*** " & strReason, False)
         [Exception](strReason, False)
@@ -499,7 +499,7 @@ Partial Public Class Main
                         RoutingLog("*** " & strMessage, False)
                         ' Only a non-interactive start is halted. An interactive user sees the
                         ' warning, and startup continues after it is dismissed.
-                        If Not Environment.UserInteractive Then
+                        If Not UserInteractive() Then
                             blnStop = True
                         ElseIf InvokeRequired Then
                             Invoke(Sub() ShowLoopingMessage(intStartups))
