@@ -405,6 +405,7 @@ Public Class SMTPSession
             If foo Then
                 strRecordBuffer = strRecordBuffer & Left(strMessage, foo - 1)
                 strMessage = Right(strMessage, Len(strMessage) - foo)
+                strTransparentBuffer = "  "     ' only the line's first dot goes; the rest starts no line
             Else
                 strRecordBuffer = strRecordBuffer & strMessage
             End If
