@@ -5,7 +5,7 @@ Imports System.IO
 
 ''' <summary>
 ''' Adapts an Imap4Server to the station. It caps open connections in total and per peer IP, runs
-''' source and lockout checks before login, records each LOGIN outcome once the reply is sent, and
+''' source and lockout checks before login, records each LOGIN/AUTHENTICATE outcome once the reply is sent, and
 ''' keeps per-connection state in Connection.Data.
 ''' </summary>
 Public Class MailIMAPMain
@@ -27,7 +27,7 @@ Public Class MailIMAPMain
 		Public ConnectionClosed As Boolean              ' Lock under _activeConnectionCountLock
 		''' <summary>
 		''' Filled by OnAuthenticate only when a login passes its own checks, then read and cleared
-		''' by OnResponseSent for the LOGIN reply.
+		''' by OnResponseSent for the LOGIN or AUTHENTICATE reply.
 		''' </summary>
 		Public Property PendingAuthUser As String = ""  ' Tracks which user attempted to login ' Lock under MailAccessControl._loginTrackingLock
 	End Class
@@ -254,14 +254,14 @@ Public Class MailIMAPMain
 	End Function
 
 	''' <summary>
-	''' The response text is logged as sent. For LOGIN, success is read from the connection state
+	''' The response text is logged as sent. For LOGIN/AUTHENTICATE, success is read from the connection state
 	''' after the server has answered.
 	''' </summary>
 	Private Sub OnResponseSent(sender As Object, e As TcpResponseEventArgs)
 		ImapTrace("IMAP response: " & e.Command & "  >> " & e.Response)
 
-		' Detect failed LOGIN responses and record the attempt.
-		If String.Equals(e.Command, "LOGIN", StringComparison.OrdinalIgnoreCase) Then
+		' Detect failed LOGIN and AUTHENTICATE responses and record the attempt.
+		If String.Equals(e.Command, "LOGIN", StringComparison.OrdinalIgnoreCase) OrElse String.Equals(e.Command, "AUTHENTICATE", StringComparison.OrdinalIgnoreCase) Then
 			' Connections of other types, or with no state, are not tracked.
 			Dim imapConn = TryCast(e.Connection, Imap4CommandConnection)
 			If imapConn IsNot Nothing AndAlso imapConn.Data IsNot Nothing Then
@@ -332,9 +332,12 @@ Public Class MailIMAPMain
 		st.PendingAuthUser = UpCallsign
 
 		' Setting Account and leaving Handled False passes the decision to Imap4Server.
-		' OnResponseSent then reads the result back through ConnectionState.
-		e.Account = New MailUserAccountItem(UpCallsign, MailAccessControl.EmailPassword(UpCallsign))
-		e.Account.Email = UpCallsign
+		' OnResponseSent then reads the result back through ConnectionState. A callsign without a
+		' stored account gets none, so no password logs it in (EmailPassword gives "---" for it).
+		If objLocalDatabase.IsEmailAuthorizedCallsign(UpCallsign) Then
+			e.Account = New MailUserAccountItem(UpCallsign, MailAccessControl.EmailPassword(UpCallsign))
+			e.Account.Email = UpCallsign
+		End If
 		e.Handled = False
 
 	End Sub
