@@ -853,7 +853,8 @@ Public Class MailboxHandler
     ''' <summary>
     ''' For INBOX and Sent Items, the station's own lists decide which messages exist. Stored
     ''' entries missing from the list are dropped, and listed messages take their UID and flags from
-    ''' the store when present. For any other folder, the stored flag list is returned as it is.
+    ''' the store when present. For any other folder, the stored flag list is returned, less the
+    ''' messages the station no longer holds (EXPUNGE removes a message from the station only).
     ''' </summary>
     Private Sub DoGetMessages(ByVal sender As Object, ByVal e As Imap4MessagesEventArgs)
         SyncLock Me
@@ -929,6 +930,7 @@ Public Class MailboxHandler
                 Else
                     'for user created folder, return stored items
                     For Each messageItem As Imap4MessageItem In items
+                        If Not MessageUtils.MessageExists(messageItem.Name) Then Continue For
                         e.Messages.Add(messageItem)
                         Globals.ImapTrace("IMAP found stored message " & messageItem.Name & " UID=" & messageItem.UID & " for custom mailbox " & mailBox)
                     Next
