@@ -21,7 +21,7 @@ Public Class Imap4Property
     Public Shared Sub Delete(ByVal strPropertyName As String, ByVal strUser As String, ByVal strItem As String)
         objSQLdatabase.ImapPropertyDelete(ImapFixUsername(strUser), strPropertyName, strItem)
         ' After the SQL delete, the same property is written as "" through objPostOfficeSync.
-        objPostOfficeSync.ImapPropertyWrite(ImapFixUsername(strUser), strPropertyName, strItem, "")
+        objPostOfficeSync.ImapPropertyWrite(strPropertyName, ImapFixUsername(strUser), strItem, "")
     End Sub
 
     'Gets a list of items for a user
