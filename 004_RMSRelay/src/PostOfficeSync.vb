@@ -341,7 +341,7 @@ Public Class PostOfficeSync
         '   We use the ByVal structure to share state info with the thread
         Dim objInfo As New PoSyncOutgoingInfo
         objInfo.objPoStation = objStation
-        objInfo.enmAction = PoOutgoingActionStates.SendPendingTransactions
+        objInfo.enmAction = PoOutgoingActionStates.SendTransactions
 
         '  Set this in our control thread to avoid a race where the control
         '  thread will see memory from previous sends
