@@ -9,7 +9,7 @@ Public Class LocalDatabaseTests
     ''' Sets the globals up as start-up does: fresh folders (ending in a separator), the network
     ''' database opened through RMSDatabaseLib, then the store on top of it.
     ''' </summary>
-    Private Shared Sub OpenStore()
+    Friend Shared Sub OpenStore()
         Dim strRoot As String = Path.Combine(Path.GetTempPath(), "rmsrelay-tests", "ldb-" & Guid.NewGuid.ToString("N")) & Path.DirectorySeparatorChar
         strExecutionDirectory = strRoot
         strDataDirectory = strRoot & "Data" & Path.DirectorySeparatorChar
