@@ -192,10 +192,9 @@ namespace RoutingLib
                     break;
                 }
 
-                // These are the elapsed minutes at which the settled node holds the message;
-                // BestHop takes them as the offset into the hourly forecast, so a link is priced
-                // at the hour it would actually run.
-                dblDelay = RMSvector[intR1].m_dblDelay;
+                // The elapsed minutes at which the settled node holds the message
+                // (RMSvector[intR1].m_dblDelay) are BestHop's offset into the hourly forecast, so
+                // a link is priced at the hour it would actually run.
 
                 // Look at each non visited node to see if this node offers a shorter overall delay
 
@@ -252,14 +251,14 @@ namespace RoutingLib
                                             // previous path for backtracking.
                                             if (RMSvector[intR1].m_strCallsign == strSource)        // 1st hop
                                             {
-                                                objHop = BestHop(RMSvector[intR1].m_strCallsign, RMSvector[intR2].m_strCallsign, dblDelay,
+                                                objHop = BestHop(RMSvector[intR1].m_strCallsign, RMSvector[intR2].m_strCallsign, RMSvector[intR1].m_dblDelay,
                                                                  intMessageSize, intHourOfDay, intPathQualityReduction
                                                                  , intMinPactorMode, true, lstExcludeStations,
                                                                  lstExcludeFirstHops, lstBusyFreq, intPathQualityNeeded);
                                             }
                                             else
                                             {
-                                                objHop = BestHop(RMSvector[intR1].m_strCallsign, RMSvector[intR2].m_strCallsign, dblDelay,
+                                                objHop = BestHop(RMSvector[intR1].m_strCallsign, RMSvector[intR2].m_strCallsign, RMSvector[intR1].m_dblDelay,
                                                           intMessageSize, intHourOfDay, intPathQualityReduction
                                                           , intMinPactorMode, false, lstExcludeStations,
                                                           null, null, intPathQualityNeeded);
@@ -531,9 +530,9 @@ namespace RoutingLib
 
             SortedDictionary<String, RMSAccess> dic = new SortedDictionary<string, RMSAccess>();
 
-            // Blank service codes can match no station, so an empty set is returned without
-            // reading any records.
-            if (strServiceCodes.Trim() == "")
+            // Blank service codes can match no station, and before any channels are loaded there
+            // are no records, so an empty set is returned without reading any.
+            if (strServiceCodes.Trim() == "" || lstAllChannels == null)
                 return dic;
 
             // Wanted codes are separated by single spaces and compared exactly.
@@ -586,7 +585,7 @@ namespace RoutingLib
 
             // Version records add relay and hybrid flags to known stations and can add stations
             // that have no channel record.
-            dicOld = LoadOldProgramVersions(strSourceRMS, "", strServiceCodes);
+            dicOld = LoadOldProgramVersions(strSourceRMS, "", strServiceCodes) ?? new Dictionary<String, clsRMSRelayVersion>();
 
             foreach (KeyValuePair< String, clsRMSRelayVersion> kpl in dicOld)
             {

@@ -1,3 +1,5 @@
+using System;
+using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using RoutingLib;
@@ -133,6 +135,48 @@ namespace Libraries.Tests
             objRouting.NoteGoodConnection("W1AAA", "K2BBB");
             Assert.Equal(1, objRouting.LoadCallHistory());
             objDb.CloseDatabase();
+        }
+
+        [Fact]
+        public void EachLinkFromAStationIsPricedAtTheHourItStarts()
+        {
+            // Both links from K2BBB open only at 12-13 UTC; asked at 02 UTC, each route waits for that.
+            string strData = TestFolder.Create("routing-data");
+            File.WriteAllText(strData + "NetworkParameters.dat", "! no parameters");
+            File.WriteAllLines(strData + "AllChannels.dat", new[] {
+                "W1AAA|FN42|7102000|18|00-23|PUBLIC", "K2BBB|FN20|7102000|18|00-23|PUBLIC", "N3CCC|FM18|14105000|18|00-23|PUBLIC" });
+            string strHours = string.Join("|", Enumerable.Range(0, 24).Select(h => h == 12 || h == 13 ? "60;95" : "0;0"));
+            File.WriteAllLines(strData + "PropagationMatrix.dat", new[] {
+                "K2BBB/W1AAA!HARANNNN!10;10:4@7102000#4=" + strHours, "K2BBB/N3CCC!HARANNNN!10;10:4@14105000#4=" + strHours });
+            RouteCalculation objRouting = NewRouting(strData);
+            Assert.Equal("", objRouting.LoadPropagationMatrix("K2BBB", "PUBLIC", "*HARANNNN"));
+
+            foreach (string strDestination in new[] { "W1AAA", "N3CCC" })
+            {
+                RMSnode objLast = objRouting.ComputeRoute("K2BBB", strDestination, false, 200, 2).Last();
+                Assert.Equal(strDestination, objLast.m_strCallsign);
+                Assert.True(objLast.m_dblPropagationWait > 9 * 60, strDestination + " waits " + objLast.m_dblPropagationWait + " minutes");
+                Assert.True(objLast.m_dblDelay > objLast.m_dblPropagationWait);
+            }
+        }
+
+        [Fact]
+        public void AccessibilityNeedsNoProgramVersionsAndIsEmptyBeforeAnyLoad()
+        {
+            Assert.Empty(NewRouting(TestFolder.Create("routing-data")).RMSAccessibility("W1AAA", "PUBLIC"));
+
+            // Channel records as GetAllChannels writes them (with their time), and no ProgramVersions.dat.
+            string strData = TestFolder.Create("routing-data");
+            File.WriteAllText(strData + "NetworkParameters.dat", "! no parameters");
+            string strNow = "|" + DateTime.UtcNow.ToString("yyyyMMddHHmmss");
+            File.WriteAllLines(strData + "AllChannels.dat", new[] {
+                "W1AAA|FN42|7102000|18|00-23|PUBLIC" + strNow, "K2BBB|FN20|7102000|18|00-23|PUBLIC" + strNow, "N3CCC|FM18|14105000|18|00-23|PUBLIC" + strNow });
+            File.WriteAllLines(strData + "PropagationMatrix.dat", new[] { Link("W1AAA/K2BBB", "7102000", "50;90"), Link("K2BBB/N3CCC", "14105000", "60;95") });
+            RouteCalculation objRouting = NewRouting(strData);
+            Assert.Equal("", objRouting.LoadPropagationMatrix("W1AAA", "PUBLIC", "*HARANNNN"));
+            SortedDictionary<string, RMSAccess> dicAccess = objRouting.RMSAccessibility("W1AAA", "PUBLIC");
+            Assert.Equal(new[] { "K2BBB", "N3CCC" }, dicAccess.Keys);
+            Assert.Equal(2, dicAccess["N3CCC"].intNumHops);
         }
     }
 }
