@@ -287,16 +287,16 @@ Public Class TelnetCmsInterface
             Dim bytBuffer(2047) As Byte
             Dim intByteCount As Integer = 0
             ' The loop ends when objCMSconnection or its TcpClient becomes Nothing, for example
-            ' after DisconnectImmediate. It also ends when Read throws.
+            ' after DisconnectImmediate. It also ends when Read throws or returns 0.
             Do While Not (objCMSconnection Is Nothing OrElse objCMSconnection.objTcpClient Is Nothing)
                 Try
                     intByteCount = objCMSconnection.objSSL.Read(bytBuffer, 0, bytBuffer.Length)   ' Assume this will break with a closed connection
                 Catch
                     Exit Do
                 End Try
-                ' A zero-byte read sleeps 10 ms and retries instead of ending the loop.
+                ' A zero-byte read is the end of the stream: the CMS has closed the connection.
                 If intByteCount = 0 Then
-                    Thread.Sleep(10)
+                    Exit Do
                 Else
                     ' The data is copied to an exact-size array because bytBuffer is reused. For
                     ' example, a 5-byte read enqueues a new 5-byte array, and the next read cannot
