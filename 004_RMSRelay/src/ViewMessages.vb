@@ -535,6 +535,8 @@ Public Class ViewMessages
     Private Sub tmrGetMessage_Tick(sender As Object, e As EventArgs) Handles tmrGetMessage.Tick
 
         tmrGetMessage.Stop()
+        ' Closing the form clears the grid's selection, which starts this timer once more after the close.
+        If IsDisposed OrElse Not Visible Then Exit Sub
 
         If LockList() Then
             ShowMessage()
