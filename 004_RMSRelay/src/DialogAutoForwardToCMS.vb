@@ -91,6 +91,9 @@ Public Class DialogAutoForwardToCMS
         Dim blnForwardAllRMS As Boolean
         Dim blnHFforwardingEnabled As Boolean
 
+        For Each txtField As TextBox In {txtIncomingMailMinutes, txtMinCMSPollingMinutes, txtMinDistance}
+            If Not CheckNumericField(Me, txtField) Then Return False
+        Next
         blnEnableForwardToCMS = chkEnableForwardToCMS.Checked
         objINIFile.WriteBoolean("Properties", "Enable forward to CMS", blnEnableForwardToCMS)
 
@@ -109,8 +112,7 @@ Public Class DialogAutoForwardToCMS
         blnForwardToSelectedRMS = btnForwardToSelectedRMS.Checked
         objINIFile.WriteBoolean("Properties", "Forward to selected RMS", blnForwardToSelectedRMS)
 
-        ' These boxes must hold whole numbers, or Convert.ToInt32 throws. By then the six boolean
-        ' settings above are already written to the INI file.
+        ' These boxes were checked for whole numbers above, before anything was written.
         intIncomingMailMinutes = Convert.ToInt32(txtIncomingMailMinutes.Text.Trim)
         intMinCMSPollingMinutes = Convert.ToInt32(txtMinCMSPollingMinutes.Text.Trim)
         intExcludeNearKm = Convert.ToInt32(txtMinDistance.Text.Trim)
