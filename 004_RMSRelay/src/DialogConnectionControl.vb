@@ -9,12 +9,14 @@ Public Class DialogConnectionControl
         txtMaxConnectionTime.Text = intMaxConnectionTime.ToString
         txtMaxIdleTime.Text = intMaxIdleTime.ToString
         txtInternetTimeout.Text = intInternetTimeout.ToString
-        txtBusyBaseTimeout.Text = intBusyBaseTimeout.ToString
-        txtBusyIncTimeout.Text = intBusyIncTimeout.ToString
-        txtUnreachableBaseTimeout.Text = intUnreachableBaseTimeout.ToString
-        txtUnreachableIncTimeout.Text = intUnreachableIncTimeout.ToString
-        txtDelayAfterSendOrReceive.Text = intDelayAfterSendOrReceive.ToString
-        txtManualStopTime.Text = intManualStopTime.ToString
+        ' Shown from the file: LoadNetworkParameters reads it at start-up only where routing is used.
+        Dim objParameters As New INIFile("Data\NetworkParameters.ini", True, True)
+        txtBusyBaseTimeout.Text = objParameters.GetInteger("Scheduling", "Busy Base Time", intBusyBaseTimeout).ToString
+        txtBusyIncTimeout.Text = objParameters.GetInteger("Scheduling", "Busy Increment Time", intBusyIncTimeout).ToString
+        txtUnreachableBaseTimeout.Text = objParameters.GetInteger("Scheduling", "Unreachable Base Time", intUnreachableBaseTimeout).ToString
+        txtUnreachableIncTimeout.Text = objParameters.GetInteger("Scheduling", "Unreachable Increment Time", intUnreachableIncTimeout).ToString
+        txtDelayAfterSendOrReceive.Text = objParameters.GetInteger("Scheduling", "Delay After Send Receive", intDelayAfterSendOrReceive).ToString
+        txtManualStopTime.Text = objParameters.GetInteger("Scheduling", "Delay After Manual Stop", intManualStopTime).ToString
     End Sub
 
     Private Sub btnSave_Click(sender As Object, e As EventArgs) Handles btnSave.Click
