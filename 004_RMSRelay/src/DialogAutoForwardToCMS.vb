@@ -91,9 +91,6 @@ Public Class DialogAutoForwardToCMS
         Dim blnForwardAllRMS As Boolean
         Dim blnHFforwardingEnabled As Boolean
 
-        For Each txtField As TextBox In {txtIncomingMailMinutes, txtMinCMSPollingMinutes, txtMinDistance}
-            If Not CheckNumericField(Me, txtField) Then Return False
-        Next
         blnEnableForwardToCMS = chkEnableForwardToCMS.Checked
         objINIFile.WriteBoolean("Properties", "Enable forward to CMS", blnEnableForwardToCMS)
 
@@ -112,7 +109,8 @@ Public Class DialogAutoForwardToCMS
         blnForwardToSelectedRMS = btnForwardToSelectedRMS.Checked
         objINIFile.WriteBoolean("Properties", "Forward to selected RMS", blnForwardToSelectedRMS)
 
-        ' These boxes were checked for whole numbers above, before anything was written.
+        ' These boxes must hold whole numbers, or Convert.ToInt32 throws. By then the six boolean
+        ' settings above are already written to the INI file.
         intIncomingMailMinutes = Convert.ToInt32(txtIncomingMailMinutes.Text.Trim)
         intMinCMSPollingMinutes = Convert.ToInt32(txtMinCMSPollingMinutes.Text.Trim)
         intExcludeNearKm = Convert.ToInt32(txtMinDistance.Text.Trim)

@@ -107,12 +107,6 @@ Public Class DialogRadioNetworkSettings
         Dim strErrorMessage As String
         Dim blnPreviousWinlinkEnabled As Boolean = False
 
-        If txtAutoNetFileGenerationTime.Text.Trim.Split(":"c).Any(Function(s) Not Integer.TryParse(s, 0)) Then
-            MsgBox("The time of day must be given as hh:mm (24 hour).", MsgBoxStyle.Exclamation)
-            txtAutoNetFileGenerationTime.Focus()
-            Exit Sub
-        End If
-
         ' A trailing backslash lets file names be appended straight onto the folder path.
         If Not strTrimodeFolder.EndsWith("\") Then
             strTrimodeFolder &= "\"
@@ -126,8 +120,8 @@ Public Class DialogRadioNetworkSettings
         objINIFile.WriteBoolean("Properties", "Allow diagnostic sends", blnSendDiagnosticInfo)
 
         ' Accepts "hh" or "hh:mm". "7" gives 420 and "07:30" gives 450. Split always returns at
-        ' least one element. Empty or non-numeric parts were refused above, before anything was
-        ' written.
+        ' least one element. Empty or non-numeric parts make Convert.ToInt32 throw, and then the
+        ' settings below are not saved.
         Dim strTimeElements As String() = txtAutoNetFileGenerationTime.Text.Trim.Split(New Char() {":"c})
 
         If strTimeElements.Length >= 1 Then

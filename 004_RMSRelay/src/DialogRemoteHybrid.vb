@@ -16,11 +16,6 @@ Public Class DialogRemoteHybrid
     End Sub
 
     Private Sub btnSave_Click(sender As Object, e As EventArgs) Handles btnSave.Click
-        If txtRadioReportTime.Text.Trim.Split(":"c).Any(Function(s) Not Integer.TryParse(s, 0)) Then
-            MsgBox("The time of day must be given as hh:mm (24 hour).", MsgBoxStyle.Exclamation)
-            txtRadioReportTime.Focus()
-            Exit Sub
-        End If
         blnEnableRadioReports = chkEnableRadioReports.Checked
         objINIFile.WriteBoolean("Properties", "Enable radio reports 2", blnEnableRadioReports)
         Dim strReportTime As String = txtRadioReportTime.Text.Trim

@@ -28,9 +28,6 @@ Public Class RoutingParameters
     End Sub
 
     Private Sub btnSave_Click(sender As Object, e As EventArgs) Handles btnSave.Click
-        For Each txtField As TextBox In {txtMinPathQuality, txtMaxCallHistoryBias, txtMinPathReliability}
-            If Not CheckNumericField(Me, txtField) Then Exit Sub
-        Next
         ' This local shadows the global of the same name, hence the Globals prefix below. Unless
         ' the override is set, the value is clamped to 10 to 90, so 5 becomes 10.
         Dim intMinPathQuality As Integer = Convert.ToInt32(txtMinPathQuality.Text.Trim)
