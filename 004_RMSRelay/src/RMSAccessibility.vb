@@ -14,16 +14,7 @@ Public Class RMSAccessibility
         Dim strList As New StringBuilder
 
         'Get a list of all MPS and their accessibility by radio-only forwarding
-        Dim dicMPS As SortedDictionary(Of String, RMSAccess) = Nothing
-        Try
-            dicMPS = objRouting.RMSAccessibility(strBaseCallsign, strServiceCodes)
-        Catch ex As Exception
-            ' The routing library throws while it holds no channel list (routing information not loaded).
-            Exception("[RMSAccessibility_Load] " & ex.Message, False)
-            txtRMSlist.Text = "Routing information is not available."
-            Me.Cursor = Cursors.Default
-            Exit Sub
-        End Try
+        Dim dicMPS = objRouting.RMSAccessibility(strBaseCallsign, strServiceCodes)
 
         For Each kvp In dicMPS
             Dim dicMPSentry = kvp.Value

@@ -264,23 +264,22 @@ Public Class SettingsDialogTests
     End Sub
 
     <Fact>
-    Public Sub EmptyNumberIsRefusedAndNothingIsSaved()
-        RMS_Relay.Globals.intMinPathQuality = 40
-        RMS_Relay.Globals.strRadioForwardingHours = New String("1"c, 24)
+    Public Sub PortThatIsNoNumberIsRefusedAndNothingIsSaved()
+        RMS_Relay.Globals.intSMTPPortNumber = 25
 
-        Using dlgRouting As New RoutingParameters
-            dlgRouting.Show()
-            SetText(dlgRouting, "txtMinPathQuality", "")
-            Dim lstCaptions As List(Of String) = AnsweringMessages(Sub() Press(dlgRouting, "btnSave"))
+        Using dlgMail As New DialogSmtpPopSettings
+            dlgMail.Show()
+            SetText(dlgMail, "txtSmtpPort", "abc")
+            Dim lstCaptions As List(Of String) = AnsweringMessages(Sub() Press(dlgMail, "btnSave"))
 
-            ' CheckNumericField's box (captioned with the dialog's title), and the dialog stays open.
-            Assert.Equal({dlgRouting.Text}, lstCaptions.ToArray)
-            Assert.True(dlgRouting.Visible)
-            Assert.Equal(40, RMS_Relay.Globals.intMinPathQuality)
+            ' The dialog's own port check answers, and the dialog stays open.
+            Assert.Equal({"Invalid port number"}, lstCaptions.ToArray)
+            Assert.True(dlgMail.Visible)
+            Assert.Equal(25, RMS_Relay.Globals.intSMTPPortNumber)
         End Using
 
         Restart()
-        Assert.False(RMS_Relay.Globals.objINIFile.ParameterExists("Properties", "Minimum Path Quality"))
+        Assert.False(RMS_Relay.Globals.objINIFile.ParameterExists("SMTP POP", "SMTP Port"))
     End Sub
 
     <Fact>
