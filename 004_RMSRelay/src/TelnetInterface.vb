@@ -420,6 +420,12 @@ Public Class TelnetInterface
         intActivityTimer = 0
     End Sub
 
+    ' The other relay closed the link (a refused login, or its end of the session): the link ends
+    ' as Disconnect ends it, so the owner sees Disconnected or LinkFailed.
+    Private Sub OnDisconnected(ByVal s As System.Object, ByVal e As nsoftware.IPWorks.IpportDisconnectedEventArgs) Handles objIPPortData.OnDisconnected
+        If enmState = ELinkStates.Connected Then Disconnect()
+    End Sub
+
     Private Sub OnInputTimer(ByVal source As Object, ByVal e As ElapsedEventArgs)
         Dim objTmr As Timers.Timer = Nothing
         SyncLock objInputTimerLock
