@@ -9,6 +9,15 @@ Public Class SettingsDialogTests
 
     Private ReadOnly strFolder As String
     Private ReadOnly strIniFile As String
+    ' The globals the dialogs change that other tests route or connect with, put back afterwards.
+    Private ReadOnly objOldInterop As WinlinkInterop.WinlinkInterop = RMS_Relay.Globals.objWL2KInterop
+    Private ReadOnly enmOldOperatingMode As RMS_Relay.Globals.OperatingMode = RMS_Relay.Globals.enmOperatingMode
+    Private ReadOnly enmOldHFForwardMode As RMS_Relay.Globals.HFForwardMode = RMS_Relay.Globals.enmHFForwardMode
+    Private ReadOnly intOldMinPathQuality As Integer = RMS_Relay.Globals.intMinPathQuality
+    Private ReadOnly intOldMinPathReliability As Integer = RMS_Relay.Globals.intMinPathReliability
+    Private ReadOnly intOldMaxCallHistoryBias As Integer = RMS_Relay.Globals.intMaxCallHistoryBias
+    Private ReadOnly strOldRadioForwardingHours As String = RMS_Relay.Globals.strRadioForwardingHours
+    Private ReadOnly blnOldOverridePropagation As Boolean = RMS_Relay.Globals.blnOverridePropagation
 
     ''' <summary>
     ''' Folders and ini of their own, as Main_Load sets them up, and a post office station that has
@@ -39,6 +48,14 @@ Public Class SettingsDialogTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         RMS_Relay.Globals.objINIFile = Nothing
+        RMS_Relay.Globals.objWL2KInterop = objOldInterop
+        RMS_Relay.Globals.enmOperatingMode = enmOldOperatingMode
+        RMS_Relay.Globals.enmHFForwardMode = enmOldHFForwardMode
+        RMS_Relay.Globals.intMinPathQuality = intOldMinPathQuality
+        RMS_Relay.Globals.intMinPathReliability = intOldMinPathReliability
+        RMS_Relay.Globals.intMaxCallHistoryBias = intOldMaxCallHistoryBias
+        RMS_Relay.Globals.strRadioForwardingHours = strOldRadioForwardingHours
+        RMS_Relay.Globals.blnOverridePropagation = blnOldOverridePropagation
         Try
             Directory.Delete(strFolder, True)
         Catch
