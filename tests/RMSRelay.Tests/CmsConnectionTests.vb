@@ -30,19 +30,7 @@ Public Class CmsConnectionTests
         Private objCmsInbound As TCPInbound
 
         Public Sub Open(strRoot As String, strCallsign As String, intPort As Integer)
-            Directory.CreateDirectory(strRoot)
-            Dim strIniFile As String = strRoot & "RMS Relay.ini"
-            File.WriteAllText(strIniFile, "")
-            If Not strIniFile.Contains(":\") Then strIniFile = strIniFile.Replace("/", "\")
-            RMS_Relay.Globals.objINIFile = New INIFile(strIniFile, True, False)
-
-            RMS_Relay.Globals.strExecutionDirectory = strRoot
-            RMS_Relay.Globals.strDataDirectory = strRoot & "Data" & Path.DirectorySeparatorChar
-            RMS_Relay.Globals.strMessageDirectory = strRoot & "Messages" & Path.DirectorySeparatorChar
-            RMS_Relay.Globals.strLogsDirectory = strRoot & "Logs" & Path.DirectorySeparatorChar
-            For Each strFolder As String In {RMS_Relay.Globals.strDataDirectory, RMS_Relay.Globals.strMessageDirectory, RMS_Relay.Globals.strLogsDirectory}
-                Directory.CreateDirectory(strFolder)
-            Next
+            OpenRelayFolder(strRoot, "")
             RMS_Relay.Globals.strBaseCallsign = strCallsign
             RMS_Relay.Globals.strSiteCallsign = strCallsign & "-10"
             RMS_Relay.Globals.enmOperatingMode = RMS_Relay.Globals.OperatingMode.PostOffice
@@ -226,14 +214,6 @@ Public Class CmsConnectionTests
     End Sub
 
 #Region "Helpers"
-
-    Private Shared Function FreeLoopbackPort() As Integer
-        Dim objListener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        objListener.Start()
-        Dim intPort As Integer = CType(objListener.LocalEndpoint, Net.IPEndPoint).Port
-        objListener.Stop()
-        Return intPort
-    End Function
 
     ''' <summary>
     ''' Runs the window messages (the session window's poll timer) until the condition holds.

@@ -16,18 +16,7 @@ Public Class ForwardingTests
         Inherits MarshalByRefObject
 
         Public Sub Open(strRoot As String, strCallsign As String, strGrid As String, strProperties As String)
-            Directory.CreateDirectory(strRoot)
-            Dim strIniFile As String = strRoot & "RMS Relay.ini"
-            File.WriteAllText(strIniFile, "[Properties]" & vbCrLf & strProperties)
-            If Not strIniFile.Contains(":\") Then strIniFile = strIniFile.Replace("/", "\")
-            RMS_Relay.Globals.objINIFile = New INIFile(strIniFile, True, False)
-            RMS_Relay.Globals.strExecutionDirectory = strRoot
-            RMS_Relay.Globals.strDataDirectory = strRoot & "Data" & Path.DirectorySeparatorChar
-            RMS_Relay.Globals.strMessageDirectory = strRoot & "Messages" & Path.DirectorySeparatorChar
-            RMS_Relay.Globals.strLogsDirectory = strRoot & "Logs" & Path.DirectorySeparatorChar
-            For Each strFolder As String In {RMS_Relay.Globals.strDataDirectory, RMS_Relay.Globals.strMessageDirectory, RMS_Relay.Globals.strLogsDirectory}
-                Directory.CreateDirectory(strFolder)
-            Next
+            OpenRelayFolder(strRoot, "[Properties]" & vbCrLf & strProperties)
             RMS_Relay.Globals.strBaseCallsign = strCallsign
             RMS_Relay.Globals.strSiteCallsign = strCallsign
             RMS_Relay.Globals.strGridSquare = strGrid

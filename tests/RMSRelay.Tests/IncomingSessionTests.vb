@@ -23,10 +23,7 @@ Public Class IncomingSessionTests
         blnPostOfficePasswords = False
         strCurrentChallenge = GetRandomChallengePhrase()
         Environment.SetEnvironmentVariable("WINLINK_STORE", strExecutionDirectory & "Store")
-        Dim objListener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        objListener.Start()
-        intPort = CType(objListener.LocalEndpoint, Net.IPEndPoint).Port
-        objListener.Stop()
+        intPort = FreeLoopbackPort()
         strIncomingConnectionIP = "127.0.0.1"
         intIncomingConnectionPort = intPort
         objInbound = New TCPInbound()

@@ -35,14 +35,6 @@ Public Class MailClientTests
 
 #Region "Helpers"
 
-    Private Shared Function FreeLoopbackPort() As Integer
-        Dim objListener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        objListener.Start()
-        Dim intPort As Integer = CType(objListener.LocalEndpoint, Net.IPEndPoint).Port
-        objListener.Stop()
-        Return intPort
-    End Function
-
     ''' <summary>
     ''' One client connection to 127.0.0.1, optionally from another loopback address; text goes one
     ''' byte per character.

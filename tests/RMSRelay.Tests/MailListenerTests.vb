@@ -5,14 +5,6 @@
 ''' </summary>
 Public Class MailListenerTests
 
-    Private Shared Function FreeLoopbackPort() As Integer
-        Dim objListener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        objListener.Start()
-        Dim intPort As Integer = CType(objListener.LocalEndpoint, Net.IPEndPoint).Port
-        objListener.Stop()
-        Return intPort
-    End Function
-
     Private Shared Sub SendText(objClient As Net.Sockets.TcpClient, strText As String)
         Dim bytData() As Byte = Encoding.ASCII.GetBytes(strText)
         objClient.GetStream().Write(bytData, 0, bytData.Length)

@@ -14,10 +14,7 @@ Public Class MqttBroker
         If Not String.IsNullOrEmpty(strPort) Then
             Port = CInt(strPort)
         Else
-            Dim objListener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-            objListener.Start()
-            Port = CType(objListener.LocalEndpoint, Net.IPEndPoint).Port
-            objListener.Stop()
+            Port = FreeLoopbackPort()
             ' Debian installs the broker in /usr/sbin, which a user's PATH may lack.
             Dim objStart As New Diagnostics.ProcessStartInfo(If(File.Exists("/usr/sbin/mosquitto"), "/usr/sbin/mosquitto", "mosquitto"), "-p " & Port.ToString)
             objStart.UseShellExecute = False

@@ -15,19 +15,7 @@ Public Class PostOfficeSyncTests
         Inherits MarshalByRefObject
 
         Public Sub Open(strRoot As String, strCallsign As String, intSyncPort As Integer, strSyncPassword As String)
-            Directory.CreateDirectory(strRoot)
-            Dim strIniFile As String = strRoot & "RMS Relay.ini"
-            File.WriteAllText(strIniFile, "[Post Office Sync]" & vbCrLf & "Password=" & strSyncPassword & vbCrLf)
-            If Not strIniFile.Contains(":\") Then strIniFile = strIniFile.Replace("/", "\")
-            RMS_Relay.Globals.objINIFile = New INIFile(strIniFile, True, False)
-
-            RMS_Relay.Globals.strExecutionDirectory = strRoot
-            RMS_Relay.Globals.strDataDirectory = strRoot & "Data" & Path.DirectorySeparatorChar
-            RMS_Relay.Globals.strMessageDirectory = strRoot & "Messages" & Path.DirectorySeparatorChar
-            RMS_Relay.Globals.strLogsDirectory = strRoot & "Logs" & Path.DirectorySeparatorChar
-            For Each strFolder As String In {RMS_Relay.Globals.strDataDirectory, RMS_Relay.Globals.strMessageDirectory, RMS_Relay.Globals.strLogsDirectory}
-                Directory.CreateDirectory(strFolder)
-            Next
+            OpenRelayFolder(strRoot, "[Post Office Sync]" & vbCrLf & "Password=" & strSyncPassword & vbCrLf)
             RMS_Relay.Globals.strBaseCallsign = strCallsign
             RMS_Relay.Globals.strSiteCallsign = strCallsign & "-10"
             RMS_Relay.Globals.enmOperatingMode = RMS_Relay.Globals.OperatingMode.PostOffice
@@ -112,14 +100,6 @@ Public Class PostOfficeSyncTests
             RMS_Relay.Globals.StopLogEntryThread()
         End Sub
     End Class
-
-    Private Shared Function FreeLoopbackPort() As Integer
-        Dim objListener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        objListener.Start()
-        Dim intPort As Integer = CType(objListener.LocalEndpoint, Net.IPEndPoint).Port
-        objListener.Stop()
-        Return intPort
-    End Function
 
     ''' <summary>
     ''' Two relays that list each other: W1AW and K1ABC, each in its own domain and folder.

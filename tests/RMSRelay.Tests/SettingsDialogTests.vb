@@ -125,10 +125,7 @@ Public Class SettingsDialogTests
     Public Sub SitePropertiesAreReadBackAfterARestart()
         ' A first setup: no callsign yet, and the port the listener already has (a free one), so
         ' the dialog does not listen anew.
-        Dim objFree As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        objFree.Start()
-        Dim intPort As Integer = CType(objFree.LocalEndpoint, Net.IPEndPoint).Port
-        objFree.Stop()
+        Dim intPort As Integer = FreeLoopbackPort()
         RMS_Relay.Globals.strBaseCallsign = ""
         RMS_Relay.Globals.strSiteCallsign = ""
         RMS_Relay.Globals.strPassword = ""
