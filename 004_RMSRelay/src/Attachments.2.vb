@@ -49,6 +49,8 @@ Public Class Attachments
                     If recAttachment.FileName = strFilename Then Exit For
                 Next
 
+                If IsExecutableName(TempAttachmentPath(recAttachment.FileName)) AndAlso MsgBox("This attachment is a program or script that will run on this computer. Run it anyway?", MsgBoxStyle.YesNo Or MsgBoxStyle.Exclamation) <> MsgBoxResult.Yes Then Exit Sub
+
                 Dim binWriter As New BinaryWriter(File.Open(TempAttachmentPath(recAttachment.FileName), FileMode.Create))
                 binWriter.Write(recAttachment.Image)
                 binWriter.Close()
@@ -80,6 +82,14 @@ Public Class Attachments
             Throw New IOException("Attachment name does not resolve inside the Temp folder.")
         End If
         Return strPath
+    End Function
+
+    Private Function IsExecutableName(ByVal strName As String) As Boolean
+        Dim strExt As String = Path.GetExtension(strName)
+        For Each strRisky As String In New String() {".exe", ".com", ".bat", ".cmd", ".scr", ".pif", ".vbs", ".vbe", ".js", ".jse", ".wsf", ".wsh", ".msi", ".ps1", ".hta", ".lnk", ".cpl", ".jar"}
+            If String.Equals(strExt, strRisky, StringComparison.OrdinalIgnoreCase) Then Return True
+        Next
+        Return False
     End Function
 
     Private Sub mnuCopy_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuCopy.Click
