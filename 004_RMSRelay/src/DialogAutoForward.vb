@@ -138,6 +138,11 @@ Public Class DialogAutoForward
     ''' </summary>
     Private Sub CheckFields()
 
+        btnHFForwardRadioNetwork.Enabled = True
+        lblRadioNetStartDelay.Enabled = True
+        txtRadioNetStartDelay.Enabled = True
+        btnHFForwardToCMS.Enabled = True
+
         If enmNewHFForwardMode <> Globals.HFForwardMode.None And (enmNewOperatingMode = Globals.OperatingMode.HoldForInternet Or enmNewOperatingMode = Globals.OperatingMode.RadioOnlyIfNoInternet) Then
             lblRadioNetStartDelay.Enabled = True
             txtRadioNetStartDelay.Enabled = True
@@ -145,11 +150,6 @@ Public Class DialogAutoForward
             lblRadioNetStartDelay.Enabled = False
             txtRadioNetStartDelay.Enabled = False
         End If
-
-        btnHFForwardRadioNetwork.Enabled = True
-        lblRadioNetStartDelay.Enabled = True
-        txtRadioNetStartDelay.Enabled = True
-        btnHFForwardToCMS.Enabled = True
 
         If btnOpModeNormal.Checked Then
             If btnHFForwardRadioNetwork.Checked Then
@@ -195,6 +195,14 @@ Public Class DialogAutoForward
         Dim blnRestartTrimode As Boolean = False
 
         Dim blnOperatingModeChanged As Boolean = False
+
+        Dim blnForwardProtocol As Boolean = chkForwardViaPactor.Checked Or chkForwardViaVara.Checked
+        ' This early exit leaves the dialog open before anything is stored in Globals or the INI.
+        If (btnHFForwardRadioNetwork.Checked Or btnHFForwardToCMS.Checked) And Globals.blnForwardingProtocolAvailable And Not blnForwardProtocol Then
+            Me.Cursor = Cursors.Default
+            MessageBox.Show("If you want to forward messages via HF, you must enable Pactor and/or Vara protocol checkboxes.", "Missing forwarding protocol", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            Exit Sub
+        End If
 
         If enmNewHFForwardMode = Globals.HFForwardMode.RadioNetwork Then
             ' Hybrid nodes use the bare callsign, so "AB1CD-10" becomes "AB1CD".
@@ -299,15 +307,6 @@ Public Class DialogAutoForward
 
         If Globals.blnForwardViaPactor <> blnOldForwardViaPactor Or Globals.blnForwardViaVara <> blnOldForwardViaVara Then
             blnRestartTrimode = True
-        End If
-
-        Dim blnForwardProtocol As Boolean = Globals.blnForwardViaPactor Or Globals.blnForwardViaVara
-        ' This early exit leaves the dialog open. Everything above is already in Globals and the
-        ' INI, though not flushed; everything below is not saved.
-        If (btnHFForwardRadioNetwork.Checked Or btnHFForwardToCMS.Checked) And Globals.blnForwardingProtocolAvailable And Not blnForwardProtocol Then
-            Me.Cursor = Cursors.Default
-            MessageBox.Show("If you want to forward messages via HF, you must enable Pactor and/or Vara protocol checkboxes.", "Missing forwarding protocol", MessageBoxButtons.OK, MessageBoxIcon.Error)
-            Exit Sub
         End If
 
         Try
@@ -444,7 +443,7 @@ Public Class DialogAutoForward
             '  then ask the CMS to send us a new propagation matrix if Internet is available.
 
             If Globals.InternetAvailable(15.0) Then
-                Dim objDlg As New AskMakePropagationMatrix
+                Using objDlg As New AskMakePropagationMatrix
                 objDlg.ShowDialog()
                 If objDlg.Result = DialogResult.Yes Then
                     If Globals.WarnIfVoacapNotInstalled Then
@@ -453,6 +452,7 @@ Public Class DialogAutoForward
                         System.Windows.Forms.MessageBox.Show("A propagation matrix build will start in about 30 seconds.")
                     End If
                 End If
+                End Using
             Else
                 MessageBox.Show("Internet isn't available, so parameter changes you've made can't be reported to a CMS.", "No Internet", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             End If
