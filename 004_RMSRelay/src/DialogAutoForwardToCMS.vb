@@ -90,6 +90,14 @@ Public Class DialogAutoForwardToCMS
     Private Function SaveSettings(Optional blnNoInternetWarn As Boolean = True) As Boolean
         Dim blnForwardAllRMS As Boolean
         Dim blnHFforwardingEnabled As Boolean
+        Dim intIncomingValue, intMinPollingValue, intMinDistanceValue As Integer
+
+        If Not Integer.TryParse(txtIncomingMailMinutes.Text.Trim, intIncomingValue) OrElse
+           Not Integer.TryParse(txtMinCMSPollingMinutes.Text.Trim, intMinPollingValue) OrElse
+           Not Integer.TryParse(txtMinDistance.Text.Trim, intMinDistanceValue) Then
+            MsgBox("The minutes and distance boxes must each hold a whole number.", vbExclamation, "Invalid entry")
+            Return False
+        End If
 
         blnEnableForwardToCMS = chkEnableForwardToCMS.Checked
         objINIFile.WriteBoolean("Properties", "Enable forward to CMS", blnEnableForwardToCMS)
@@ -109,11 +117,10 @@ Public Class DialogAutoForwardToCMS
         blnForwardToSelectedRMS = btnForwardToSelectedRMS.Checked
         objINIFile.WriteBoolean("Properties", "Forward to selected RMS", blnForwardToSelectedRMS)
 
-        ' These boxes must hold whole numbers, or Convert.ToInt32 throws. By then the six boolean
-        ' settings above are already written to the INI file.
-        intIncomingMailMinutes = Convert.ToInt32(txtIncomingMailMinutes.Text.Trim)
-        intMinCMSPollingMinutes = Convert.ToInt32(txtMinCMSPollingMinutes.Text.Trim)
-        intExcludeNearKm = Convert.ToInt32(txtMinDistance.Text.Trim)
+        ' These boxes were checked for whole numbers before any setting was written.
+        intIncomingMailMinutes = intIncomingValue
+        intMinCMSPollingMinutes = intMinPollingValue
+        intExcludeNearKm = intMinDistanceValue
         objINIFile.WriteInteger("Properties", "Minimum CMS forwarding km", intExcludeNearKm)
 
         blnForwardAllRMS = Not blnForwardToSelectedRMS
@@ -174,7 +181,7 @@ Public Class DialogAutoForwardToCMS
           And enmOperatingMode <> OperatingMode.PostOffice _
           And enmOperatingMode <> OperatingMode.LocalStore Then
             'Offer to make the propagation matrix
-            Dim dlgMakeMatrix As New AskMakePropagationMatrix
+            Using dlgMakeMatrix As New AskMakePropagationMatrix
             dlgMakeMatrix.ShowDialog()
             If dlgMakeMatrix.Result = DialogResult.Yes Then
                 If WarnIfVoacapNotInstalled() Then
@@ -183,6 +190,7 @@ Public Class DialogAutoForwardToCMS
                     MessageBox.Show("A propagation matrix build will start in about 30 seconds.")
                 End If
             End If
+            End Using
         End If
 
         If blnNoInternetWarn = True AndAlso
@@ -318,7 +326,7 @@ Public Class DialogAutoForwardToCMS
         Dim strMsg As String
 
         ' Settings are saved even if the user then cancels the prompt below.
-        SaveSettings(False)
+        If Not SaveSettings(False) Then Exit Sub
 
         If Not InternetAvailable(15) And enmOperatingMode = OperatingMode.PostOffice Then
             MsgBox("An internet connection is not available, so a telnet poll cannot be done now.")
