@@ -28,10 +28,11 @@ Public Class DialogLocalUsers
         objINIFile.WriteBoolean("Properties", "Automatically add users to local users list", blnAutoAddLocalUsers)
 
         Dim str As String = txtTimeToLive.Text.Trim
-        ' Text that is not numeric leaves the previous lifetime in place and unsaved, but both
+        ' Text that is not a whole number leaves the previous lifetime in place and unsaved, but both
         ' check boxes are still written. A value of 0 means entries never expire.
-        If IsNumeric(str) Then
-            intLocalUserLifetime = Convert.ToInt32(str)
+        Dim intLifetime As Integer
+        If Integer.TryParse(str, intLifetime) Then
+            intLocalUserLifetime = intLifetime
             SavePropertiesData("Local User Expiration", intLocalUserLifetime)
         End If
         objINIFile.Flush()
