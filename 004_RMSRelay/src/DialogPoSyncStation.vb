@@ -4,6 +4,7 @@ Public Class DialogPoSyncStation
 
     Private objPoSyncStation As RMSDatabaseLib.RMSDatabaseLib.PoSyncStation
     Private blnAddStation As Boolean
+    Private strOriginalCallsign As String
 
     Dim dicNodes As New SortedDictionary(Of String, WinlinkServiceClasses.MeshNodeEntry)
 
@@ -21,6 +22,7 @@ Public Class DialogPoSyncStation
         LoadMeshNodes()
 
         ' An empty callsign means the dialog was opened to add a new station rather than edit one.
+        strOriginalCallsign = objPoSyncStation.strCallsign
         If objPoSyncStation.strCallsign = "" Then
             blnAddStation = True
             Me.Text = "Add Post Office Station to Synchronize"
@@ -65,6 +67,20 @@ Public Class DialogPoSyncStation
             Return
         End If
 
+        ' A new station must not reuse a stored name, and an edited station keeps its stored name.
+        Dim strNewCallsign As String = PoSyncCallsign(cmbCallsign.Text)
+        If blnAddStation AndAlso objSQLdatabase.PoSyncGetStation(strNewCallsign) <> "" Then
+            MessageBox.Show("Error: A station named " & strNewCallsign & " is already being synchronized", "Duplicate entry", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            cmbCallsign.Focus()
+            Exit Sub
+        End If
+
+        If Not blnAddStation AndAlso strNewCallsign <> strOriginalCallsign Then
+            MessageBox.Show("Error: The name of an existing station cannot be changed here", "Name changed", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            cmbCallsign.Focus()
+            Exit Sub
+        End If
+
         ' The caller's station object is changed from here on, even if a later check or the save
         ' fails.
         objPoSyncStation.blnEnable = chkEnable.Checked
@@ -92,9 +108,8 @@ Public Class DialogPoSyncStation
         Dim strPackedPoSyncStation As String = PackPoSyncStation(objPoSyncStation)
         Dim strResult As String
 
-        ' An empty result means no entry is stored under this callsign, so a new one is added.
         ' Only new entries are checked for a duplicate address and port.
-        If objSQLdatabase.PoSyncGetStation(objPoSyncStation.strCallsign) = "" Then
+        If blnAddStation Then
 
             'if this is a new entry, check for duplicate IP address and port number
             If CheckDupStation(objPoSyncStation) Then
