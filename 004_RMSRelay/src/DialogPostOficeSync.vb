@@ -177,6 +177,33 @@ Public Class DialogPostOficeSync
     End Function
 
     Private Sub btnSave_Click(sender As Object, e As EventArgs) Handles btnSave.Click
+        ' Validation stops the save before the check box, password and address values are copied.
+        Dim intPort As Integer
+        If txtPoSyncPort.Text.Trim = "" Then
+            MessageBox.Show("A port number must be specified")
+            txtPoSyncPort.Focus()
+            Exit Sub
+        ElseIf Not Integer.TryParse(txtPoSyncPort.Text.Trim, intPort) Then
+            MessageBox.Show("The port number must be a whole number")
+            txtPoSyncPort.Focus()
+            Exit Sub
+        Else
+            intPoSyncPort = intPort
+        End If
+
+        Dim intRetryTime As Integer
+        If txtPoSyncRetryTime.Text.Trim = "" Then
+            MessageBox.Show("A retry time must be specified")
+            txtPoSyncRetryTime.Focus()
+            Exit Sub
+        ElseIf Not Integer.TryParse(txtPoSyncRetryTime.Text.Trim, intRetryTime) Then
+            MessageBox.Show("The retry time must be a whole number")
+            txtPoSyncRetryTime.Focus()
+            Exit Sub
+        Else
+            intPoSyncRetryTime = intRetryTime
+        End If
+
         ' Kept so the listener is started or closed only when the enable setting actually changes.
         Dim blnOrigPoSyncEnable As Boolean = blnPoSyncEnable
         blnPoSyncEnable = chkPoSyncEnable.Checked
@@ -186,26 +213,7 @@ Public Class DialogPostOficeSync
         ' Leading and trailing spaces are dropped, so a password made only of spaces is stored as
         ' blank.
         strPoSynPassword = txtPoSyncPassword.Text.Trim
-
-        ' Validation stops the save, but the check box and password values above have already been
-        ' copied.
-        If txtPoSyncPort.Text.Trim = "" Then
-            MessageBox.Show("A port number must be specified")
-            txtPoSyncPort.Focus()
-            Exit Sub
-        Else
-            intPoSyncPort = Convert.ToInt32(txtPoSyncPort.Text.Trim)
-        End If
-
         strPoSyncIPAddress = txtPoSyncIPAddress.Text.Trim
-
-        If txtPoSyncRetryTime.Text.Trim = "" Then
-            MessageBox.Show("A retry time must be specified")
-            txtPoSyncRetryTime.Focus()
-            Exit Sub
-        Else
-            intPoSyncRetryTime = Convert.ToInt32(txtPoSyncRetryTime.Text.Trim)
-        End If
 
         ' Anything other than Allow is stored as Deny, including when neither button is checked.
         If rboSyncRequestAllow.Checked Then enmPoSyncRequestAction = PoSyncRequestAction.Allow Else enmPoSyncRequestAction = PoSyncRequestAction.Deny
