@@ -218,7 +218,7 @@ Public Class DialogPropagationMatrix
         ' PostOffice and LocalStore modes never get the rebuild prompt or the no-internet warning.
         If Not enmOperatingMode = OperatingMode.PostOffice And Not enmOperatingMode = OperatingMode.LocalStore Then
             If InternetAvailable(15) Then
-                Dim dlgAsk As New AskMakePropagationMatrix
+                Using dlgAsk As New AskMakePropagationMatrix
                 dlgAsk.ShowDialog()
                 If dlgAsk.Result = DialogResult.Yes Then
                     SchedulePropagationUpdate(30)
@@ -226,6 +226,7 @@ Public Class DialogPropagationMatrix
                     ' SchedulePropagationUpdate.
                     MessageBox.Show("A propagation matrix build will start in about 30 seconds.")
                 End If
+                End Using
             Else
                 MessageBox.Show("Internet isn't available, so parameter changes you've made can't be reported to a CMS.", "No Internet", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             End If
@@ -275,8 +276,8 @@ Public Class DialogPropagationMatrix
     ''' </summary>
     Private Sub SetupFrequencyListForHour(strRMSCallsign As String, intHour As Integer)
         If dicRMSChannels.ContainsKey(strRMSCallsign) = False Then
-            ' For an unknown station the previous list is left in place, because the exit comes
-            ' before Clear.
+            ' For an unknown station the list is emptied, so no frequency is offered.
+            cmbFrequency.Items.Clear()
             MessageBox.Show("The RMS " & strRMSCallsign & " is not known.")
             Exit Sub
         End If
@@ -357,9 +358,11 @@ Public Class DialogPropagationMatrix
             End If
         Next i
         If index >= 0 Then
+            RemoveHandler cmbFrequency.SelectedIndexChanged, AddressOf cmbFrequency_SelectedIndexChanged
             cmbFrequency.SelectedIndex = index
             cmbFrequency.SelectedText = cmbFrequency.Items.Item(index).ToString
             cmbFrequency.Text = cmbFrequency.Items.Item(index).ToString
+            AddHandler cmbFrequency.SelectedIndexChanged, AddressOf cmbFrequency_SelectedIndexChanged
         End If
 
     End Sub
@@ -396,7 +399,7 @@ Public Class DialogPropagationMatrix
                 ' is "14.1" (up to the first space) and the quality is "42".
                 strQuality = strSelection.Substring(index + 2, index2 - index - 2).Trim
             End If
-            If intCurrentCol > 0 And intCurrentRow >= 0 Then
+            If intCurrentCol > 0 And (intCurrentCol - 1) Mod 2 = 0 And intCurrentRow >= 0 Then
                 grdPropagation.Rows(intCurrentRow).Cells(intCurrentCol).Value = strFrequency
                 grdPropagation.Rows(intCurrentRow).Cells(intCurrentCol + 1).Value = strQuality
                 grdPropagation.Rows(intCurrentRow).Cells(intCurrentCol + 1).ReadOnly = trueBlock
