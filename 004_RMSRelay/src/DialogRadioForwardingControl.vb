@@ -82,9 +82,10 @@ Public Class DialogRadioForwardingControl
         objINIFile.Flush()
         ReportMode()
         Me.Cursor = Cursors.Default
-        If InternetAvailable(15) And enmOperatingMode <> OperatingMode.PostOffice And
+        Dim blnInternet As Boolean = InternetAvailable(15)
+        If blnInternet And enmOperatingMode <> OperatingMode.PostOffice And
             enmOperatingMode <> OperatingMode.LocalStore Then
-            Dim dlgResult As New AskMakePropagationMatrix
+            Using dlgResult As New AskMakePropagationMatrix
             dlgResult.ShowDialog()
             If dlgResult.Result = DialogResult.Yes Then
                 ' The build is only scheduled when this check returns True; 30 matches the delay
@@ -94,7 +95,8 @@ Public Class DialogRadioForwardingControl
                     MessageBox.Show("A propagation matrix build will start in about 30 seconds.")
                 End If
             End If
-        Else
+            End Using
+        ElseIf Not blnInternet Then
             MessageBox.Show("Internet isn't available, so parameter changes you've made can't be reported to a CMS.", "No Internet", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         End If
         Me.Close()
@@ -129,6 +131,7 @@ Public Class DialogRadioForwardingControl
         Catch ex As Exception
             Exception("Unable to write list of selected RMS: " & ex.Message, False)
             strErr = "Unable to write list of selected RMS: " & ex.Message
+            Return strErr
         End Try
         Try
             If blnRoForwardToSelectedRMS Then
