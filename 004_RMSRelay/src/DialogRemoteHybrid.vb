@@ -21,11 +21,13 @@ Public Class DialogRemoteHybrid
         Dim strReportTime As String = txtRadioReportTime.Text.Trim
         Dim arrTime As String() = strReportTime.Split(":"c)
         If arrTime.Length >= 1 Then
-            Dim intHours As Integer = Convert.ToInt32(arrTime(0))
+            Dim intHours As Integer
             ' Without a colon, the value is read as whole hours: "9" gives 540 minutes.
             Dim intMinutes As Integer = 0
-            If arrTime.Length >= 2 Then
-                intMinutes = Convert.ToInt32(arrTime(1))
+            If Not Integer.TryParse(arrTime(0), intHours) OrElse
+                (arrTime.Length >= 2 AndAlso Not Integer.TryParse(arrTime(1), intMinutes)) Then
+                MsgBox("The report time must be entered as hours and minutes, for example 09:05")
+                Exit Sub
             End If
             intRadioReportTime = intHours * 60 + intMinutes
             ' The saved value is what RandomizeIntegerTime returns, so the next open may show a
