@@ -28,11 +28,11 @@ Public Class DialogSmtpPopSettings
         For Each strIP As String In strLocalIPAddresses
             If strIP IsNot Nothing Then
                 cmbSmtpIPAddress.Items.Add(strIP)
+                ' With Option Compare Text this match ignores case. If no address matches, the first
+                ' entry stays selected.
+                If strIP = strSmtpIPAddress Then intSelectedIndex = intIndex
+                intIndex += 1
             End If
-            ' With Option Compare Text this match ignores case. If no address matches, the first
-            ' entry stays selected.
-            If strIP = strSmtpIPAddress Then intSelectedIndex = intIndex
-            intIndex += 1
         Next
 
         cmbSmtpIPAddress.Text = strSmtpIPAddress
@@ -71,6 +71,12 @@ Public Class DialogSmtpPopSettings
 
     Private Sub btnSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSave.Click
 
+        Dim intPort As Integer
+        If Not Integer.TryParse(txtSmtpPort.Text.Trim(), intPort) OrElse Not Integer.TryParse(txtPopPort.Text.Trim(), intPort) OrElse Not Integer.TryParse(txtImapPort.Text.Trim(), intPort) Then
+            MsgBox("The SMTP, POP and IMAP ports must be whole numbers.", MsgBoxStyle.Critical)
+            Exit Sub
+        End If
+
         ' Shut down all SMTP activity.  This causes all active email connections to be terminated.
         StopSMTP()
 
@@ -82,8 +88,8 @@ Public Class DialogSmtpPopSettings
         strSmtpIPAddress = cmbSmtpIPAddress.Text
         objINIFile.WriteString("SMTP POP", "IP Address", strSmtpIPAddress)
 
-        ' A blank or non-numeric port makes Convert.ToInt32 throw. By then StopSMTP has run and
-        ' the earlier settings are already stored.
+        ' The ports were checked as whole numbers before StopSMTP, so Convert.ToInt32 does not
+        ' throw here.
         intSMTPPortNumber = Convert.ToInt32(txtSmtpPort.Text.Trim())
         objINIFile.WriteInteger("SMTP POP", "SMTP Port", intSMTPPortNumber)
 
