@@ -49,12 +49,12 @@ Public Class DialogSmtpPopSettings
                 For Each strNextIP As String In strLocalIPAddresses
                     If Not strNextIP Is Nothing Then
                         cmbSmtpIPAddress.Items.Add(strNextIP)
+                        ' Option Compare Text makes this string comparison case-insensitive.
+                        If strNextIP = strSmtpIPAddress Then
+                            intSmtpIPAddressListIndex = intListIndex
+                        End If
+                        intListIndex += 1
                     End If
-                    ' Option Compare Text makes this string comparison case-insensitive.
-                    If strNextIP = strSmtpIPAddress Then
-                        intSmtpIPAddressListIndex = intListIndex
-                    End If
-                    intListIndex += 1
                 Next
             End If
             strProgress = "Set initial IP address"
@@ -135,6 +135,10 @@ Public Class DialogSmtpPopSettings
             Exit Sub
         End If
 
+
+        If Not CheckNumericField(Me, txtSmtpPort) Then Exit Sub
+        If Not CheckNumericField(Me, txtPopPort) Then Exit Sub
+        If Not CheckNumericField(Me, txtImapPort) Then Exit Sub
 
         'stop SMTP post office
         StopSMTP()
