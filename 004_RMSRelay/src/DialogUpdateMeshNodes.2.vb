@@ -92,7 +92,7 @@ Public Class DialogUpdateMeshNodes
                 For Each strService In arWlFilters
                     ' A name containing "not in svc" never matches by filter, though it can still
                     ' match by port.
-                    If objService.name.ToUpper.Contains(strService.Trim) AndAlso
+                    If strService.Trim <> "" AndAlso objService.name.ToUpper.Contains(strService.Trim) AndAlso
                             Not objService.name.ToLower.Contains("not in svc") Then
                         blnGood = True
                     End If
