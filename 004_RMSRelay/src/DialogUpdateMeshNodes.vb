@@ -48,7 +48,7 @@ Public Class DialogUpdateMeshNodes
         ' Settings are saved before the request, so they persist even if the update fails.
         SaveSettings()
 
-        Dim strJson As String = objWL2KInterop.HttpClientRequest($"http://localnode.local.mesh:8080/cgi-bin/sysinfo.json?services=1")
+        Dim strJson As String = objWL2KInterop.HttpClientRequest($"http://{txtMasterNode.Text.Trim}:8080/cgi-bin/sysinfo.json?services=1")
         ' A Nothing result or a leading asterisk means the request failed, and in the asterisk
         ' case the rest of the string is the error text shown to the user.
         If strJson Is Nothing OrElse strJson(0) = "*"c Then
@@ -135,9 +135,9 @@ Public Class DialogUpdateMeshNodes
                     '*** Check to see if any filters pass
                     For Each filter As String In strFilter
                         ' The text box upper-cases filters, so the name is upper-cased before the
-                        ' substring test. An empty segment, as from a trailing semicolon, trims to
-                        ' an empty string that Contains matches in every name.
-                        If objService.Name.ToUpper.Contains(filter.Trim) Then     ' if the filter string is contained in the name
+                        ' substring test. An empty segment, as from a trailing semicolon, matches
+                        ' nothing.
+                        If filter.Trim <> "" AndAlso objService.Name.ToUpper.Contains(filter.Trim) Then     ' if the filter string is contained in the name
                             ' The "not in svc" exclusion only blocks a filter match, so a port
                             ' match set earlier still keeps the entry.
                             If Not objService.Name.ToLower.Contains("not in svc") Then  ' even though content match, exclude if "not in Svc" in name
@@ -210,7 +210,7 @@ Public Class DialogUpdateMeshNodes
     Private Sub btnViewJson_Click(sender As Object, e As EventArgs) Handles btnViewJson.Click
         Cursor = Cursors.WaitCursor
         ' Same request as the update, but the raw text is saved without parsing.
-        Dim strJson As String = objWL2KInterop.HttpClientRequest($"http://localnode.local.mesh:8080/cgi-bin/sysinfo.json?services=1")
+        Dim strJson As String = objWL2KInterop.HttpClientRequest($"http://{txtMasterNode.Text.Trim}:8080/cgi-bin/sysinfo.json?services=1")
         Cursor = Cursors.Default
         If strJson Is Nothing Then
             MessageBox.Show($"Unable to get list of services.  Are you connected to an AREDN node?", "Cannot get list of services", MessageBoxButtons.OK, MessageBoxIcon.Error)
