@@ -17,17 +17,19 @@ Public Class DialogXmlMessages
         For Each ip As String In strLocalIPAddresses
             If ip IsNot Nothing Then
                 cmbXmlIPAddress.Items.Add(ip)
+                ' Option Compare Text makes this comparison case-insensitive.
+                If ip = strXmlIPAddress Then
+                    intSelectedIndex = intIndex
+                End If
+                intIndex += 1
             End If
-            ' Option Compare Text makes this comparison case-insensitive.
-            If ip = strXmlIPAddress Then
-                intSelectedIndex = intIndex
-            End If
-            intIndex += 1
         Next
 
         cmbXmlIPAddress.Text = strXmlIPAddress
         ' If no address matches the saved one, the first entry stays selected.
-        cmbXmlIPAddress.SelectedIndex = intSelectedIndex
+        If cmbXmlIPAddress.Items.Count > 0 Then
+            cmbXmlIPAddress.SelectedIndex = intSelectedIndex
+        End If
 
         txtXmlPort.Text = intXmlPortNumber.ToString
         txtXmlIPRestriction.Text = strXmlIPRestriction
