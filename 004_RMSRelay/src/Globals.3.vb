@@ -39,9 +39,11 @@ Partial Public Module Globals
     Public Function GridSquareToLatitudeLongitude(ByVal strGridSquare As String) As WinlinkInterop.Enumerations.LatitudeLongitude
         Dim LL As New Enumerations.LatitudeLongitude(False)
 
-        ' Full six-character validation runs before the conversion. Because of Option Compare
-        ' Text, its letter-range checks also accept lower-case input.
-        Dim strErrorText As String = ValidateGridSquare(strGridSquare)
+        ' Full six-character validation of the trimmed input runs before the conversion; a
+        ' four-character square is checked inside the Try. Because of Option Compare Text, its
+        ' letter-range checks also accept lower-case input.
+        Dim strErrorText As String = ""
+        If strGridSquare.Trim.Length <> 4 Then strErrorText = ValidateGridSquare(strGridSquare.Trim)
         If strErrorText <> "" Then
             Exception("[GridSquareToLatitudeLongitude] " & strErrorText & ". Gridsquare = " & strGridSquare, False)
             Return LL
@@ -527,7 +529,7 @@ Partial Public Module Globals
         blnAutoNetworkEnable = False
 
         'Make sure we only handle FSKs of baud 600 or less
-        If intMaxPactorLevel = 1 Then intMinPactorLevel = 2
+        If intMaxPactorLevel = 1 Then intMaxPactorLevel = 2
 
         ' US ham sites turn off busy detection, write the frequency files and re-register network
         ' parameters. The older "Updated US Ham" keys are replaced by the third-generation marker.
