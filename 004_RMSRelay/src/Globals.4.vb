@@ -95,12 +95,13 @@ Partial Public Module Globals
                         If objP.MainModule.FileVersionInfo.FileName.ToUpper = strProgramFile.ToUpper Or blnDebug Then
                             ' Same program.  Try to stop the other instance
                             intResult = 4
-                            ' A failed Kill is ignored. The match still counts as stopped and the
-                            ' function still returns True.
+                            ' A failed Kill goes to the outer handler, which logs it and returns
+                            ' False.
                             Try
                                 objP.Kill()
                                 RoutingLog("Stopping program: " & strProgramFile, False)
                             Catch
+                                Throw
                             End Try
                             blnIsRunning = True
                             ' Pauses three seconds so the killed process has time to exit before
@@ -193,7 +194,7 @@ Partial Public Module Globals
         objParams.blnUseBootstrapFile = blnUseBootstrapFile
         objParams.blnRequestRadioUpdate = blnRequestRadioUpdate
 
-        thrMakeProp = BeginMakingPropagationMatrix(objParams)
+        BeginMakingPropagationMatrix(objParams)
 
     End Sub
 
@@ -232,12 +233,13 @@ Partial Public Module Globals
 
         ' thrMakeProp is set here, before Start. The thread also clears it when it exits, so the
         ' field means "a build is in progress".
-        thrMakeProp = New Thread(AddressOf MakePropagationMatrix)
-        thrMakeProp.Priority = ThreadPriority.BelowNormal
-        thrMakeProp.IsBackground = True
-        thrMakeProp.Start(objPropParam)
+        Dim thrNew As New Thread(AddressOf MakePropagationMatrix)
+        thrNew.Priority = ThreadPriority.BelowNormal
+        thrNew.IsBackground = True
+        thrMakeProp = thrNew
+        thrNew.Start(objPropParam)
 
-        Return thrMakeProp
+        Return thrNew
 
     End Function
 
@@ -264,7 +266,7 @@ Partial Public Module Globals
         objPropParam.blnRequestRadioUpdate = blnRequestRadioUpdate
         objPropParam.intDelaySeconds = intDelaySeconds
 
-        thrMakeProp = BeginMakingPropagationMatrix(objPropParam)
+        Dim thrWorker As Thread = BeginMakingPropagationMatrix(objPropParam)
 
         ' DialogWorking is shown without being modal, and Refresh is called before and after Show
         ' so the message paints while this thread stays busy in the wait loop.
@@ -277,7 +279,7 @@ Partial Public Module Globals
 
             ' Wait for propagation matrix thread to finish
             While Not objPropParam.blnFinished
-                thrMakeProp.Join(100)
+                thrWorker.Join(100)
             End While
 
             fWorking.Close()
@@ -398,15 +400,18 @@ Partial Public Module Globals
                             InitializeSQLdatabase(True)
                         End If
 
-                        RoutingLog("Updating the local SQL network database from the Internet", False)
-                        Dim strUpdateDBstatus = objSQLdatabase.PopulateTables(True, strServiceCodes, "")
-                        ' A failed database update is logged only, and the propagation download
-                        ' still goes ahead.
-                        If strUpdateDBstatus <> "" Then Exception("[MakePropagationMatrix] Error updating network database: " & strUpdateDBstatus, False)
+                        Try
+                            RoutingLog("Updating the local SQL network database from the Internet", False)
+                            Dim strUpdateDBstatus = objSQLdatabase.PopulateTables(True, strServiceCodes, "")
+                            ' A failed database update is logged only, and the propagation download
+                            ' still goes ahead.
+                            If strUpdateDBstatus <> "" Then Exception("[MakePropagationMatrix] Error updating network database: " & strUpdateDBstatus, False)
 
-                        strRoutingStep = "Report parameters"
-                        ReportOurParameters("Make propagation work 3 " & strStatusReport, False)
-                        If blnSavedMaster = False Then SetMasterRMS(False)
+                            strRoutingStep = "Report parameters"
+                            ReportOurParameters("Make propagation work 3 " & strStatusReport, False)
+                        Finally
+                            If blnSavedMaster = False Then SetMasterRMS(False)
+                        End Try
                     Else
                         strRoutingStep = "Report parameters"
                         ReportOurParameters("Make propagation work 4 " & strStatusReport, False)
@@ -492,7 +497,7 @@ Partial Public Module Globals
                                 strRoutingStep = "Finished loading MPS file"
                                 RoutingLog("Finished loading the MPS file", False)
                             End If
-                            blnHaveMPS = True
+                            If objPropParam.strResult = "" Then blnHaveMPS = True
                         Else
                             strRoutingStep = "Prop matrix does not exist after making it"
                             Exception("Propagation matrix does not exist after making it", False)
@@ -545,6 +550,8 @@ Partial Public Module Globals
             Exception("[MakePropagationMatrix] (" & strRoutingStep & ") : " & ex.Message, False)
             ' The exception message becomes the final result for a waiting caller.
             objPropParam.strResult = ex.Message
+            objPropParam.blnFinished = True
+            blnMakingPropagationMatrix = False
         End Try
 
         If objPropParam.strResult <> "" Then
