@@ -33,9 +33,10 @@ Partial Public Module Globals
         Dim strEntry As String
         Dim objLatitudeLongitude As New WinlinkInterop.Enumerations.LatitudeLongitude(False)
 
-        ' Validation runs on the untrimmed input and outside the Try. Padded locators are
-        ' rejected, and a Nothing argument throws to the caller.
-        Dim strError As String = ValidateGridSquare(strGridSquare)
+        ' Validation runs on the trimmed input and outside the Try. Four-character locators are
+        ' checked inside the Try, and a Nothing argument throws to the caller.
+        Dim strError As String = ""
+        If strGridSquare.Trim.Length <> 4 Then strError = ValidateGridSquare(strGridSquare.Trim)
         If strError <> "" Then
             Exception("[GridSquareToLatitudeLongitude] " & strError & ". Gridsquare = " & strGridSquare, False)
             Return objLatitudeLongitude
@@ -491,7 +492,7 @@ Partial Public Module Globals
 
         blnAutoNetworkEnable = False
 
-        If intMaxPactorLevel = 1 Then intMinPactorLevel = 2
+        If intMaxPactorLevel = 1 Then intMaxPactorLevel = 2
 
         If IsUSham(strSiteCallsign) Then
             blnPactorBusy = False
