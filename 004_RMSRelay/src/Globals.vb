@@ -383,9 +383,9 @@ Partial Public Module Globals
             Dim strData As String = File.ReadAllText(strDataDirectory & "TemporaryBlock.txt")
             Dim sr As New StringReader(strData)
 
-            ' The exclusion list is also replaced with an empty one here, so SetExcludedRMS has to
-            ' run after this to restore it.
-            lstExcludedRMS = New List(Of String)
+            ' The exclusion list is created here only if it does not exist yet, so a list already
+            ' set by SetExcludedRMS is kept.
+            If lstExcludedRMS Is Nothing Then lstExcludedRMS = New List(Of String)
 
             While True
                 Dim dttExpiration As Date
