@@ -128,13 +128,24 @@ Public Class HFChannels
       objINIFile.WriteString("Properties", "Last Pactor Channel", cmbChannelName.Text)
 
       btnAdd.Enabled = False
-      btnDelete.Enabled = True
-      btnUpdate.Enabled = True
+      btnDelete.Enabled = False
+      btnUpdate.Enabled = False
    End Sub
 
    Private Sub btnUpdate_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnUpdate.Click
       ' Deleting first lets AddChannel's "in use" check pass for the same name. The section is
       ' then rewritten from the fields.
+      Dim intFrequency As Integer = KHzToHz(StripMode(cmbCenterFrequencies.Text.Trim))
+      If intFrequency < 1800000 Or intFrequency > 54000000 Then
+         MsgBox("Center frequency must be greater than 1800.0 and less than 54000.0", MsgBoxStyle.Critical)
+         cmbCenterFrequencies.Focus()
+         Exit Sub
+      End If
+      If ("|" & strChannelNames).Replace("|" & cmbChannelName.Text & "|", "|").Substring(1).IndexOf(cmbChannelName.Text.Trim.Replace("|", "")) <> -1 Then
+         MsgBox(cmbChannelName.Text.Trim.Replace("|", "") & " is in use...", MsgBoxStyle.Information)
+         cmbChannelName.Focus()
+         Exit Sub
+      End If
       DeleteChannel()
       AddChannel()
    End Sub
@@ -171,7 +182,7 @@ Public Class HFChannels
    Private Sub cmbChannelName_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbChannelName.TextChanged
       ' Including the terminator avoids matching a name that is only the start of a longer stored
       ' name.
-      If strChannelNames.IndexOf(cmbChannelName.Text & "|") <> -1 Then
+      If ("|" & strChannelNames).IndexOf("|" & cmbChannelName.Text & "|") <> -1 Then
          btnAdd.Enabled = False
          btnDelete.Enabled = True
          btnUpdate.Enabled = True
@@ -185,7 +196,7 @@ Public Class HFChannels
    End Sub
 
    Private Sub SetCurrentChannel()
-      If strChannelNames.IndexOf(cmbChannelName.Text & "|") <> -1 Then
+      If ("|" & strChannelNames).IndexOf("|" & cmbChannelName.Text & "|") <> -1 Then
          cmbCallsigns.Text = objINIFile.GetString(cmbChannelName.Text, "Remote Callsign", "")
          cmbCenterFrequencies.Text = HzToKHz(objINIFile.GetInteger(StripMode(cmbChannelName.Text), "Center Frequency", 0))
       End If
@@ -197,7 +208,7 @@ Public Class HFChannels
       ' The channel named in the box is deleted, whether or not it was changed since it was
       ' loaded.
       objINIFile.DeleteSection(cmbChannelName.Text)
-      strChannelNames = strChannelNames.Replace(cmbChannelName.Text & "|", "")
+      strChannelNames = ("|" & strChannelNames).Replace("|" & cmbChannelName.Text & "|", "|").Substring(1)
       objINIFile.WriteString("Properties", "Channel Names", strChannelNames)
 
       ArySplitter = strChannelNames.Split("|")
