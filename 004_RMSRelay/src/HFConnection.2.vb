@@ -40,6 +40,7 @@ Public Class HFConnection
     Dim cllInboundMessageIDs As New Collection
     Dim lstInboundProposalsAccept As New List(Of Proposal)
     Dim cllPendingOutboundMessages As New Collection
+    Dim cllLastAcceptance As Collection
     Dim objMessageInbound As LocalMessage
     Dim objTNCInterface As HFInterface
     Dim objTelnetInterface As TelnetInterface
@@ -237,6 +238,10 @@ Public Class HFConnection
             ' stay pending.
             If objMessage Is Nothing Then
                 Exit For
+            End If
+            If cllLastAcceptance IsNot Nothing AndAlso i <= cllLastAcceptance.Count AndAlso CInt(cllLastAcceptance(i)) < 0 Then
+                cllPendingOutboundMessages.Remove(1)
+                Continue For
             End If
             Dim strBaseMid As String = objEntry.strMessageId
             ' A message with an RMS in its MID is marked delivered to the connected station. Other
@@ -867,6 +872,7 @@ Public Class HFConnection
             intCount = 5
         End If
         Dim cllAcceptance As Collection = B2ParseAcceptance(strText)
+        cllLastAcceptance = cllAcceptance
         ' The number of codes must equal the number of messages proposed. Any other count is
         ' treated as a protocol error and the link is dropped.
         If cllAcceptance.Count = intCount Then
@@ -1219,7 +1225,7 @@ Public Class HFConnection
                             Disconnect()
                         ElseIf strTextClean.EndsWith(">") Then
                             ' End of new command
-                        ElseIf strTextClean.StartsWith("*** Reconnected to") Then
+                        ElseIf strTextClean.StartsWith("*** RECONNECTED TO") Then
                             Disconnect()
                         Else
                             Send("[203] - Command: """ & strTextClean & """  not recognized - disconnecting")
