@@ -93,10 +93,11 @@ Public Class HFConnection
     Private intInboundProposalIndex As Integer
     ''' <summary>
     ''' Number of proposal slots used in the last outbound block, never more than 5.
-    ''' B2PostOutboundMessages requires exactly this many answers, and B2ConfirmSentMessages
-    ''' confirms this many entries.
+    ''' B2PostOutboundMessages requires exactly this many answers, then reduces it to the number of
+    ''' accepted entries, which B2ConfirmSentMessages confirms.
     ''' </summary>
     Private intProposed As Integer
+    Private lstDeferredMids As New List(Of String)
     Private intTotalMessagesSent As Integer = 0
     Private intTotalMessagesConfirmedDelivered As Integer = 0
     Private intTotalMessagesReceived As Integer = 0
@@ -429,7 +430,8 @@ Public Class HFConnection
     ''' Called when the peer's next FC, FF, FQ or prompt shows it has taken the messages just sent.
     ''' It walks the first intProposed entries (at most 5) in proposal order, records each as
     ''' delivered, logs it and traces it, then drops it from the front of the pending collection.
-    ''' Every slot of the last proposal block is handled here, whatever the peer answered for it.
+    ''' Only the accepted slots of the last proposal block remain by then, because the others are
+    ''' dropped from the pending collection when the peer's answer is handled.
     ''' </summary>
     Private Sub B2ConfirmSentMessages()
 
@@ -853,6 +855,8 @@ Public Class HFConnection
                         ReportEvent("DecodeError", objMessageInbound.MessageIdRMS, "", "", "", "Error decompressing message", "", "", "", "")
                     End If
                     Send("[207] Protocol Error - Unable to decompress received binary compressed message...", True)
+                    objMessageInbound.Close()
+                    objMessageInbound = Nothing
                     Disconnect(15000)
                     queInboundData.Clear()
                     Exit Sub
@@ -863,6 +867,8 @@ Public Class HFConnection
                     objMessageTrace.TraceEvent(objMessageInbound.MessageIdRMS, "DecodeError", "Error decoding message", "", "", "", "", "", 0, 0)
                     RoutingLog("Error decoding message in HFConnection " & objMessageInbound.MessageIdRMS, False)
                     Send("[208] Protocol Error - Unable to decode received binary compressed message...", True)
+                    objMessageInbound.Close()
+                    objMessageInbound = Nothing
                     Disconnect(15000)
                     queInboundData.Clear()
                     Exit Sub
@@ -943,6 +949,8 @@ Public Class HFConnection
                 blnSuppressEcho = False
                 Send("[209/" & intStatus.ToString & "] Protocol Error - Problem receiving B2 message...", True)
                 Exception("[HFConnection] Message decoding error: " & intStatus.ToString, False)
+                objMessageInbound.Close()
+                objMessageInbound = Nothing
                 Disconnect(15000)
                 queInboundData.Clear()
                 Exit Sub
@@ -977,6 +985,10 @@ Public Class HFConnection
         'Propose all messages not addressed to any RMS.  If necessary we could limit to 5 or so to not take forever to clear out the spool
         intCheckSum = 0
         intProposed = 0
+        ' Messages the peer deferred in this session are not proposed to it again.
+        For intIndex = cllPendingOutboundMessages.Count To 1 Step -1
+            If lstDeferredMids.Contains(CType(cllPendingOutboundMessages.Item(intIndex), PendingMessageEntry).strMessageId) Then cllPendingOutboundMessages.Remove(intIndex)
+        Next
         intCount = cllPendingOutboundMessages.Count
         If intCount = 0 Then
             'We're all done.
@@ -1086,6 +1098,9 @@ Public Class HFConnection
 
         'Get all pending outbound messages the connected RMS should get directly
         cllPendingOutboundMessages = objLocalDatabase.GetPendingOutboundMessages(blnSendCMSMessages, blnSendRadioNetworkMessages)
+        For intIndex = cllPendingOutboundMessages.Count To 1 Step -1
+            If lstDeferredMids.Contains(CType(cllPendingOutboundMessages.Item(intIndex), PendingMessageEntry).strMessageId) Then cllPendingOutboundMessages.Remove(intIndex)
+        Next
 
         For intIndex = 1 To cllPendingOutboundMessages.Count
             objEntry2 = CType(cllPendingOutboundMessages.Item(intIndex), PendingMessageEntry)
@@ -1260,7 +1275,8 @@ Public Class HFConnection
     ''' <summary>
     ''' Handles the peer's FS answer to our block. If the number of answers matches intProposed
     ''' (capped at 5), each accepted entry is encoded from its offset and sent as binary data.
-    ''' Rejected entries are marked delivered. Deferred entries (-2) are left as they are. The
+    ''' Rejected entries are marked delivered. Deferred entries (-2) stay pending, but are not
+    ''' proposed again in this session. The
     ''' session then waits for acknowledgement if anything was sent. A missing or mismatched answer
     ''' ends the session.
     ''' </summary>
@@ -1273,6 +1289,7 @@ Public Class HFConnection
         Dim cllResponse As Collection
         Dim intIndex As Integer
         Dim intPartialOffset As Integer
+        Dim lstNotSent As New List(Of Integer)
 
         intCount = intProposed
         If intCount > 5 Then intCount = 5
@@ -1350,11 +1367,19 @@ Public Class HFConnection
                             objLocalDatabase.LogRadioOnlyMessage(strMid, intCenterFrequency, EventType.Outbound)
                         End If
                     End If
+                    If intPartialOffset < 0 Then lstNotSent.Add(intIndex)
+                    If intPartialOffset = -2 Then lstDeferredMids.Add(strMid)
                 End If
             Next
+            ' Entries the peer did not take are dropped from the pending list, so only messages
+            ' actually sent are confirmed later.
+            For intIndex = lstNotSent.Count - 1 To 0 Step -1
+                cllPendingOutboundMessages.Remove(lstNotSent(intIndex))
+            Next
+            intProposed = intCount - lstNotSent.Count
 
             'Accepted proposals need acknowledgement
-            If intCount > 0 Then blnNeedAcknowledgement = True
+            If enmB2State = B2States.WaitingForAcknowledgement Then blnNeedAcknowledgement = True
             'If state hasn't been switched to something else assume we go back and look for new commands
             If enmB2State <> B2States.WaitingForAcknowledgement Then StateChange(B2States.WaitingForNewCommand)
         Else
