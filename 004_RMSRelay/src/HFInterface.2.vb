@@ -235,6 +235,7 @@ Public Class HFInterface
                 intTrimodeStage = 17
                 'There was a problem.  RMS Relay can't handle incoming on this connection.
                 RoutingLog("Error sending SCAN TRUE.  Aborting session.", False)
+                blnFinishedInitialization = True
                 AbortSession()
                 Return False
             End If
@@ -244,6 +245,7 @@ Public Class HFInterface
                 intTrimodeStage = 19
                 'There was a problem.  RMS Relay can't handle incoming on this connection.
                 RoutingLog("Error sending SCANSTOP FALSE.  Aborting session.", False)
+                blnFinishedInitialization = True
                 AbortSession()
                 Return False
             End If
@@ -1066,7 +1068,7 @@ Public Class HFInterface
                             End If
                             If enmState <> ELinkStates.Connected And enmState <> ELinkStates.Connecting _
                                 And enmState <> ELinkStates.Disconnected Then
-                                If enmChannelSkipState <> enmChannelSkipState Then
+                                If enmChannelSkipState <> ChannelSkipState.Idle Then
                                     queTNCStatus.Enqueue("AChannel Busy")
                                     objHFSession.queBusyStatus.Enqueue("RChannel busy")
                                 End If
