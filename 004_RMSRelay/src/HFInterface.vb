@@ -325,6 +325,7 @@ Public Class HFInterface
             If TrimodeCommand("SCAN TRUE") = False Then
                 intStep = 17
                 RoutingLog("Error sending SCAN TRUE.  Aborting session.", False)
+                blnFinishedInitialization = True
                 AbortSession()
                 Return False
             End If
@@ -333,6 +334,7 @@ Public Class HFInterface
             If TrimodeCommand("SCANSTOP FALSE") = False Then
                 intStep = 19
                 RoutingLog("Error sending SCANSTOP FALSE.  Aborting session.", False)
+                blnFinishedInitialization = True
                 AbortSession()
                 Return False
             End If
@@ -369,9 +371,8 @@ Public Class HFInterface
             End If
 
             intStep = 26
-            ' A data socket failure drops both sockets and hands the restart to
-            ' KillAndRestartTrimode. That runs on a background task and returns at once, so the
-            ' reopen attempts below run while the task is still killing and restarting the helper.
+            ' A data socket failure drops both sockets, then kills and restarts the helper on this
+            ' thread, so the reopen attempts below run only after the restart has finished.
             If OpenDataPort() = False Then
                 intStep = 27
                 RoutingLog("Unable to open data port to Trimode.  Stopping and restarting Trimode.", False)
@@ -392,7 +393,16 @@ Public Class HFInterface
                 End If
                 intStep = 29
                 objIPPortData = Nothing
-                KillAndRestartTrimode("Unable to open data port to Trimode.")
+                RoutingLog("Stopping and restarting Trimode due to Unable to open data port to Trimode.", False)
+                ReportEvent("RestartTrimode", "", "", "", "", "Restarting Trimode due to Unable to open data port to Trimode.", "", "", "", "")
+                KillTrimode()
+                Thread.Sleep(3000)
+                RoutingLog("Restarting Trimode", False)
+                StartTrimode()
+                Thread.Sleep(20000)
+                objHFSession.TopMost = True
+                Thread.Sleep(5)
+                objHFSession.TopMost = False
                 intStep = 30
 
                 If OpenCommandPort() = False OrElse OpenDataPort() = False Then
@@ -1582,6 +1592,7 @@ Public Class HFInterface
                         ' following timed-out while waiting for a disconnect acknowledgement from the command state
                         RoutingLog("Timeout while waiting for disconnect acknowledgement, so doing immediate disconnect", False)
                         DisconnectImmediate()
+                        blnPendingDisconnect = False
                         System.Threading.Thread.Sleep(500)
 
                         ' After the timeout the link counts as Disconnected, with the
