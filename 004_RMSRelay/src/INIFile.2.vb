@@ -152,9 +152,9 @@ Public Class INIFile
 								End If
 								strSection = strLine
 							Else
-								strArr = strLine.Split("="c)
-								' Lines with no "=" or more than one are skipped, and the resave
-								' below leaves them out of the file.
+								strArr = strLine.Split(New Char() {"="c}, 2)
+								' Lines with no "=" are skipped, and the resave below leaves them
+								' out of the file. Everything after the first "=" is the value.
 								If strArr.Length = 2 Then
 									strArr(0) = strArr(0).Trim
 									strArr(1) = strArr(1).Trim
@@ -184,9 +184,9 @@ Public Class INIFile
 
 		End SyncLock
 
-		' Rewrites the file in normalised form. If the file was missing, this creates it with an
-		' empty [Main].
-		Flush() ' resave file
+		' After a successful read, rewrites the file in normalised form. If the file was missing,
+		' this creates it with an empty [Main].
+		If blnSuccess OrElse Not IO.File.Exists(strFilePath) Then Flush() ' resave file
 
 		Return blnSuccess
 
@@ -196,11 +196,12 @@ Public Class INIFile
 
 		If blnLoading Then Exit Sub
 
-		' Makes up to nine attempts, 1 second apart; a final failure is not reported.
+		' Makes up to nine attempts, 1 second apart; a final failure is logged.
 		For intCtr = 0 To 8
-			If FlushTry() Then Exit For
+			If FlushTry() Then Exit Sub
 			Threading.Thread.Sleep(1000)
 		Next
+		Globals.Exception("[INIFile.Flush] Unable to save " & strFilePath, False)
 
 	End Sub
 
@@ -587,13 +588,14 @@ Public Class INIFile
 
 		Dim dttFileDate As DateTime = DateTime.MinValue
 
-		' IndexOf searches the whole path, so this relies on no "_" appearing before the file
-		' name. Fewer than 14 characters after it throws, which ends the purge in PurgeIniBackups'
+		' Only the file name is searched, so "_" in the folder path is ignored. Fewer than 14
+		' characters after it throws, which ends the purge in PurgeIniBackups'
 		' Catch.
-		Dim intPtr As Integer = strFile.IndexOf("_")
+		Dim strName As String = Path.GetFileName(strFile)
+		Dim intPtr As Integer = strName.IndexOf("_")
 
 		If intPtr > 0 Then
-			dttFileDate = ParseNetworkDate(strFile.Substring(intPtr + 1, 14), #1/1/1990#, "")
+			dttFileDate = ParseNetworkDate(strName.Substring(intPtr + 1, 14), #1/1/1990#, "")
 		End If
 
 		Return dttFileDate
