@@ -228,13 +228,15 @@ Public Class INIFile
         If blnLoading Then Exit Sub
 
         ' The loop makes up to 9 attempts, one second apart, which is about 8 s in all. After the
-        ' last failure it gives up silently, leaving memory newer than the file.
+        ' last failure it logs an error and gives up, leaving memory newer than the file.
         Dim intTries As Integer = 0
         Do
             If FlushTry() Then Exit Sub
             System.Threading.Thread.Sleep(1000)
             intTries += 1
         Loop While intTries <= 8
+
+        Exception("[INIFile.Flush] Unable to write " & strFilePath, False)
 
     End Sub
 
@@ -565,7 +567,7 @@ Public Class INIFile
         ' Always copies the default ProductName.ini in strExecutionDirectory, even when this
         ' instance was built on a different path.
         Dim strCurrIniFile As String = strExecutionDirectory & Application.ProductName & ".ini"
-        ' GetIniDateTime later reads the 14 characters after the first "_" in the path as this
+        ' GetIniDateTime later reads the 14 characters after the last "_" in the file name as this
         ' backup's timestamp.
         Dim strBakIniFile As String = strIniFolder & Application.ProductName & "_" & strBackUpTime & ".ini"
 
@@ -650,11 +652,12 @@ Public Class INIFile
     Private Function GetIniDateTime(ByVal strFile As String) As DateTime
         Dim dttFile As DateTime = Nothing
 
-        Dim intIdx As Integer = strFile.IndexOf("_")
-        ' A path with no underscore yields DateTime.MinValue, which never counts as the newest
-        ' backup and always falls before the purge date.
-        If intIdx > 0 Then
-            dttFile = ParseNetworkDate(strFile.Substring(intIdx + 1, 14), #1/1/1990#, "")
+        Dim strName As String = Path.GetFileName(strFile)
+        Dim intIdx As Integer = strName.LastIndexOf("_")
+        ' A file name with no underscore, or too short after it, yields DateTime.MinValue, which
+        ' never counts as the newest backup and always falls before the purge date.
+        If intIdx > 0 AndAlso strName.Length >= intIdx + 15 Then
+            dttFile = ParseNetworkDate(strName.Substring(intIdx + 1, 14), #1/1/1990#, "")
         End If
 
         Return dttFile
