@@ -64,7 +64,7 @@ Public Class Imap4FileHandler
             Dim mailBox As New Imap4MailBoxItem(rootMailBox & dirInfo.Name)
             GetMailBoxInfo(mailBox, mailBoxDir, False)
             mailBoxes.Add(mailBox)
-            CollectMailBoxes(mailBoxes, mailBoxDir, dirInfo.Name & CStr(Server.MailBoxSeparator))
+            CollectMailBoxes(mailBoxes, mailBoxDir, rootMailBox & dirInfo.Name & CStr(Server.MailBoxSeparator))
         Next
     End Sub
 
