@@ -92,6 +92,7 @@ Public Class LocalConnection
     Private aryUsersHandled As New ArrayList                                          ' Callsigns handled by this connection
     Private lstInboundProposalsAccept As New List(Of Proposal)                        ' Inbound proposals accepted
     Private cllInboundMessageIDs As New Collection                                    ' Proposals of messages to be received
+    Private intProposedCount As Integer                                               ' Number of proposed messages awaiting confirmation
     Public Sub New(ByVal objParent As TCPConnection, ByVal strNewConnectionId As String,
                    ByVal strNewRemoteHost As String, ByVal blnRadioMessage As Boolean, ByVal blnRadioOnlyMessage As Boolean,
                    ByVal blnHFconnection As Boolean, ByVal blnLocalUserHoldArg As Boolean, ByVal blnRelayForwardingArg As Boolean)
@@ -233,9 +234,10 @@ Public Class LocalConnection
                     lmsMessage = cllOutboundMessages(intIndex)          ' Get the message corresponding to this entry
                     If intOffset = -3 Then
                         cllOutboundMessages.Remove(intIndex)
-
+                        intCount -= 1
                     End If
                 Next
+                intProposedCount = intCount
 
                 ' Send an FF if we didn't send anything
 
@@ -266,6 +268,7 @@ Public Class LocalConnection
 
             intCount = cllOutboundMessages.Count
             If intCount > 5 Then intCount = 5
+            If intCount > intProposedCount Then intCount = intProposedCount
             For intIndex As Integer = 1 To intCount
                 lmsMesssage = cllOutboundMessages(1)                        ' Always remove the first
                 If lmsMesssage.MessageId.Length Then
@@ -494,6 +497,7 @@ Public Class LocalConnection
             strResponse = objMessageInbound.SaveNewMessage(True, blnRadioNetworkRequest, blnRadioOnlyRequest, blnLocalUserHold, False, blnLocalUserHold)
             If strResponse <> "" Then
                 ErrorDisconnect(strResponse)
+                Exit Sub
             End If
 
             ' Get the next bytes 
@@ -576,6 +580,7 @@ Public Class LocalConnection
                 If intCount > 5 Then intCount = 5
                 For intIndex As Integer = 1 To intCount
                     strStage = "Send FC for pending messages 2"
+                    If intIndex > cllOutboundMessages.Count Then Exit For
                     Dim lmsMessage As LocalMessage = cllOutboundMessages(intIndex)
                     If lmsMessage Is Nothing Then
                         NewState(LocalConnection.States.B2Commands)
@@ -600,6 +605,8 @@ Public Class LocalConnection
                         For Each strCallsign As String In aryUsersHandled
                             objLocalDatabase.Delivered(lmsMessage.MessageId, strCallsign, strLoginCallsign, DeliveredVia, False)
                         Next
+                        cllOutboundMessages.Remove(intIndex)
+                        intIndex -= 1
                     End If
                 Next
 
@@ -691,7 +698,7 @@ Public Class LocalConnection
             strLoginCallsign = strText
             strRemoteBaseCallsign = GetBaseCallsign(strLoginCallsign)
             aryUsersHandled.Clear()           ' Clear the user load list.  Start with the login callsign
-            If UpdateLocalUsersTable(strLoginCallsign) And Not aryUsersHandled.Contains(strLoginCallsign) Then
+            If UpdateLocalUsersTable(strLoginCallsign, blnAutoAddLocalUsers) And Not aryUsersHandled.Contains(strLoginCallsign) Then
                 aryUsersHandled.Add(strLoginCallsign)
             End If
         End If
@@ -755,7 +762,7 @@ Public Class LocalConnection
         End If
 
         sbdLog.Length = 0
-        DecrementHFconnections()
+        If blnHFcall Then DecrementHFconnections()
 
     End Sub
     Private Sub CommandPrompt()
@@ -1690,11 +1697,11 @@ Public Class LocalConnection
                             Dim colFWs As List(Of FWentry) = ProcessFWlist(strCommand)
                             strLoginCallsign = colFWs(0).strCallsign
                             strStage = "UpdateLocalUsersTable"
-                            If UpdateLocalUsersTable(strLoginCallsign) Then aryUsersHandled(0) = strLoginCallsign ' Make the first forwarding address the primary address
+                            If UpdateLocalUsersTable(strLoginCallsign, blnAddLocal) Then aryUsersHandled(0) = strLoginCallsign ' Make the first forwarding address the primary address
                             strStage = "Check each FW"
                             For Each objItem As FWentry In colFWs
                                 If objItem.strStatus = "" Then
-                                    If UpdateLocalUsersTable(objItem.strCallsign) And Not aryUsersHandled.Contains(objItem.strCallsign) Then
+                                    If UpdateLocalUsersTable(objItem.strCallsign, blnAddLocal) And Not aryUsersHandled.Contains(objItem.strCallsign) Then
                                         aryUsersHandled.Add(objItem.strCallsign)
                                     End If
                                 Else
@@ -1705,10 +1712,11 @@ Public Class LocalConnection
 
                         Else  ' handle the second or more ;FW command
                             strStage = "Handle second or more FW"
+                            Dim blnAddLocal As Boolean = blnAutoAddLocalUsers And Not blnRadioNetworkRequest And Not blnRadioOnlyRequest And Not blnHF And Not blnHFcall And blnClientConnection
                             Dim colFWs As List(Of FWentry) = ProcessFWlist(strCommand)
                             For Each objItem As FWentry In colFWs
                                 If objItem.strStatus = "" Then
-                                    If UpdateLocalUsersTable(objItem.strCallsign) And Not aryUsersHandled.Contains(objItem.strCallsign) Then
+                                    If UpdateLocalUsersTable(objItem.strCallsign, blnAddLocal) And Not aryUsersHandled.Contains(objItem.strCallsign) Then
                                         aryUsersHandled.Add(objItem.strCallsign)
                                     End If
                                 Else
@@ -1997,7 +2005,7 @@ Public Class LocalConnection
     Private Function UpdateLocalUsersTable(ByVal strCallsign As String, Optional ByVal blnAddLocal As Boolean = False) As Boolean
 
         If strCallsign.Length < 3 Then Return False                               ' Ignore invalid or winlink callsigns
-        If Not blnHF Then objLocalDatabase.UpdateLocalUser(strCallsign, blnAutoAddLocalUsers)
+        If Not blnHF Then objLocalDatabase.UpdateLocalUser(strCallsign, blnAddLocal)
         Return True
 
     End Function
