@@ -209,8 +209,8 @@ Public Class LocalConnection
 
                         strCurrent = "Get byte"
                         Dim bytBuffer() As Byte = objMessage.B2Output(intOffset)
-                        If bytBuffer.Length < 1 Then
-                            Disconnect("bytBuffer.Length < 1")
+                        If bytBuffer.Length < 6 Then
+                            Disconnect("bytBuffer.Length < 6")
                             Exit Sub
                         End If
 
@@ -699,6 +699,7 @@ Public Class LocalConnection
                 For intN As Integer = 1 To intCount
 
                     strCurrent = "Send FC for pending messages 2"
+                    If intN > cllOutboundMessages.Count Then Exit For
                     Dim objMessage As LocalMessage = CType(cllOutboundMessages(intN), LocalMessage)
                     If objMessage Is Nothing Then
                         NewState(States.B2Commands)
@@ -735,6 +736,8 @@ Public Class LocalConnection
                         For Each userMid As String In aryUsersHandled
                             Globals.objLocalDatabase.Delivered(objMessage.MessageId, userMid, strLoginCallsign, DeliveredVia, False, strTelemetryConnectionAttemptID, "")
                         Next
+                        cllOutboundMessages.Remove(intN)
+                        intN -= 1
 
                     End If
 
@@ -959,7 +962,7 @@ Public Class LocalConnection
         CloseProtocolTimer()
 
 
-        If blnHF Or blnHFcall Then
+        If blnHFcall Then
             Globals.DecrementHFconnections()
             blnHF = False
             blnHFcall = False
@@ -2075,6 +2078,8 @@ Public Class LocalConnection
                             blnLoggedIn = True
                             If blnB2 Then
                                 NewState(States.B2Commands)
+                            Else
+                                NewState(States.ASCIICommands)
                             End If
                         ElseIf objPassword Is Nothing Then
                             Globals.UserSessionLog("RMS Relay Secure login failed. No password entry for " & strLoginCallsign & " in local database.")
@@ -2089,6 +2094,8 @@ Public Class LocalConnection
                             blnLoggedIn = True
                             If blnB2 Then
                                 NewState(States.B2Commands)
+                            Else
+                                NewState(States.ASCIICommands)
                             End If
                         End If
                     Else
