@@ -1185,7 +1185,7 @@ SaveTheMessage:
 
     Public ReadOnly Property CompressedSize As Integer
         Get
-            If bytCompressed.Length = 0 Then PackB2Message()
+            If bytCompressed.Length <= 1 Then PackB2Message()
             Return bytCompressed.Length
         End Get
     End Property
@@ -2037,7 +2037,7 @@ SaveTheMessage:
         Dim objParam As WebServiceUpdateParam = CType(objArgument, WebServiceUpdateParam)
         Dim strResponse As String = ""
         If blnIsMasterRMS Then strResponse = ProcessLocalWebServiceRequest(objParam)
-        If InternetAvailable(15) Then
+        If Not blnIsMasterRMS AndAlso InternetAvailable(15) Then
             strResponse = ProcessCMSWebServiceRequest(objParam)
         ElseIf Not blnIsMasterRMS Then
             strResponse &= "Error: Your request cannot be processed, because this RMS does not have access to a CMS." & vbCr
@@ -2054,6 +2054,7 @@ SaveTheMessage:
     Private Function ProcessLocalWebServiceRequest(objParam As WebServiceUpdateParam) As String
         Dim sw As New StringWriter
         objSQLdatabase.StartTransactions(objParam.Sender, "")
+        Try
         Dim sr As New StringReader(objParam.Body)
         Do
             Dim strLine As String = sr.ReadLine
@@ -2084,7 +2085,9 @@ SaveTheMessage:
                 End If
             End If
         Loop
-        objSQLdatabase.EndTransactions()
+        Finally
+            objSQLdatabase.EndTransactions()
+        End Try
         Return sw.ToString
     End Function
 
@@ -2098,7 +2101,7 @@ SaveTheMessage:
         For Each strArg As String In strParams
             Dim strSplit As String() = strArg.Split(CChar("="))
             If strSplit.Count <> 2 Then Continue For
-            dicArgs.Add(strSplit(0).ToLower, strSplit(1))
+            dicArgs(strSplit(0).ToLower) = strSplit(1)
         Next
         Return dicArgs
     End Function
@@ -2289,7 +2292,7 @@ ChannelFailure:
                  If OkToReply() Then
                     Dim strBody = "The message from " & Sender.RadioAddress & " to " & objToAddress.RadioAddress & " could not be routed by the " &
                                 strSiteCallsign & " RMS," & vbCr
-                    If objRouting.VerifyRMSCallsign(RMSDestination) And Not Me.Subject.ToLower.Contains("/ping/") Then
+                    If Not objRouting.VerifyRMSCallsign(RMSDestination) And Not Me.Subject.ToLower.Contains("/ping/") Then
                        strBody &= "because the MPS, " & RMSDestination & ", is not known by the " & strSiteCallsign & " RMS." & vbCrLf & vbCrLf
                     Else
                        strBody &= "because there is no radio path from " & strSiteCallsign & " to " & RMSDestination & vbCrLf & vbCrLf
@@ -2473,7 +2476,7 @@ ChannelFailure:
                    "The message was sent by " & Sender.RadioAddress & " to " &
                    strDestinationRMS & " at " & FormatDate(dttMessageDate, True) & " UTC" & vbCr
                     GenerateMessageReply("Unable to route " & strMessageType & " message to " & strDestinationRMS, strBody, blnDisplayPingMessage, blnDisplayPingMessage)
-                    GenerateTracerouteReport(strBody)
+                    If IsTraceRoute(strUCSubject) Then GenerateTracerouteReport(strBody)
                 End If
                 Return "There is no route to the destination RMS: " & strDestinationRMS
             End If
@@ -2742,6 +2745,7 @@ PingSuccess:
 
                 Case "CONTROL"
                     strReport = ProcessControlCommand(Me.Sender.RadioAddress, If(strA.Length > 1, strA(1), ""))
+                    sbResults.AppendLine("  " & strReport)
 
                 Case Else
                     sbResults.AppendLine("  Unrecognized command: " & strA(0))
@@ -2809,7 +2813,7 @@ PingSuccess:
 
         ' Special combinations where we always use routine messages for non-radio at all times.
         ' CMS always delivers with the lowest priority.
-        Dim strTopWord As String = ToAddresses(0).ToUpper
+        Dim strTopWord As String = If(ToAddresses.Length > 0, ToAddresses(0).ToUpper, "")
         If strTopWord = "INQUIRY" Or strTopWord = "OPTIONS" Or strTopWord = "QTH" Or strTopWord = "SYSTEM" And Me.Subject.ToUpper = "OPTIONS" Then
             Precedence = LocalDatabase.MessagePrecedence.enmRoutine
         End If
