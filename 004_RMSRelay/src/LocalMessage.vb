@@ -883,7 +883,7 @@ Public Class LocalMessage
             ' The buffer grows when the next write index passes its upper bound. Growth stops at
             ' index 52428799, and the limit test above keeps every write inside the array.
             If intProgress > UBound(bytCompressed) Then
-                intBufferSize = Math.Min(52428799, intBufferSize + 10000)
+                intBufferSize = Math.Min(52428799, Math.Max(intBufferSize, UBound(bytCompressed)) + 10000)
                 ReDim Preserve bytCompressed(intBufferSize)
             End If
             intBlockSize -= 1
@@ -1875,10 +1875,11 @@ Public Class LocalMessage
         '
         'length of header (+2 for Nul at end of subject and offset)
         '
+        If Subject.Length + strOffset.Length + 2 > 255 Then Return False
         bytFormatted(intProgress) = CByte(Subject.Length + strOffset.Length + 2)
         ' This is the count BinaryInput spends: the subject and offset lengths plus the two NULs.
-        ' It sits outside the Try, so a subject and offset longer than 253 characters together
-        ' throw an OverflowException out of this method.
+        ' A subject and offset longer than 253 characters together do not fit in this byte, so
+        ' the frame is refused before it is written.
         intProgress += 1
         '
         'put the subject into the output array, one byte per subject letter
@@ -2021,7 +2022,7 @@ Public Class LocalMessage
     ''' </summary>
     Public ReadOnly Property CompressedSize() As Integer
         Get
-            If bytCompressed.Length = 0 Then PackB2Message()
+            If bytCompressed.Length <= 1 Then PackB2Message()
             Return bytCompressed.Length
         End Get
     End Property
@@ -2100,7 +2101,7 @@ Public Class LocalMessage
                 For Each attachment As Attachment In Attachments
                     intSize += 2 + attachment.Image.Length
                 Next
-                ReDim Preserve bytUncompressed(intSize)
+                ReDim Preserve bytUncompressed(intSize - 1)
 
                 For Each attachment As Attachment In Attachments
                     '
@@ -3213,7 +3214,7 @@ Public Class LocalMessage
                 If OkToReply() Then
                     Dim strData As String
                     strData = "The message from " & Sender.RadioAddress & " to " & objToAddress.RadioAddress & " could not be routed by the " & strSiteCallsign & " RMS," & vbCr
-                    If objRouting.VerifyRMSCallsign(RMSDestination) And Not Subject.ToLower.Contains("/ping/") Then
+                    If Not objRouting.VerifyRMSCallsign(RMSDestination) And Not Subject.ToLower.Contains("/ping/") Then
                         strData = strData & "because the MPS, " & RMSDestination & ", is not known by the " & strSiteCallsign & " RMS." & vbCr & vbCr
                     Else
                         strData = strData & "because there is no radio path from " & strSiteCallsign & " to " & RMSDestination & vbCr & vbCr
@@ -3356,7 +3357,7 @@ Public Class LocalMessage
     ''' at once, with IPING and traceroute replies going by the Internet path. Addressed to another
     ''' callsign, that callsign becomes the MPS: it is checked for reachability and the message is
     ''' queued radio-only to it. No routing object, or no route, returns an error text; with no
-    ''' route a reply and a traceroute report also go out when OkToReply allows.
+    ''' route a reply, and for a traceroute a traceroute report, also go out when OkToReply allows.
     ''' </summary>
     Private Function SavePingOrControlMessage(objToAddress As LocalAddress, blnControl As Boolean, blnRadioOnly As Boolean) As String
         '
@@ -3397,7 +3398,7 @@ Public Class LocalMessage
                     ' blnSendReply is still True in this branch, so the error reply is both
                     ' force-routed and radio-only.
                     GenerateMessageReply("Unable to route " & strType & " message to " & strDestinationMPS, strData, blnSendReply, blnSendReply, "")
-                    GenerateTracerouteReport(strData)
+                    If IsTraceRoute(strSubject) Then GenerateTracerouteReport(strData)
                 End If
                 Return "There is no route to the destination RMS: " & strDestinationMPS
             End If
@@ -3452,9 +3453,9 @@ Public Class LocalMessage
         If Sender.RadioAddress.ToUpper = "SYSTEM" Then
             Precedence = LocalDatabase.MessagePrecedence.enmRoutine
         End If
-        ' Requires at least one To address, because ToAddresses returns an empty array when there
-        ' is none and index 0 then throws.
-        Dim strTo As String = ToAddresses(0).ToUpper
+        ' With no To address, strTo is empty, because ToAddresses returns an empty array when
+        ' there is none.
+        Dim strTo As String = If(cllToAddresses.Count > 0, ToAddresses(0).ToUpper, "")
         ' And binds tighter than Or, so the OPTIONS subject test applies only to SYSTEM.
         If strTo = "INQUIRY" Or strTo = "OPTIONS" Or strTo = "QTH" Or strTo = "SYSTEM" And Subject.ToUpper = "OPTIONS" Then
             Precedence = LocalDatabase.MessagePrecedence.enmRoutine
@@ -3498,7 +3499,7 @@ Public Class LocalMessage
     ''' </summary>
     Public ReadOnly Property UncompressedSize() As Integer
         Get
-            If bytUncompressed.Length = 0 Then PackB2Message()
+            If bytUncompressed.Length <= 1 Then PackB2Message()
             Return bytUncompressed.Length
         End Get
     End Property
