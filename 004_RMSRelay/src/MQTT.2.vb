@@ -25,7 +25,7 @@ Public Class MQTT
     Public Function Connect(ByVal strTopic() As String) As Boolean
         Try
             SyncLock mqttLock
-                client = New MqttClient(strHost)
+                client = New MqttClient(strHost, intPort)
                 AddHandler client.MqttMsgPublishReceived, AddressOf client_MqttMsgPublishReceived
                 AddHandler client.MqttMsgSubscribed, AddressOf client_MqttMsgSubscribed
                 AddHandler client.MqttMsgUnsubscribed, AddressOf client_MqttMsgUnsubscribed
