@@ -36,6 +36,7 @@ Public Class MailIMAPMain
 
     Private _timerCallbackBusy As Boolean
     Private _disposed As Boolean
+    Private _handlersRemoved As Boolean
 
     Sub New()
 
@@ -71,6 +72,21 @@ Public Class MailIMAPMain
 
         EmailLog("Starting IMAP server.  Listening on " + strSmtpIPAddress + " IP.  Port " + intImapPort.ToString, False)
 
+        If _handlersRemoved Then
+            AddHandler _imapServer.ConnectionAccepted, AddressOf OnConnectionAccepted
+            AddHandler _imapServer.ConnectionClosed, AddressOf OnConnectionClosed
+            AddHandler _imapServer.CommandReceived, AddressOf OnCommandReceived
+            AddHandler _imapServer.ResponseSent, AddressOf OnResponseSent
+            AddHandler _imapServer.Authenticate, AddressOf OnAuthenticate
+            AddHandler _imapServer.ConnectionRead, AddressOf OnConnectionRead
+            AddHandler _imapServer.ServerError, AddressOf OnServerError
+
+            _mailboxHandler = New MailboxHandler()
+            _mailboxHandler.Server = _imapServer
+
+            _handlersRemoved = False
+        End If
+
         _imapServer.Start()
 
         _running = True
@@ -92,6 +108,7 @@ Public Class MailIMAPMain
         RemoveHandler _imapServer.Authenticate, AddressOf OnAuthenticate
         RemoveHandler _imapServer.ConnectionRead, AddressOf OnConnectionRead
         RemoveHandler _imapServer.ServerError, AddressOf OnServerError
+        _handlersRemoved = True
 
         If Not IsNothing(_mailboxHandler) Then _mailboxHandler.CleanEventHandlers()
 
@@ -132,7 +149,7 @@ Public Class MailIMAPMain
 
         Else
             cData = New ConnectionData()
-            cData.RemoteHost = e.Connection.IP.ToString()
+            cData.RemoteHost = e.Connection.PeerIP.ToString()
             'Save current connection data: remote host, test result so far..
             e.Connection.Data = cData
 
