@@ -360,7 +360,7 @@ Public Class MailboxHandler
                         End If
 
                         ImapTrace("IMAP Set Message Flags MID=" + lItem.Name + " UID=" + CStr(lItem.UID) + " Old Flags=" + lItem.Flags.ToString + "; New Flags=" + item.Flags.ToString)
-                        If (lItem.Flags And MailMessageFlags.Deleted) <> 0 And e.MailBox.ToUpper = "INBOX" Then
+                        If (item.Flags And MailMessageFlags.Deleted) <> 0 And e.MailBox.ToUpper = "INBOX" Then
                             ImapTrace("IMAP Delete flag set for message " + lItem.Name + " in " + fu + ":" + e.MailBox)
                             objLocalDatabase.RemoveMessage(lItem.Name, True)
                         ElseIf (lItem.Flags And MailMessageFlags.Seen) = 0 And (item.Flags And MailMessageFlags.Seen) <> 0 Then
