@@ -221,6 +221,7 @@ Partial Public Class Main
         strForwardingEmail = objINIFile.GetString("Properties", "Forwarding Email", "")
         blnRepeatForwardingSound = objINIFile.GetBoolean("Properties", "Repeat forward pending sound", False)
         blnStorePartialMessages = objINIFile.GetBoolean("Properties", "Store partial messages", True)
+        If blnStorePartialMessages AndAlso Not Directory.Exists(strPartialsDirectory) Then Directory.CreateDirectory(strPartialsDirectory)
         blnFlagHFcalls = objINIFile.GetBoolean("Properties", "Flag HF Calls", False)
         blnEnableForwardToCMS = objINIFile.GetBoolean("Properties", "Enable forward to CMS", blnEnableForwardToCMS)
         blnAutoForwardToCMS = objINIFile.GetBoolean("Properties", "Auto forward to a CMS", blnAutoForwardToCMS)
@@ -353,13 +354,15 @@ Partial Public Class Main
     Private Sub DisplayMessageMethod(ByVal objEntry As MessageEntry)
         ' At most 4 messages wait at once. Further messages are dropped, not shown. Only one
         ' display thread runs at a time.
-        If queDisplayMessage.Count < 4 Then
-            queDisplayMessage.Enqueue(objEntry)
-            If thrDisplayMessage Is Nothing Then
-                thrDisplayMessage = New Thread(AddressOf DisplayMessageThread)
-                thrDisplayMessage.Start()
+        SyncLock queDisplayMessage
+            If queDisplayMessage.Count < 4 Then
+                queDisplayMessage.Enqueue(objEntry)
+                If thrDisplayMessage Is Nothing Then
+                    thrDisplayMessage = New Thread(AddressOf DisplayMessageThread)
+                    thrDisplayMessage.Start()
+                End If
             End If
-        End If
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -370,12 +373,17 @@ Partial Public Class Main
     Private Sub DisplayMessageThread()
         '  This thread displays message boxes
 
-        While queDisplayMessage.Count > 0
-            objCurrentMainMessage = queDisplayMessage.Dequeue
+        While True
+            SyncLock queDisplayMessage
+                If queDisplayMessage.Count = 0 Then
+                    thrDisplayMessage = Nothing
+                    Exit While
+                End If
+                objCurrentMainMessage = queDisplayMessage.Dequeue
+            End SyncLock
             MessageBox.Show(objCurrentMainMessage.Text, objCurrentMainMessage.Caption, objCurrentMainMessage.Buttons, objCurrentMainMessage.Icon, objCurrentMainMessage.DefaultButton, objCurrentMainMessage.Options)
             objCurrentMainMessage = Nothing
         End While
-        thrDisplayMessage = Nothing
     End Sub
 
     Private Sub AbortDisplayMessage()
