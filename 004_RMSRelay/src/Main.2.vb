@@ -412,15 +412,17 @@ Partial Public Class Main
 
     Private Sub DisplayMessageMethod(objEntry As MessageEntry)
         ' At most four messages wait at once; further ones are dropped silently.
-        If queDisplayMessage.Count >= 4 Then Return
-        queDisplayMessage.Enqueue(objEntry)
-        ' A running display thread picks up the new entry in its loop, so no second thread is
-        ' started.
-        If thrDisplayMessage IsNot Nothing Then Return
+        SyncLock queDisplayMessage
+            If queDisplayMessage.Count >= 4 Then Return
+            queDisplayMessage.Enqueue(objEntry)
+            ' A running display thread picks up the new entry in its loop, so no second thread is
+            ' started.
+            If thrDisplayMessage IsNot Nothing Then Return
 
-        thrDisplayMessage = New Thread(AddressOf DisplayMessageThread)
-        thrDisplayMessage.IsBackground = True
-        thrDisplayMessage.Start()
+            thrDisplayMessage = New Thread(AddressOf DisplayMessageThread)
+            thrDisplayMessage.IsBackground = True
+            thrDisplayMessage.Start()
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -429,8 +431,14 @@ Partial Public Class Main
     ''' lets the next enqueue start a new thread.
     ''' </summary>
     Private Sub DisplayMessageThread()
-        Do While queDisplayMessage.Count > 0
-            objCurrentMainMessage = DirectCast(queDisplayMessage.Dequeue(), MessageEntry)
+        Do
+            SyncLock queDisplayMessage
+                If queDisplayMessage.Count = 0 Then
+                    thrDisplayMessage = Nothing
+                    Exit Do
+                End If
+                objCurrentMainMessage = DirectCast(queDisplayMessage.Dequeue(), MessageEntry)
+            End SyncLock
             MessageBox.Show(objCurrentMainMessage.Text, _
                             objCurrentMainMessage.Caption, _
                             objCurrentMainMessage.Buttons, _
@@ -439,7 +447,6 @@ Partial Public Class Main
                             objCurrentMainMessage.Options)
             objCurrentMainMessage = Nothing
         Loop
-        thrDisplayMessage = Nothing
     End Sub
 
 #Region " WinAPI "
@@ -640,7 +647,6 @@ Partial Public Class Main
             KillThread(thrPostVersion)
             KillThread(thrMessageTrace)
             KillThread(thrEventUpload)
-            KillThread(thrLogEntry)
             KillThread(thrOfflineWatch)
             AbortDisplayMessage()
             StopSFIUpdate()
