@@ -39,8 +39,10 @@ Partial Public Class Main
             dlgOpen.Multiselect = True
             If dlgOpen.ShowDialog = Windows.Forms.DialogResult.OK Then
                 Try
-                    ' Opens the file with the program Windows has registered for .log files.
-                    Diagnostics.Process.Start(dlgOpen.FileName)
+                    ' Opens each selected file with the program Windows has registered for .log files.
+                    For Each strFile As String In dlgOpen.FileNames
+                        Diagnostics.Process.Start(strFile)
+                    Next
                 Catch
 
                     MsgBox(Err.Description, MsgBoxStyle.Information)
@@ -127,7 +129,9 @@ Partial Public Class Main
             dlgOpen.Multiselect = True
             If dlgOpen.ShowDialog = Windows.Forms.DialogResult.OK Then
                 Try
-                    Diagnostics.Process.Start(dlgOpen.FileName)
+                    For Each strFile As String In dlgOpen.FileNames
+                        Diagnostics.Process.Start(strFile)
+                    Next
                 Catch
 
                     MsgBox(Err.Description, MsgBoxStyle.Information)
@@ -153,7 +157,9 @@ Partial Public Class Main
             dlgOpen.Multiselect = True
             If dlgOpen.ShowDialog = Windows.Forms.DialogResult.OK Then
                 Try
-                    Diagnostics.Process.Start(dlgOpen.FileName)
+                    For Each strFile As String In dlgOpen.FileNames
+                        Diagnostics.Process.Start(strFile)
+                    Next
                 Catch
 
                     MsgBox(Err.Description, MsgBoxStyle.Information)
