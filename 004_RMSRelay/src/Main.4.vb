@@ -943,7 +943,7 @@ Partial Public Class Main
                         QueueSendSiteParameters("Main - Station report flag set", True)
 
                     ElseIf Not blnIsMasterRMS And Now.Day <> intSiteRadioReportLastDay AndAlso SendStationReportsViaRadio() Then
-                        If Now.Hour * intBandHoldEvaluationSeconds + Now.Minute >= intRadioReportTime Then
+                        If Now.Hour * 60 + Now.Minute >= intRadioReportTime Then
                             blnSendStationReportViaRadio = False
                             QueueSendSiteParameters("Send daily station report", True)
                         End If
