@@ -66,9 +66,9 @@ Partial Public Class Main
                             End If
                         End If
                     Catch
-                        ' If WatchPing throws before any rescheduling line runs, dttNextWatchPing
-                        ' stays in the past, so the next call tries again at once.
+                        ' If WatchPing throws, the next attempt is 30 minutes later.
                         Exception("Exception on WatchPing: " & Err.Description, False)
+                        dttNextWatchPing = DateTime.UtcNow.AddMinutes(30)
                     End Try
                 Else
                     ' No connection counts as a ping error, and the next attempt is 30 minutes
@@ -173,6 +173,10 @@ Partial Public Class Main
             objSFIhelper.Close()
         Catch
             Exception("Main.ThreadUpdateSFI exception: " & Err.Description, False)
+            Try
+                If objSFIhelper IsNot Nothing Then objSFIhelper.Close()
+            Catch
+            End Try
         End Try
         ' Reached after both the normal path and the Catch, so the helper and thread references
         ' are always released here.
@@ -626,6 +630,7 @@ Partial Public Class Main
             Exit Sub
         End If
         blnBusy = True
+        Try
         'Scan the message queue if needed
         If RadioNetworkNode() Then
             If blnAutoNetworkEnable Then
@@ -681,7 +686,9 @@ Partial Public Class Main
             DebugRouting("A Telnet session is needed.  Session type = " & enmSessionType.ToString)
             DoAutomaticTelnetSend(enmSessionType)
         End If
-        blnBusy = False
+        Finally
+            blnBusy = False
+        End Try
     End Sub
     ''' <summary>
     ''' Clears the Telnet pending flags, so later passes do not relaunch until a new scan sets them
