@@ -640,8 +640,8 @@ Partial Public Class Main
             fw.dwTimeout = 500
 
 
-            fw.cbSize = Runtime.InteropServices.Marshal.SizeOf(fw)
             fw.cbSize = 20
+            fw.cbSize = Runtime.InteropServices.Marshal.SizeOf(fw)
             Return FlashWindowEx(fw)
         Catch
             Return False
