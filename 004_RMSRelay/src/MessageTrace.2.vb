@@ -19,7 +19,7 @@ Public Class MessageTrace
             ' The queue is drained only while logging exists, the internet is reachable and the
             ' program is not closing. Otherwise items stay queued and are retried after the 500 ms
             ' sleep.
-            Do While queMessageTrace.Count > 0 AndAlso (objLogging IsNot Nothing And objWL2KInterop.HaveInternetConnection("Relay:MessageTraceThread", False) And Not blnProgramClosing)
+            Do While queMessageTrace.Count > 0 AndAlso (objLogging IsNot Nothing AndAlso objWL2KInterop IsNot Nothing AndAlso objWL2KInterop.HaveInternetConnection("Relay:MessageTraceThread", False) AndAlso Not blnProgramClosing)
                 Dim strXml As String = CStr(queMessageTrace.Dequeue())
                 If IsNothing(strXml) Then Exit Do
 
@@ -76,8 +76,8 @@ Public Class MessageTrace
                 End If
 
                 strLines = File.ReadAllLines(strDataDirectory & "PendingEvents.dat")
-                ' The file is deleted before sending. A line that fails to write is reported but
-                ' not saved again.
+                ' The file is deleted before sending. A line that fails to write is reported and
+                ' appended to the file again for a later upload.
                 File.Delete(strDataDirectory & "PendingEvents.dat")
 
                 For Each strLine As String In strLines
@@ -88,6 +88,10 @@ Public Class MessageTrace
                         End If
                     Catch
                         Exception("Exception writing message trace to system log: " & Err.Description, False)
+                        Try
+                            AppendFileText(strDataDirectory & "PendingEvents.dat", strLine & vbCrLf)
+                        Catch
+                        End Try
                     End Try
                 Next
 
