@@ -85,8 +85,9 @@ Public Class MessageTrace
     Private Sub MessageTraceThread()
         While Not blnProgramClosing
 
-            While queMessageTrace.Count > 0 AndAlso (Not objLogging Is Nothing And _
-            objWL2KInterop.HaveInternetConnection("Relay:MessageTraceThread", False) And _
+            While queMessageTrace.Count > 0 AndAlso (Not objLogging Is Nothing AndAlso _
+            Not objWL2KInterop Is Nothing AndAlso _
+            objWL2KInterop.HaveInternetConnection("Relay:MessageTraceThread", False) AndAlso _
             Not blnProgramClosing)
 
                 Dim strXml As String = queMessageTrace.Dequeue
