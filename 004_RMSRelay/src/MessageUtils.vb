@@ -184,6 +184,7 @@ Public Class MessageUtils
             objLocalDatabase.AddMessage(objRegisterEntry, objDestination, False, True, msg, False)
         Catch ex As Exception
             ImapTrace("IMAP SaveMessage exception: " & ex.Message)
+            Throw
         End Try
 
     End Sub
