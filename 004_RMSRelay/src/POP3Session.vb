@@ -212,7 +212,7 @@ Public Class POP3Session
             ' For "RETR 3" plus CRLF, the length is 8 and Mid(5, 2) gives " 3", which trims to
             ' "3". For "QUIT" plus CRLF, the length is 6 and the parameter is "". Three-letter
             ' verbs such as TOP give "TOP" after trimming.
-            strParameter = Trim(Strings.Mid(strInputStream, 5, strInputStream.Length - 6))
+            strParameter = Trim(Strings.Mid(strInputStream, 5, Math.Max(0, strInputStream.Length - 6)))
         Else
             ' No newline character yet, we must not yet have all of the command.. save for later
             strCommandBuffer = strCommandBuffer & strInputStream
