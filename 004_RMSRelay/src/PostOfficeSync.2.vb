@@ -117,6 +117,8 @@ Public Class PostOfficeSync
 
         tmrTimeout.Stop()
 
+        Try
+
         ' Check for timed out incoming connections
 
         For I = 0 To aryPoIncomingSessions.GetUpperBound(0)
@@ -140,11 +142,12 @@ Public Class PostOfficeSync
         For Each objStation As KeyValuePair(Of String, RMSDatabaseLib.RMSDatabaseLib.PoSyncStation) In dicPoSyncStations
             Dim objInfo As RMSDatabaseLib.RMSDatabaseLib.PoSyncStation = objStation.Value
 
-            If Not IsNothing(objInfo.thrOutgoingThread) Then
+            Dim thrOutgoing As Threading.Thread = objInfo.thrOutgoingThread
+            If Not IsNothing(thrOutgoing) Then
                 If objInfo.dttOutgoingSessionStart < Date.UtcNow.AddMinutes(-1 * intSessionTimeout) Then
 
                     Globals.PoSyncLog("Main: Outgoing session timeout sending to " & objInfo.strCallsign)
-                    objInfo.thrOutgoingThread.Abort()
+                    thrOutgoing.Abort()
                     Threading.Thread.Sleep(100)
                     objInfo.thrOutgoingThread = Nothing
                 End If
@@ -165,8 +168,9 @@ Public Class PostOfficeSync
             dttLastCheckPendingIncoming = Date.UtcNow
         End If
 
-
-        tmrTimeout.Start()
+        Finally
+            tmrTimeout.Start()
+        End Try
 
     End Sub
 
@@ -678,7 +682,7 @@ Public Class PostOfficeSync
 
                 ' See if we are using the old delivery system.  If so, convert it.
                 If stcDest.DeliveredVia = MessageDeliveryMethod.Unspecified Then
-                    Dim blnSendToCMS As Boolean = Convert.ToBoolean(.ValueOf("SendToCMS", ""))
+                    Dim blnSendToCMS As Boolean = Convert.ToBoolean(.ValueOf("SentToCMS", ""))
                     Dim blnSentViaRadio As Boolean = Convert.ToBoolean(.ValueOf("SentViaRadio", ""))
 
                     If blnSendToCMS = True Then
@@ -927,7 +931,7 @@ Public Class PostOfficeSync
         ' Look up if we have another station running on this IP/port
         Dim strOldStation As String = LookupPoStationByIP(strAddress, intPort)
 
-        If strOldStation <> "" And strOldStation <> strCallsign Then
+        If strOldStation <> "" And strOldStation <> strCallsign And (enmPoSyncRequestAction = PoSyncRequestAction.Allow Or dicPoSyncStations.ContainsKey(strCallsign)) Then
             ' We found another old station listening on the same IP/port.  Therefore, the older station needs to be purged.
             objSQLdatabase.PoSyncRemoveStation(strOldStation)
             If dicPoSyncStations.ContainsKey(strOldStation) = True Then dicPoSyncStations.Remove(strOldStation)
@@ -965,7 +969,7 @@ Public Class PostOfficeSync
 
         Else
             ' This is a NEW sync request.  We will process it by the value of the sync request action setting
-            If enmPoSyncRequestAction = PoSyncRequestAction.Allow Or blnSameIP = True Then
+            If enmPoSyncRequestAction = PoSyncRequestAction.Allow Then
                 ' Yes, add this guy!
 
                 ' build a new station record
