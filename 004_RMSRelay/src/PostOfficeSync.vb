@@ -22,6 +22,13 @@ Public Class PostOfficeSync
     Private objPoSessionsLock As New Object
 
     Private intStopThread As Integer = 0
+    Private hshStopThreads As New HashSet(Of Thread)
+
+    Private Function StopRequestedForThisThread() As Boolean
+        SyncLock hshStopThreads
+            Return hshStopThreads.Contains(Thread.CurrentThread)
+        End SyncLock
+    End Function
     Private Property blnStopThread() As Boolean
         Get
             Return ReadInterlockedBoolean(intStopThread)
@@ -183,7 +190,9 @@ Public Class PostOfficeSync
                         If Not IsNothing(objStation.thrOutgoingThread) Then
                             If objStation.dttOutgoingSessionStart < DateTime.UtcNow.AddMinutes(-intSessionTimeout) Then
                                 PoSyncLog("Main: Outgoing session timeout sending to " & objStation.strCallsign, False)
-                                blnStopThread = True
+                                SyncLock hshStopThreads
+                                    hshStopThreads.Add(objStation.thrOutgoingThread)
+                                End SyncLock
                                 Thread.Sleep(100)
                                 objStation.thrOutgoingThread = Nothing
                             End If
@@ -383,7 +392,7 @@ Public Class PostOfficeSync
             Dim objOutSession As New PostOfficeSyncOutgoing(objStation, objInfo.enmAction)
 
             '  Wait for the session to finish
-            Do Until objOutSession.Finished Or blnMainClosing Or blnStopThread
+            Do Until objOutSession.Finished Or blnMainClosing Or blnStopThread Or StopRequestedForThisThread()
                 Thread.Sleep(100)
             Loop
 
@@ -407,6 +416,9 @@ Public Class PostOfficeSync
 
         Finally
 
+            SyncLock hshStopThreads
+                hshStopThreads.Remove(Thread.CurrentThread)
+            End SyncLock
             objStation.thrOutgoingThread = Nothing
 
         End Try
@@ -572,7 +584,14 @@ Public Class PostOfficeSync
                 Dim bytMIME As Byte() = objSQLdatabase.GetTransactionMIME("", strTransactionID)
                 Dim strReceivedFrom As String = objSQLdatabase.GetReceivedFrom(strTransactionID)
 
-                ProcessTransaction(strTransactionID, strXml, bytMIME, strReceivedFrom)
+                Try
+                    ProcessTransaction(strTransactionID, strXml, bytMIME, strReceivedFrom)
+                Catch
+                    PoSyncLog("Main: Error processing incoming transaction " & strTransactionID & " -- " & Err.Description, False)
+                    '  Mark it processed so we won't keep hitting the problem
+                    objSQLdatabase.DeleteTransaction("", strTransactionID)
+                    Continue For
+                End Try
 
                 '  Mark this as the last transaction that this receiver processed
                 '  This prevents an echo since the station won't know that it
@@ -776,7 +795,7 @@ Public Class PostOfficeSync
             stcDestination.DeliveredVia = CType(objNext.ValueOf("DeliveredVia", "-1"), MessageDeliveryMethod)
             If stcDestination.DeliveredVia = MessageDeliveryMethod.Unspecified Then
                 '  Might be from an older version of the Xml
-                Dim blnCMS As Boolean = Convert.ToBoolean(objNext.ValueOf("SendToCMS", ""))
+                Dim blnCMS As Boolean = Convert.ToBoolean(objNext.ValueOf("SentToCMS", ""))
                 Dim blnRadio As Boolean = Convert.ToBoolean(objNext.ValueOf("SentViaRadio", ""))
                 If blnCMS Then
                     stcDestination.DeliveredVia = MessageDeliveryMethod.CMS
@@ -970,7 +989,7 @@ Public Class PostOfficeSync
         '  connects to us as.
 
         Dim strExistingCallsign As String = LookupPoStationByIP(strIPAddress, intIPPort)
-        If strExistingCallsign <> "" And strExistingCallsign <> strCallsignOfRequester Then
+        If strExistingCallsign <> "" And strExistingCallsign <> strCallsignOfRequester And enmPoSyncRequestAction = PoSyncRequestAction.Allow Then
             '  It's the same IP and Port but different callsigns.
             '  Use general principle that we believe the last lookup
             '  Delete the whole old entry
@@ -1017,7 +1036,7 @@ Public Class PostOfficeSync
                 Return
             End If
 
-            objSQLdatabase.UpdateLastIncoming(strCallsignOfRequester, DateTime.Now)
+            objSQLdatabase.UpdateLastIncoming(strCallsignOfRequester, DateTime.UtcNow)
 
             '  Queue a message to the requester notifying them
             '  that we have verified their entry
@@ -1048,7 +1067,7 @@ Public Class PostOfficeSync
                     dicPoSyncStations.Add(strCallsignOfRequester, objStation)
                 End SyncLock
 
-                objSQLdatabase.UpdateLastIncoming(strCallsignOfRequester, DateTime.Now)
+                objSQLdatabase.UpdateLastIncoming(strCallsignOfRequester, DateTime.UtcNow)
 
                 '  Queue a message to the requester notifying them
                 '  that we have added their entry to our master list
