@@ -183,6 +183,8 @@ Public Class PostOfficeSyncOutgoing
         Select Case enmPoOutgoingState
             Case PoOutgoingStates.NeedToConnect
                 ConnectToPoServer()
+            Case PoOutgoingStates.SendNextTransaction
+                SendNextTransaction()
             Case PoOutgoingStates.Connecting
                 ' The 30 second limit is counted from ConnectToPoServer and is enforced here,
                 ' separately from the component's own Timeout.
@@ -553,8 +555,7 @@ Public Class PostOfficeSyncOutgoing
             ' send response.
             enmPoOutgoingState = PoOutgoingStates.SendingTransaction
             StartReadingRequest()
-            SendData(bytTransactionToSend)
-            intTransactionsSent += 1
+            If SendData(bytTransactionToSend) Then intTransactionsSent += 1
         Else
             intTransactionsRejected += 1
             If blnPoSyncTrace Then
@@ -612,6 +613,13 @@ Public Class PostOfficeSyncOutgoing
                 PoSyncLog("Outgoing: Closing connection to " & strStationCallsign, False)
             End If
             objServerConnection.Disconnect()
+        End If
+        If objServerConnection IsNot Nothing Then
+            RemoveHandler objServerConnection.OnConnected, AddressOf OnConnected
+            RemoveHandler objServerConnection.OnDataIn, AddressOf OnDataIn
+            RemoveHandler objServerConnection.OnDisconnected, AddressOf OnDisconnected
+            RemoveHandler objServerConnection.OnError, AddressOf OnError
+            objServerConnection.Dispose()
         End If
         objServerConnection = Nothing
         blnConnected = False
@@ -705,6 +713,7 @@ Public Class PostOfficeSyncOutgoing
         Catch
             Globals.Exception("Outgoing: Error sending data: " & Err.Description, False)
             PoSyncLog("Error sending data: " & Err.Description, False)
+            SetFinalResult("Error sending data: " & Err.Description)
             EndSession()
             Return False
         End Try
