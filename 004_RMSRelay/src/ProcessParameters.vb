@@ -301,6 +301,7 @@ Public Class ProcessParameters
 
             If UseSQLdatabase() Then
                 strError = objSQLdatabase.PostGatewayChannelRecord(strRMSBaseCallsign, strCallsign, strGridSquare, intFrequency, intMode, "600", 100, 25, 0, 0, strHours, strServiceCode)
+                If strError <> "" Then RoutingLog("Error reporting Trimode channel " & strCallsign & ": " & strError, False)
             Else
                 strError = objWL2KInterop.PostGatewayChannelRecord(strRMSBaseCallsign, strCallsign, strGridSquare, intFrequency, intMode, 600, 100, 25, 0, 0, strHours, strServiceCode)
                 If strError <> "" Then Return "Error reporting Trimode channel " & strCallsign & ": " & strError
@@ -330,7 +331,8 @@ Public Class ProcessParameters
         objChannelList = objPacketChannels.Find("channels")
         If objChannelList Is Nothing Then Return ""
         For Each objPacketChannel In objChannelList.Elements("")
-            ProcessPacketChannel(objPacketChannel, strRMSCallsign, strRMSGridSquare, strRMSServiceCode)
+            Dim strError As String = ProcessPacketChannel(objPacketChannel, strRMSCallsign, strRMSGridSquare, strRMSServiceCode)
+            If strError <> "" Then RoutingLog(strError, False)
         Next
 
         Return ""
@@ -354,13 +356,13 @@ Public Class ProcessParameters
         strBaudRate = objChan.ValueOf("baud_rate", "")
         strMode = objChan.ValueOf("mode", "")
         If strCallsign = "" Or strFrequency = "" Or strBaudRate = "" Or strMode = "" Then Return ""
-        intBaudRate = Convert.ToInt32(strBaudRate)
+        If Not Integer.TryParse(strBaudRate, intBaudRate) Then Return ""
 
         ' Check to see if this is a HF MARS callsign
         Dim blnIsMARSCallsign As Boolean = objWL2KInterop.IsValidMARSCallsign(strCallsign)
 
         ' Determine the mode of the user's channel
-        intMode = Convert.ToInt32(strMode)
+        If Not Integer.TryParse(strMode, intMode) Then Return ""
         intFrequency = 0
         If IsNumeric(strFrequency) Then intFrequency = CInt(strFrequency)
 
@@ -450,7 +452,7 @@ Public Class ProcessParameters
 
         Dim strError As String
 
-        If UseSQLdatabase() Then objSQLdatabase.RegisterRMSRelay(strCallsign, strVersion, strOptions, strSiteServiceCodes, strGridSquare)
+        If UseSQLdatabase() Then objSQLdatabase.RegisterRMSRelay(strCallsign, strVersion, strOptions, strSiteServiceCodes, strSiteGridSquare)
 
 
         ' Report the RMS Relay version only if we are an active node.
