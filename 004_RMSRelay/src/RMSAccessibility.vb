@@ -57,6 +57,8 @@ Public Class RMSAccessibility
         ' Places the caret at the start with nothing selected.
         txtRMSlist.Select(0, 0)
 
+        Me.Cursor = Cursors.Default
+
     End Sub
     ''' <summary>
     ''' Rounds to whole minutes using half-to-even rounding. For example 1565 minutes gives
