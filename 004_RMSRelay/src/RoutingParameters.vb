@@ -28,6 +28,11 @@ Public Class RoutingParameters
     End Sub
 
     Private Sub btnSave_Click(sender As Object, e As EventArgs) Handles btnSave.Click
+        Dim intParsed As Integer
+        If Not Integer.TryParse(txtMinPathQuality.Text.Trim, intParsed) OrElse Not Integer.TryParse(txtMaxCallHistoryBias.Text.Trim, intParsed) OrElse Not Integer.TryParse(txtMinPathReliability.Text.Trim, intParsed) Then
+            MessageBox.Show("Please enter whole numbers for path quality, path reliability and call history bias.")
+            Return
+        End If
         ' This local shadows the global of the same name, hence the Globals prefix below. Unless
         ' the override is set, the value is clamped to 10 to 90, so 5 becomes 10.
         Dim intMinPathQuality As Integer = Convert.ToInt32(txtMinPathQuality.Text.Trim)
@@ -67,7 +72,7 @@ Public Class RoutingParameters
 
         Dim bln As Boolean
 
-        bln = objRouting.SetIntParameter("MAX CALL HISTORY BIAS", intMaxCallHistoryBias)
+        bln = objRouting Is Nothing OrElse objRouting.SetIntParameter("MAX CALL HISTORY BIAS", intMaxCallHistoryBias)
         If Not bln Then
             RoutingLog("Unrecognized parameter: MAX CALL HISTORY BIAS", True)
         End If
@@ -94,12 +99,13 @@ Public Class RoutingParameters
 
         ' Post office and local store modes skip the propagation matrix prompt.
         If Not enmOperatingMode = OperatingMode.PostOffice And Not enmOperatingMode = OperatingMode.LocalStore Then
-            Dim frmAskMake As New AskMakePropagationMatrix
+            Using frmAskMake As New AskMakePropagationMatrix
             frmAskMake.ShowDialog()
             If frmAskMake.Result = DialogResult.Yes Then
                 SchedulePropagationUpdate(30)
                 MessageBox.Show("A propagation matrix build will start in about 30 seconds.")
             End If
+            End Using
 
         End If
 
