@@ -91,6 +91,7 @@ Public Class SMTPSession
     Public Sub DataIn(strText As String)
         Dim strResponse As String
 
+        dttSessionStart = Now.AddMinutes(5)
         strResponse = Protocol(strText)
         If strResponse <> "" Then
             If blnSmtpTrace Then SmtpLog("Send: " & strResponse)
@@ -342,7 +343,7 @@ Public Class SMTPSession
     '   and fix the message content in the same way so the client will see the message content after
     '   conversion on the client side.
     Private Function FixRadioOnlyTo(strMessage As String) As String
-        Dim foo As Integer = strMessage.ToLower.IndexOf("to: ")
+        Dim foo As Integer = (vbLf & strMessage.ToLower).IndexOf(vbLf & "to: ")
         If foo < 0 Then
             Return strMessage
         End If
@@ -354,10 +355,7 @@ Public Class SMTPSession
         Dim addr As String = strMessage.Substring(start, finish - start)
         strMessage = RemoveCharacters(strMessage, start, addr.Length)
         While True
-            Dim b As Integer = addr.ToUpper.IndexOf("-R")
-            If b < 0 Then
-                b = addr.ToUpper.IndexOf("-T")
-            End If
+            Dim b As Integer = FindRadioSuffix(addr)
             If b < 0 Then Exit While
             addr = RemoveCharacters(addr, b, 2)
         End While
@@ -371,13 +369,22 @@ Public Class SMTPSession
         If foo > 0 Then
             strRecipient = RemoveCharacters(strRecipient, foo, 12)
         End If
-        foo = strRecipient.ToUpper.IndexOf("-R")
-        If foo < 0 Then foo = strRecipient.ToUpper.IndexOf("-T")
+        foo = FindRadioSuffix(strRecipient)
         If foo > 0 Then
             blnRadioOnly = True
             strRecipient = RemoveCharacters(strRecipient, foo, 2)
         End If
         Return strRecipient
+    End Function
+    '   Return the position of a -r or -t indicator at the end of a mailbox name, or -1
+    Private Function FindRadioSuffix(strAddress As String) As Integer
+        Dim strUpper As String = strAddress.ToUpper
+        For Each strSuffix As String In New String() {"-R@", "-T@", "-R>", "-T>"}
+            Dim intPos As Integer = strUpper.IndexOf(strSuffix)
+            If intPos >= 0 Then Return intPos
+        Next
+        If strUpper.EndsWith("-R") Or strUpper.EndsWith("-T") Then Return strUpper.Length - 2
+        Return -1
     End Function
     '   Return a string after removing the specified characters.
     Private Function RemoveCharacters(strInput As String, intStart As Integer, intLength As Integer) As String
@@ -463,6 +470,10 @@ Public Class SMTPSession
             Do While intCount <= intLimit
                 If byteDecoded(intCount) <> 0 And Not blnNullFound Then
                     strOutput1 = strOutput1 & Chr(byteDecoded(intCount))
+                End If
+                If byteDecoded(intCount) = 0 And blnNullFound Then
+                    strOutput1 = strOutput2
+                    strOutput2 = ""
                 End If
                 blnNullFound = blnNullFound Or (intCount > 0 And byteDecoded(intCount) = 0)
                 If byteDecoded(intCount) <> 0 And blnNullFound Then
