@@ -29,7 +29,7 @@ Public Class ShowHybridRMSInfo
         fd.FileName = strRMSCallsign & "_Info_" & FormatNetworkDate(Date.UtcNow) & ".txt"
         fd.Filter = "Text file|*.txt"
         fd.Title = "Save RMS information"
-        fd.ShowDialog()
+        If fd.ShowDialog() <> DialogResult.OK Then Return
 
         If Not fd.FileName = "" Then
             'Write the string to a text file.
