@@ -74,9 +74,13 @@ Public Class SimulateRoute
 
         Dim strFrom As String = cmbFromRMS.Text.Trim.ToUpper
         Dim strTo As String = cmbToRMS.Text.Trim.ToUpper
-        ' Empty or non-numeric hour or size text makes Convert.ToInt32 throw FormatException.
-        Dim intHour As Integer = Convert.ToInt32(txtHour.Text.Trim)
-        Dim intLength As Integer = Convert.ToInt32(txtMessageSize.Text.Trim)
+        ' Empty or non-numeric hour or size text is reported and no route is computed.
+        Dim intHour As Integer
+        Dim intLength As Integer
+        If Not Integer.TryParse(txtHour.Text.Trim, intHour) OrElse Not Integer.TryParse(txtMessageSize.Text.Trim, intLength) Then
+            MessageBox.Show("The hour and message size must be whole numbers", "Invalid input", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            Exit Sub
+        End If
         ' Message sizes below 100 bytes, including zero and negative values, are computed as 100.
         If intLength < 100 Then intLength = 100
 
