@@ -160,6 +160,8 @@ Public Class SimulateRoute
                 End If
                 lstFromRMSs.Add(strFromRMS)
             End If
+        ElseIf enmHFForwardMode = HFForwardMode.ForwardToCMS Then
+            lstFromRMSs.Add(strFromRMS)
         End If
 
         'Check for wildcard destination
@@ -182,6 +184,8 @@ Public Class SimulateRoute
                 End If
                 lstToRMSs.Add(strToRMS)
             End If
+        ElseIf enmHFForwardMode = HFForwardMode.ForwardToCMS Then
+            lstToRMSs.Add(strToRMS)
         End If
 
         txtRoute.Text = ""
@@ -208,7 +212,7 @@ Public Class SimulateRoute
                 ' A pair whose source equals its destination is skipped and adds nothing to the
                 ' report.
                 If strFromRMS = strToRMS Then
-                    txtRoute.Text = "Routing to same RMS"
+                    txtRoute.Text = txtRoute.Text & vbCr & "Routing to same RMS"
                 Else
                     SyncLock objPropagationLock
                         ' For a CMS destination with blnForwardToSelectedRMS set, lstRMStoCMS is
@@ -227,7 +231,7 @@ Public Class SimulateRoute
 
                     ' A route needs at least two nodes to contain one hop.
                     If intRouteElements < 2 Then
-                        txtRoute.Text = "No feasible route was found"
+                        txtRoute.Text = txtRoute.Text & vbCr & "No feasible route was found"
                         sbReport.AppendLine("No feasible route was found")
                     Else
 
@@ -269,8 +273,8 @@ Public Class SimulateRoute
                             End If
 
                         Next
-                        ' Each pair's hops are appended after a carriage return; the status
-                        ' messages above replace the whole text instead.
+                        ' Each pair's hops are appended after a carriage return, as are the status
+                        ' messages above.
                         txtRoute.Text = txtRoute.Text & vbCr & strRoute.ToString
                         sbReport.AppendLine(strRoute.ToString)
                         ' DoEvents lets the text box repaint between pairs during long all-station
