@@ -255,6 +255,31 @@ Public Class SiteProperties
         End Try
         Cursor = Cursors.WaitCursor
 
+        Dim strTempServiceCodes As String = txtServiceCodes.Text.ToUpper.Trim
+        ' The combination of codes is checked as a whole, not each code on its own.
+        If Not objWL2KInterop.ValidateServiceCodes(strTempServiceCodes) Then
+            Cursor = Cursors.Default
+            MessageBox.Show("The service codes you specified are incompatible and may not be used together.")
+            txtServiceCodes.Focus()
+            Exit Sub
+        End If
+
+        '# check for ham callsign but SHARES service code
+        If objWL2KInterop.IsSHARESServiceCode(strTempServiceCodes) And objWL2KInterop.IsValidHamCallsign(strTempBaseCallsign) Then
+            Cursor = Cursors.Default
+            MessageBox.Show("The service code you specified may not be used with a ham callsign.")
+            txtServiceCodes.Focus()
+            Exit Sub
+        End If
+
+        '# check for SHARES callsign but ham service code
+        If objWL2KInterop.IsHamServiceCode(strTempServiceCodes) And objWL2KInterop.IsValidSHARESCallsign(strTempBaseCallsign) Then
+            Cursor = Cursors.Default
+            MessageBox.Show("The service code you specified may not be used with a SHARES callsign.")
+            txtServiceCodes.Focus()
+            Exit Sub
+        End If
+
         '# Save base properties
         If strTempBaseCallsign <> Globals.strBaseCallsign Or strTempSiteCallsign <> Globals.strSiteCallsign Then
             ' The version report is only delayed when a base callsign existed before, not on first
@@ -265,36 +290,13 @@ Public Class SiteProperties
             Globals.strSiteCallsign = strTempSiteCallsign
             Globals.strBaseCallsign = strTempBaseCallsign
         End If
-        Globals.strServiceCodes = txtServiceCodes.Text.ToUpper.Trim
-        ' The combination of codes is checked as a whole, not each code on its own.
-        If Not objWL2KInterop.ValidateServiceCodes(Globals.strServiceCodes) Then
-            Cursor = Cursors.Default
-            MessageBox.Show("The service codes you specified are incompatible and may not be used together.")
-            txtServiceCodes.Focus()
-            Exit Sub
-        End If
+        Globals.strServiceCodes = strTempServiceCodes
         Globals.strGridSquare = txtGridSquare.Text.ToUpper.Trim
         Globals.strPassword = txtPassword.Text.Trim
 
         '# Save other properties
         Globals.blnInhibitAutoupdate = chkInhibitAutoupdate.Checked
         Main.mnuMessageSettings.Enabled = HfForwardingEnabled()
-
-        '# check for ham callsign but SHARES service code
-        If objWL2KInterop.IsSHARESServiceCode(Globals.strServiceCodes) And objWL2KInterop.IsValidHamCallsign(Globals.strBaseCallsign) Then
-            Cursor = Cursors.Default
-            MessageBox.Show("The service code you specified may not be used with a ham callsign.")
-            txtServiceCodes.Focus()
-            Exit Sub
-        End If
-
-        '# check for SHARES callsign but ham service code
-        If objWL2KInterop.IsHamServiceCode(Globals.strServiceCodes) And objWL2KInterop.IsValidSHARESCallsign(Globals.strBaseCallsign) Then
-            Cursor = Cursors.Default
-            MessageBox.Show("The service code you specified may not be used with a SHARES callsign.")
-            txtServiceCodes.Focus()
-            Exit Sub
-        End If
 
         '# get updated channel names
         Globals.strChannelNames = Globals.GetPropertiesDataString("Channel Names", "")
@@ -507,13 +509,14 @@ Public Class SiteProperties
                                            And Not Globals.enmOperatingMode = Globals.OperatingMode.LocalStore _
                                            And Globals.blnForwardingProtocolAvailable AndAlso Not blnInitialSetup Then
                 '# Get a response on whether we shoudl update the propagation matrix at this time or not
-                Dim objAskMakePropagationMatrix As New AskMakePropagationMatrix
+                Using objAskMakePropagationMatrix As New AskMakePropagationMatrix
                 objAskMakePropagationMatrix.ShowDialog()
                 If objAskMakePropagationMatrix.Result = System.Windows.Forms.DialogResult.Yes Then
                     ' The 30 second delay matches the message shown next.
                     SchedulePropagationUpdate(30)
                     MessageBox.Show("A propagation matrix build will start in about 30 seconds.")
                 End If
+                End Using
             End If
 
         End If
