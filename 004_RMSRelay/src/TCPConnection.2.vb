@@ -87,7 +87,7 @@ Public Class TCPConnection
 
         ' The queue must exist before the Send below, which only enqueues the prompt. The prompt
         ' does not go out until ReadyToSend is called.
-        queBlocksToSend = New Queue
+        queBlocksToSend = Queue.Synchronized(New Queue)
 
         Send("Callsign :", True, True) ' ask user for their callsign.  Subsequent input will be handled in the realtimedata proc
 
@@ -121,8 +121,9 @@ Public Class TCPConnection
     Public Sub Close(ByVal strCloseCaller As String)
         ' The timers are stopped and the output queue cleared before the downstream connections
         ' are closed, so no queued block is sent once they begin closing.
-        If Not tmrDisconnect Is Nothing Then tmrDisconnect.Stop()
-        If Not tmrSend Is Nothing Then tmrSend.Stop()
+        If Not tmrDisconnect Is Nothing Then tmrDisconnect.Dispose()
+        If Not tmrSend Is Nothing Then tmrSend.Dispose()
+        If Not tmrPoll Is Nothing Then tmrPoll.Dispose()
         If Not queBlocksToSend Is Nothing Then queBlocksToSend.Clear()
 
         If Not objLocalConnection Is Nothing Then
