@@ -167,7 +167,8 @@ Public Class TCPInbound
     Private Sub OnReadyToSend(s As Object, e As nsoftware.IPWorks.IpdaemonReadyToSendEventArgs) Handles tcpIpdaemon.OnReadyToSend
         'Pass OnReadyToSend via object TCPInbound
         DebugLog("TCPInbound: OnReadyToSend")
-        CType(lstConnections(e.ConnectionId), TCPConnection).ReadyToSend()
+        Dim objConnection As TCPConnection = CType(lstConnections(e.ConnectionId), TCPConnection)
+        If objConnection IsNot Nothing Then objConnection.ReadyToSend()
     End Sub
 
     Private Sub OnDataIn(s As Object, e As nsoftware.IPWorks.IpdaemonDataInEventArgs) Handles tcpIpdaemon.OnDataIn
