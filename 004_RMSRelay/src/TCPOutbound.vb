@@ -156,12 +156,12 @@ Public Class TCPOutbound
         blnUser = False
         blnFW = False
         strUser = ""
+        blnEstablished = False
         If objCMSconnection IsNot Nothing Then
             objCMSconnection.Close()
         End If
         objCMSconnection = Nothing
 
-        blnEstablished = False
         If blnHF Then
             DecrementHFconnections()
             blnHF = False
@@ -185,6 +185,7 @@ Public Class TCPOutbound
                 objCMSconnection.objSSL.Write(bytData)
             Catch
                 Exception("[TCPOutbound.Send] Exception on SSL write to CMS: " & Err.Description, False)
+                strIPaction = strSave
                 Return
             End Try
         Else
@@ -195,6 +196,7 @@ Public Class TCPOutbound
                         objIPPort.DataToSendB = bytData
                     Catch
                         Exception("[TCPOutbound.Send] Exception on non-SSL write to CMS: " & Err.Description, False)
+                        strIPaction = strSave
                         Return
                     End Try
                 End If
