@@ -64,6 +64,7 @@ Public Class TelnetCmsInterface
         tmrInput.AutoReset = False
         tmrInput.Interval = 100
         tmrInput.Enabled = True
+        blnFinishedInitialization = True
 
     End Sub
 
@@ -210,6 +211,7 @@ Public Class TelnetCmsInterface
             Catch ex As Exception
                 Exit While
             End Try
+            If intDataLen <= 0 Then Exit While
             ' The read buffer is reused by the next read, so each chunk is copied into its own
             ' array before it is queued.
             ReDim bytData(intDataLen - 1)
@@ -229,7 +231,7 @@ Public Class TelnetCmsInterface
 
     Public Sub DataToSend(ByVal bytData() As Byte)
 
-        If objCMSconnection.blnSSL Then
+        If objCMSconnection IsNot Nothing AndAlso objCMSconnection.blnSSL Then
             DataToSendSSL(bytData)
             Exit Sub
         End If
@@ -268,8 +270,10 @@ Public Class TelnetCmsInterface
         ' Only a connection reporting success ends in Disconnected, and anything else ends in
         ' LinkFailed.
         If enmConnectionResult = HFSession.ConnectionResult.ConnectSuccess Then
-            intTotalMessagesSent = objTelnetConnection.TotalMessagesSent()
-            intTotalMessagesReceived = objTelnetConnection.TotalMessagesReceived()
+            If objTelnetConnection IsNot Nothing Then
+                intTotalMessagesSent = objTelnetConnection.TotalMessagesSent()
+                intTotalMessagesReceived = objTelnetConnection.TotalMessagesReceived()
+            End If
             enmState = ELinkStates.Disconnected
         Else
             enmState = ELinkStates.LinkFailed
@@ -316,10 +320,15 @@ Public Class TelnetCmsInterface
         'Called when our input timer pops to process data queued from the connection
 
         tmrInput.Stop()
-        Do While queDataInput.Count > 0
-            ProcessReceivedData(queDataInput.Dequeue())
-        Loop
-        tmrInput.Start()
+        Try
+            Do While queDataInput.Count > 0
+                ProcessReceivedData(queDataInput.Dequeue())
+            Loop
+        Catch ex As Exception
+            Globals.Exception("[TelnetCmsInterface.OnInputTimer] - " & ex.Message, False)
+        Finally
+            tmrInput.Start()
+        End Try
 
     End Sub
 
