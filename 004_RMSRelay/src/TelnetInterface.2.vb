@@ -121,6 +121,7 @@ Public Class TelnetInterface
             If objIPPortData.Connected Then
                 objIPPortData.Disconnect()
             End If
+            objIPPortData.Dispose()
         End If
 
         ' Cleared whether or not the port was connected, so a later DataToSend logs an exception
@@ -192,6 +193,8 @@ Public Class TelnetInterface
             ' feeding it data.
             objTelnetConnection.Close()
             objTelnetConnection = Nothing
+            objIPPortData.Dispose()
+            objIPPortData = Nothing
             enmState = ELinkStates.LinkFailed
             Return False
         End Try
@@ -271,9 +274,9 @@ Public Class TelnetInterface
         If Not objIPPortData Is Nothing Then
             If objIPPortData.Connected Then
                 objIPPortData.Disconnect()
-                objIPPortData.Dispose()
-                objIPPortData = Nothing
             End If
+            objIPPortData.Dispose()
+            objIPPortData = Nothing
         End If
 
     End Sub
@@ -291,11 +294,13 @@ Public Class TelnetInterface
         ' drains never overlap. The next drain comes 100 ms after this one ends.
         tmrInput.Stop()
 
-        While queDataInput.Count > 0
-            ProcessReceivedData(CType(queDataInput.Dequeue, Byte()))
-        End While
-
-        tmrInput.Start()
+        Try
+            While queDataInput.Count > 0
+                ProcessReceivedData(CType(queDataInput.Dequeue, Byte()))
+            End While
+        Finally
+            tmrInput.Start()
+        End Try
     End Sub
 
     Private Sub ProcessReceivedData(bytData() As Byte)
