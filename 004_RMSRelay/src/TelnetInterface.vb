@@ -184,6 +184,10 @@ Public Class TelnetInterface
                 If objIPPortData.Connected Then
                     objIPPortData.Disconnect()
                 End If
+                Try
+                    objIPPortData.Dispose()
+                Catch
+                End Try
             End If
             ' The reference is dropped even when the socket was not connected, so a later
             ' DataToSend reports the link as closed.
@@ -301,6 +305,11 @@ Public Class TelnetInterface
             ' and the function returns False.
             objTelnetConnection.Close()
             objTelnetConnection = Nothing
+            Try
+                objIPPortData.Dispose()
+            Catch
+            End Try
+            objIPPortData = Nothing
 
             enmState = ELinkStates.LinkFailed
 
@@ -442,19 +451,21 @@ Public Class TelnetInterface
         End Try
 
         ' Keeps draining until the queue is empty, including chunks that arrive during the drain.
-        While queDataInput.Count > 0
-            Call ProcessReceivedData(CType(queDataInput.Dequeue, Byte()))
-        End While
-
-        SyncLock objInputTimerLock
-            ' Restarts only if no close has begun and the timer has not been swapped out, so a
-            ' closed interface never polls again.
-            If Interlocked.CompareExchange(intInputTimerClosing, 0, 0) = 0 Then
-                If tmrInput Is objTmr Then
-                    objTmr.Start()
+        Try
+            While queDataInput.Count > 0
+                Call ProcessReceivedData(CType(queDataInput.Dequeue, Byte()))
+            End While
+        Finally
+            SyncLock objInputTimerLock
+                ' Restarts only if no close has begun and the timer has not been swapped out, so a
+                ' closed interface never polls again.
+                If Interlocked.CompareExchange(intInputTimerClosing, 0, 0) = 0 Then
+                    If tmrInput Is objTmr Then
+                        objTmr.Start()
+                    End If
                 End If
-            End If
-        End SyncLock
+            End SyncLock
+        End Try
     End Sub
 
     ' Process data that has arrived at the sevice
