@@ -379,7 +379,7 @@ strTask = "Check if we should automatically start a connection"
                 ' sessions, some RMS must also still have pending messages.
                 If enmTelnetSessionType = TelnetSessionType.AutomaticRadioNetwork And (RadioNetwork() Or HfForwardingEnabled()) And blnStarted _
                         And (enmLinkState = ELinkStates.Initialized Or enmLinkState = ELinkStates.Disconnected) _
-                        And lstPendingRMS.Count > 0 Then
+                        AndAlso lstPendingRMS.Count > 0 Then
                     blnStartConnection = True
 
                 ElseIf enmTelnetSessionType = TelnetSessionType.AutomaticCMSForward _
@@ -523,7 +523,7 @@ strTask = "Call startconnection"
     End Sub
 
     Private Sub TelnetSession_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
-        If Not mnuStop.Enabled Then
+        If mnuStop.Visible AndAlso Not blnShutdown Then
             MsgBox("Connection must be closed first...", MsgBoxStyle.Information)
             e.Cancel = True
 
@@ -760,6 +760,7 @@ strTask = "Call startconnection"
                     objEntry.strFirstMessageId = "(CMS)"
                     objEntry.strFirstMessageDest = ""
                     lstPendingRMS.Add(objEntry)
+                    strRMSCallsign = objEntry.strCallsign
                     blnNextCallHybrid = False
                     RoutingLog("Checking for incoming mail by connecting to " & objEntry.strCallsign, False)
                     strReport = "Checking for incoming mail by connecting to " & objEntry.strCallsign & vbCrLf
