@@ -127,6 +127,13 @@ Public Class TrimodeConnection
                     blnFinishedInitialization = True
                     Return False
                 End If
+                ' The restarted Trimode needs its own READY before it enters application mode.
+                If Not TrimodeCommand("READY") Or blnCmdNotRecognized Then
+                    enmTrimodeConnectionState = TrimodeConnectionState.Scanning
+                Else
+                    enmTrimodeConnectionState = TrimodeConnectionState.ProgramInitializing
+                    dttTrimodeStartupTime = Date.UtcNow
+                End If
             End If
             ''' at this point the data/command connection was successful so there is nothing more to do
             blnFinishedInitialization = True
@@ -169,13 +176,13 @@ Public Class TrimodeConnection
             Catch
                 Exception("[TrimodeConnection.OpenCommandPort] Error: " & Err.Description, False)
             End Try
-            ' The start time is reset here, so the 20 second acknowledgement wait is counted from
-            ' the connect attempt, and the 15 second retry window restarts on every pass.
-            dttStart = Now
+            ' The connect time is taken here, so the 20 second acknowledgement wait is counted from
+            ' the connect attempt, while the 15 second retry window keeps its original start.
+            Dim dttConnect As Date = Now
             ' Only a socket that stays connected is waited on. If it drops, the outer loop retries
             ' with a fresh connect.
             Do While objIPPortCommands.Connected
-                If Now.Subtract(dttStart).TotalSeconds > 20 Then
+                If Now.Subtract(dttConnect).TotalSeconds > 20 Then
                     Exception("[TrimodeConnection.OpenCommandPort] CMD Response 20 sec Timeout", False)
                     Return False
                 End If
