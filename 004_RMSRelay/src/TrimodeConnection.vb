@@ -197,6 +197,14 @@ Public Class TrimodeConnection
                     Return False
                 End If
 
+                ' The restarted Trimode needs its own READY before it enters application mode.
+                If Not TrimodeCommand("READY") Or blnCmdNotRecognized Then
+                    enmTrimodeConnectionState = TrimodeConnectionState.Scanning
+                Else
+                    enmTrimodeConnectionState = TrimodeConnectionState.ProgramInitializing
+                    dttTrimodeStartupTime = Date.UtcNow
+                End If
+
             End If
 
 
