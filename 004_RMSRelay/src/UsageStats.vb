@@ -182,6 +182,7 @@ Public Class UsageStats
         ReportStatistics = True
 
         SyncLock objUsageLock   'Because we read objUsageLock data, and we update blnNeedReport
+            If blnNeedReport = False Or (Date.UtcNow - dttLastReport).TotalHours < intReportingInterval Then Return True
             Dim strUsageRecord As String = MakeUsageRecord(True)
             Dim strError As String = objWL2KInterop.PostUsageRecord(strSiteCallsign, strPassword, "RMSRelayUsage", strUsageRecord)
             If strError = "" Then
