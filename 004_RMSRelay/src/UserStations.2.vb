@@ -169,6 +169,8 @@ Public Class UserStations
 
         Catch ex As Exception
             Dim strTest As String = ex.Message
+            ' Keep the real list when the pass did not finish.
+            Return False
         End Try
 
         ' Replace the real list with the shortened list.
