@@ -587,6 +587,7 @@ Public Class ViewMessages
                     txtMessage.Text = "<message not found>"
 
                     objLocalMessage = Nothing
+                    mnuAttachments.Enabled = False
                     ' A register entry with no readable message is removed when viewed. Its row
                     ' stays until the next refresh.
                     objLocalDatabase.RemoveMessage(strMessageId, False)
