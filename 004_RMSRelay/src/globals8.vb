@@ -173,11 +173,13 @@ Partial Public Module Globals
                         If cp.MainModule.FileVersionInfo.FileName.ToUpper = strProgramFile.ToUpper Or blnIsBin Then   'Here is one running - get its process so we can close it
                             j = 4
                             Try
-                                ' A failed Kill is ignored; the call still waits three seconds and
-                                ' returns True after the first match.
+                                ' A failed Kill goes to the outer handler, which logs it and returns
+                                ' False; otherwise the call waits three seconds and returns True after
+                                ' the first match.
                                 cp.Kill()
                                 RoutingLog("Stopping program: " & strProgramFile, False)
                             Catch
+                                Throw
                             End Try
                             blnProgramWasRunning = True
                             System.Threading.Thread.Sleep(3000)
@@ -300,8 +302,13 @@ Partial Public Module Globals
             objWorking.Show()
             objWorking.Refresh()
             ' The loop ends on blnFinished, not on thread exit; Join(100) only paces the polling.
+            Dim thrWait As Threading.Thread = thrMakeProp
             While Not objPropParam.blnFinished
-                thrMakeProp.Join(100)
+                If thrWait Is Nothing Then
+                    System.Threading.Thread.Sleep(100)
+                Else
+                    thrWait.Join(100)
+                End If
             End While
             objWorking.Close()
             strResults = objPropParam.strResult
@@ -423,6 +430,7 @@ Partial Public Module Globals
                         ' on just long enough to initialise and populate it, and switched back off
                         ' after reporting parameters.
                         Dim blnWasLocal As Boolean = UseSQLdatabase()
+                        Try
                         If Not blnWasLocal Then
                             SetMasterRMS(True)
                             InitializeSQLdatabase(True)
@@ -437,7 +445,9 @@ Partial Public Module Globals
                         'Now, report our current parameters.
                         strCurAction = "Report parameters"
                         ReportOurParameters("Make propagation work 3 " & strNoDatabaseData, False)
-                        If Not (blnWasLocal) Then SetMasterRMS(False)
+                        Finally
+                            If Not (blnWasLocal) Then SetMasterRMS(False)
+                        End Try
                     Else
                         'Now, report our current parameters.
                         strCurAction = "Report parameters"
@@ -566,6 +576,8 @@ Partial Public Module Globals
         Catch ex As System.Exception
             Exception("[MakePropagationMatrix] (" & strCurAction & ") : " & ex.Message, False)
             objPropParam.strResult = ex.Message
+            objPropParam.blnFinished = True
+            blnMakingPropagationMatrix = False
         End Try
 
         'Here to return
