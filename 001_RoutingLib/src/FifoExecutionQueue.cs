@@ -22,11 +22,11 @@ namespace RoutingLib
         public bool Flush(double dblMaxWaitSeconds)
         {
             DateTime dteEnd = DateTime.UtcNow.AddSeconds(dblMaxWaitSeconds);
-            while (DateTime.UtcNow < dteEnd && NumQueued > 0)
+            while (DateTime.UtcNow < dteEnd && (NumQueued > 0 || _delegateQueuedOrRunning))
             {
                 Thread.Sleep(100);
             }
-            return NumQueued == 0;
+            return NumQueued == 0 && !_delegateQueuedOrRunning;
         }
 
         public int NumQueued { get { return _workItems.Count; } }
