@@ -423,7 +423,7 @@ namespace RoutingLib
         /// </summary>
         private string FormatNetworkDate(DateTime dttDateTime)
         {
-            return dttDateTime.ToString("yyyyMMddHHmmss");
+            return dttDateTime.ToString("yyyyMMddHHmmss", CultureInfo.InvariantCulture);
         }
 
         /// <summary>
@@ -809,11 +809,11 @@ namespace RoutingLib
             m_intPathReliability = objHop.m_intPathReliability;
             m_intHistoryBias = objHop.m_intHistoryBias;
             m_intAdjustedPathQuality = objHop.m_intAdjustedPathQuality;
-            // Taken from the hop's accumulated m_intReliabilityRisk, not from its
-            // m_intHopReliabilityRisk.
-            m_intHopReliabilityRisk = objHop.m_intReliabilityRisk;
-            // Taken from the hop's m_dblDelay; the hop's own m_dblHopElapsedTime is not read.
-            m_dblHopElapsedTime = objHop.m_dblDelay;
+            // Taken from the hop's own m_intHopReliabilityRisk, not from its accumulated
+            // m_intReliabilityRisk.
+            m_intHopReliabilityRisk = objHop.m_intHopReliabilityRisk;
+            // Taken from the hop's own m_dblHopElapsedTime, not from its m_dblDelay.
+            m_dblHopElapsedTime = objHop.m_dblHopElapsedTime;
             m_dblPropagationWait = objHop.m_dblPropagationWait;
             m_dblHoldWait = objHop.m_dblHoldWait;
             m_dblConnectionOverhead = objHop.m_dblConnectionOverhead;
