@@ -318,6 +318,8 @@ namespace RoutingLib
                                                 }
                                                 catch
                                                 {
+                                                    m_dicRoutingParam.Remove(strSendingCallsign);
+                                                    throw;
                                                 }
                                             }
                                         }
@@ -416,13 +418,13 @@ namespace RoutingLib
                 var vntOverrideParts = objOverride.Split(':');
                 if (vntOverrideParts.Count() < 2)
                 {
-                    return;
+                    continue;
                 }
                 var strOverrideReceivingCallsign = vntOverrideParts[0];
                 var vntOverrideHoursParts = vntOverrideParts[1].Split(';');
                 if (vntOverrideHoursParts.Count() != 24)
                 {
-                    return;
+                    continue;
                 }
 
                 try
@@ -433,7 +435,7 @@ namespace RoutingLib
                         vntOverrideParts = vntOverrideHoursParts[intHours].Split('/');
                         if (vntOverrideParts.Count() != 2)
                         {
-                            return;     //	Bad format
+                            throw new FormatException();     //	Bad format
                         }
 
                         var objPropOverride = new PropOverride();
@@ -483,6 +485,7 @@ namespace RoutingLib
             catch
             {
                 MatrixLog("Unable to open " + strChannelFile);
+                return "Unable to open " + strChannelFile;
             }
             return "";
         }
