@@ -1174,7 +1174,8 @@ namespace RoutingLib
         }
         /// <summary>
         /// Reads all network parameters from the same source SetNetworkParameter writes to and
-        /// builds a callsign-sorted map of relay versions; null means the source returned null.
+        /// builds a callsign-sorted map of relay versions; null means the source returned null or
+        /// the interop object is not initialized.
         /// Only RMSRelayVersion records with at least four '|' fields count, so "d|v|o|c" is used
         /// and "d|v|o" skipped. The first record per callsign wins, and the record's own Timestamp
         /// is used rather than its date field.
@@ -1191,7 +1192,7 @@ namespace RoutingLib
             }
             else
             {
-                lstRecords = m_objWL2KInterop.GetAllNetworkParameters();
+                lstRecords = m_objWL2KInterop == null ? null : m_objWL2KInterop.GetAllNetworkParameters();
             }
             // If a problem occurred, return null
             if (lstRecords == null)
