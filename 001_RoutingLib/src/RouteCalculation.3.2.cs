@@ -89,6 +89,14 @@ namespace RoutingLib
                 {
                     if (!dicRMSsvcCodes.ContainsKey(prc.Callsign)) continue;
                     if (prc.Param != "RMSRelayVersion") continue;
+                    strFields = prc.Value.Split('|');
+                    if (strFields.Count() < 3) continue;
+                    strServiceCodesRMS = strFields[2];
+                    if (DateTime.UtcNow.Subtract(prc.Timestamp).TotalDays >= intRMSExpirationDays) continue;
+                    if (strServiceCodesRMS.Length < 2) continue;
+                    if (prc.Callsign.Contains('-')) continue;
+                    if (strServiceCodesRMS[0] != '*') continue;
+                    if (strServiceCodesRMS[1] == 'C') continue;
                     strLine = prc.Callsign + "$" + prc.Param + "$" + prc.Value.Replace('|', ';');
                     objXML.AddElement("param", strLine);
                 }
@@ -372,7 +380,7 @@ namespace RoutingLib
                 if (aryFields.Count() < 6) continue;
 
                 // If the server did not provide a service code we will include all service codes.
-                if (rqServiceCodes.Length != 0)
+                if (strRequestServiceCodes.Trim().Length != 0)
                 {
                     // Check that the service code is one that we want.
                     if (!rqServiceCodes.Contains(aryFields[5])) continue;
@@ -449,7 +457,7 @@ namespace RoutingLib
                 if (aryFields.Count() < 6) continue;
 
                 // If the server did not provide a service code we will include all service codes.
-                if (rqServiceCodes.Length != 0)
+                if (strRequestServiceCodes.Trim().Length != 0)
                 {
                     // Check that the service code is one that we want.
                     if (!rqServiceCodes.Contains(aryFields[5])) continue;
