@@ -39,6 +39,7 @@ namespace RoutingLib
             // files; every return statement below lowers it again before leaving.
             m_blnMakingPropagationFiles = true;
             MatrixLog("Set MakingPropagationFiles = " + m_blnMakingPropagationFiles.ToString());
+            try {
             List<ParamRecord> allNetworkParameters;
             // The source is chosen by m_blnUseLocalDatabase: the local SQL database, or the
             // central service through the interop object.
@@ -162,6 +163,9 @@ namespace RoutingLib
             MatrixLog("Set MakingPropagationFiles = " + m_blnMakingPropagationFiles.ToString());
             // An empty string signals success to the caller.
             return "";
+            } finally {
+                m_blnMakingPropagationFiles = false;
+            }
         }
         /// <summary>
         /// Returns dictionary of active RMS Relay programs and their reported option codes
@@ -744,10 +748,9 @@ namespace RoutingLib
             }
             catch
             {
-                // A read error is logged but still returns an empty string, the same as success;
-                // only a missing file returns a message.
+                // A read error is logged and returned, as a missing file is.
                 MatrixLog("Unable to open " + strAllChannels);
-                return "";
+                return "Unable to open " + strAllChannels;
             }
              
             return "";
