@@ -255,8 +255,6 @@ namespace RoutingLib
             if (strRetval != "")
             {
                 MatrixLog("Error loading RMSForwarding file: " + strRetval);
-                m_blnMakingPropagationMatrix = false;  // This function takes several minutes to execute. Set indicator to keep all threads from using the data files
-                MatrixLog("Set MakingPropagationMatrix = " + m_blnMakingPropagationMatrix);
             }
             MatrixLog("Load Channels.txt file");
             strRetval = LoadChannelList(strSiteCallsign);              // This has the final list of channels after removing bad ones (in AllChannels.dat)
@@ -455,7 +453,7 @@ namespace RoutingLib
                                             if ((intSendingRMSsupportedProtocols & 1) != 0)   // Pactor
                                             {
                                                 int intCLmax = Math.Min(intThisRMSmaxPactorFwd, FreqPactorMode(strRMSService, dblFC));
-                                                int intSendmax = Math.Min(intThisRMSmaxPactorFwd, FreqPactorMode(strSendingService, dblFC));
+                                                int intSendmax = Math.Min(GetRMSMaxPactorFwdLevel(strSendingService), FreqPactorMode(strSendingService, dblFC));
                                                 intML = Math.Min(intCLmax, intSendmax);
                                             }
                                             else  // ARDOP and VARA don't have an equivalent to Pactor I,II,III or IV
@@ -715,7 +713,7 @@ namespace RoutingLib
                 MatrixLog("         " + strRMS2 + " min pactor = " + intMinPactorFwdLevel2 + " max = " + intMaxPactorFwdLevel2 + " Freq limited pactor mode = " + intMaxPactorFwdLevel2Limited);
                 return false;
             }
-            else if (intMinPactorFwdLevel1 > intMaxPactorFwdLevel2Limited)
+            else if (intMinPactorFwdLevel1Limited > intMaxPactorFwdLevel2Limited || intMinPactorFwdLevel2Limited > intMaxPactorFwdLevel1Limited)
             {
                 MatrixLog("     --  " + strRMS1 + " Pactor min/max (" + intMinPactorFwdLevel1Limited + "," + intMaxPactorFwdLevel1Limited + ") not compatible with " + strRMS2 + " (" + intMinPactorFwdLevel2Limited + "," + intMaxPactorFwdLevel2Limited + ")");
                 MatrixLog("         " + strRMS1 + " min pactor = " + intMinPactorFwdLevel1 + " max = " + intMaxPactorFwdLevel1 + " Freq limited pactor mode = " + intMinPactorFwdLevel1Limited);
