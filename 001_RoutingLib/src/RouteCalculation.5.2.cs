@@ -253,9 +253,6 @@ namespace RoutingLib
                 return null;
             }
 
-            m_lstRMStoCMS = new List<string>();
-            m_lstChans = new List<string>();
-
             foreach(string strLine in strLines)
             {
                 string[] strOneLine = strLine.Split('|');
@@ -626,7 +623,7 @@ namespace RoutingLib
                 strParam = "Create DVOACap Query 1";
                 string jsonParams = CreateDVOACapQuery(strFromGridSquare, strToGridSquare, dblFrequency, DateTime.UtcNow);
 
-                if (jsonParams == "")
+                if (jsonParams == "" || jsonParams.StartsWith("Error converting grid square"))
                 {
                     strError = "[CreateDVOACapQuery] did not generate input parameters";
                     return intPI;
@@ -745,8 +742,8 @@ namespace RoutingLib
                     ",\"IncludeMuf\": true}" +
                     ",\"Params\": {" +
                     "  \"RequiredReliability\": 0.9" +
-                    ",  \"MultipathPowerTolerance\": 0.5" +
-                    ",  \"Ssn\": " + m_dblSunSpotNumber.ToString() +
+                    ",  \"MultipathPowerTolerance\": " + strMPTolerance +
+                    ",  \"Ssn\": " + m_dblSunSpotNumber.ToString(CultureInfo.InvariantCulture) +
                     ",  \"MinAngle\": 15.0" +
                     ",  \"ManMadeNoiseAt3MHz\": 145" +
                     ",  \"LongPath\": false" +
