@@ -207,7 +207,7 @@ namespace RoutingLib
 
                     if (dblTotalDelay > dblInfCost)
                     {
-                        dblExtraDelay = dblInfCost;
+                        dblTotalDelay = dblInfCost;
                     }
 
                     hop.m_dblDelay = dblTotalDelay;
