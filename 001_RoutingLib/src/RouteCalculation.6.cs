@@ -878,7 +878,8 @@ namespace RoutingLib
                 strStep = "Create DVOACap Query 1";
                 string q = CreateDVOACapQuery(strFromGridSquare, strToGridSquare, dblFrequency, System.DateTime.UtcNow);
                       
-                // An empty query only comes from an exception inside CreateDVOACapQuery.
+                // An empty query comes from a grid-square error or an exception inside
+                // CreateDVOACapQuery.
                 if (q == "")
                 {
                     strError = "[CreateDVOACapQuery] did not generate input parameters";
@@ -1100,14 +1101,13 @@ namespace RoutingLib
                 // Convert Transmit Grid Square to digital latitude and longitude
                 if (!GridSquareToDecimalDegrees(strGSTran, out string strLatTran, out string strLongTran, false, true))
                 {
-                    // A grid-square error returns this message text rather than "", so the
-                    // caller's empty check does not catch it.
-                    return "Error converting grid square: " + strGSTran;
+                    // A grid-square error returns "", so the caller's empty check reports it.
+                    return "";
                 }
 
                 if (!GridSquareToDecimalDegrees(strGSRcv, out string strLatRcv, out string strLongRcv, false, true))
                 {
-                    return "Error converting grid square: " + strGSRcv;
+                    return "";
                 }
 
                 // The frequency is divided by 1000 again. For example 14105 is sent as 14.105.
@@ -1120,10 +1120,10 @@ namespace RoutingLib
                 // The first part lists the receiver location, the 24 hours, the single frequency,
                 // and asks for the maximum usable frequency as well.
                 string strQry1 = "{\"Arguments\": {\"RxLocations\": [{\"Lat\": " + strLatRcv + ", \"Lon\": " + strLongRcv + ", \"Label\": \"Receiver\"}],\"Hours\": {\"Start\": 1, \"Step\": 1, \"Count\": 24},\"Freqs\": [" + strFreq + "],\"IncludeMuf\": true},";
-                // The reliability target, multipath tolerance, minimum angle, noise level and
-                // short-path setting are fixed. Sunspot number, month, required SNR, delay,
+                // The reliability target, minimum angle, noise level and short-path setting are
+                // fixed. Sunspot number, month, required SNR, multipath tolerance and delay,
                 // transmitter location and power come from the inputs.
-                string strQry2 = "\"Params\": {  \"RequiredReliability\": 0.9,  \"MultipathPowerTolerance\": 0.5,  \"Ssn\": " + m_dblSunSpotNumber.ToString() + ",  \"MinAngle\": 15.0,  \"ManMadeNoiseAt3MHz\": 145,  \"LongPath\": false,  \"Month\": " + intMonth.ToString() + ",  \"RequiredSnr\": " + strRevSigStr + ",  \"MaxTolerableDelay\": " + strMultDelay + ",  \"TxLoc\": {\"Lat\": " + strLatTran + ", \"Lon\": "+ strLongTran + ", \"Label\": \"Transmitter\"},  \"TxPower\": "+ strTXpower + "},\"Outputs\": [ \"SNR\", \"REL\"],\"OutputFormat\": \"voa\"}";
+                string strQry2 = "\"Params\": {  \"RequiredReliability\": 0.9,  \"MultipathPowerTolerance\": " + strMultipath + ",  \"Ssn\": " + m_dblSunSpotNumber.ToString(System.Globalization.CultureInfo.InvariantCulture) + ",  \"MinAngle\": 15.0,  \"ManMadeNoiseAt3MHz\": 145,  \"LongPath\": false,  \"Month\": " + intMonth.ToString() + ",  \"RequiredSnr\": " + strRevSigStr + ",  \"MaxTolerableDelay\": " + strMultDelay + ",  \"TxLoc\": {\"Lat\": " + strLatTran + ", \"Lon\": "+ strLongTran + ", \"Label\": \"Transmitter\"},  \"TxPower\": "+ strTXpower + "},\"Outputs\": [ \"SNR\", \"REL\"],\"OutputFormat\": \"voa\"}";
 
                 string strQry = strQry1 + strQry2;
                 return strQry;
