@@ -451,7 +451,7 @@ namespace RoutingLib
 
 					// This path will be skipped if the propagation table does not contain complete information
 					if (fSplit.Length < 2)
-						return null;
+						continue;
 
 					int intHz = System.Convert.ToInt32(fSplit[0]);
 
@@ -607,7 +607,7 @@ namespace RoutingLib
 					// Store propagation data
 					seperator = values[1].Split('@');
 					intLength = System.Convert.ToInt32(seperator[0]);
-					strPropagation = values[1].Substring(2);
+					strPropagation = values[1].Substring(seperator[0].Length + 1);
 					if (!m_dicPropagation.ContainsKey(strPath))
 						m_dicPropagation.Add(strPath, strPropagation);
 					if (!m_dicMinReqPath.ContainsKey(strPath))
@@ -1022,6 +1022,7 @@ namespace RoutingLib
 				} 
 				catch (Exception objException)
 				{
+					m_blnMakingPropagationFiles = false;
 					return "Exception parsing misc parameters in XML file: " + objException.Message;
 				}
 
@@ -1036,6 +1037,7 @@ namespace RoutingLib
 					strGridSquare = objMisc.ValueOf("grid_square", "");
 				} catch (Exception objException)
 				{
+					m_blnMakingPropagationFiles = false;
 					return "Exception finding callsign or grid square in XML file: " + objException.Message;
 				}
 
@@ -1080,6 +1082,7 @@ namespace RoutingLib
 			}
 			catch (Exception objException)
 			{
+				m_blnMakingPropagationFiles = false;
 				return "Exception in UnpackBootstrapFiles: " + objException.Message;
 			}
 		}
