@@ -753,6 +753,7 @@ namespace RoutingLib
 		private string ValidateGridSquare(string strGridSquare)
 		{
 			string strReturn = strGridSquare;
+			strGridSquare = strGridSquare.ToUpperInvariant();
 
 			if (strGridSquare.Length != 6)
 				return "Error: The grid square must be 6 characters long.";
@@ -1198,7 +1199,7 @@ namespace RoutingLib
 		// Current UTC datetime in Network format
 		public string FormatNetTime(DateTime dttDateTime)
 		{
-			return dttDateTime.ToString("yyyyMMddHHmmss");
+			return dttDateTime.ToString("yyyyMMddHHmmss", System.Globalization.CultureInfo.InvariantCulture);
 		}
 		
 		// Parse the date time returned from another node
