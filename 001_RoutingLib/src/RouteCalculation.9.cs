@@ -50,10 +50,9 @@ namespace RoutingLib
                 {
                     string[] arrStrFreq = arrProp[i].Split('=');
                     string[] arrFreq = arrStrFreq[0].Split('#');
-                    // An item without the '#' mode part ends the whole search with null; it is not
-                    // skipped in favour of the next item.
+                    // An item without the '#' mode part is skipped in favour of the next item.
                     if (arrFreq.Length < 2)
-                        return null;
+                        continue;
                     int intFHz = Convert.ToInt32(arrFreq[0]);
                     if (intFHz != intFreqHz)
                         continue;
@@ -214,10 +213,10 @@ namespace RoutingLib
                     strRead = "Parse PropagationMatrix.dat 4";
                     string[] arrCountChannels = arrKeyVal[1].Split('@');
                     // The number before the first '@' is parsed. The channel text kept is
-                    // everything after the first two characters of the value, which for "3@..."
-                    // removes "3@".
+                    // everything after the first '@' of the value, which for "3@..." removes
+                    // "3@".
                     intCount = Convert.ToInt32(arrCountChannels[0]);
-                    string strChannels = arrKeyVal[1].Substring(2);
+                    string strChannels = arrKeyVal[1].Substring(arrCountChannels[0].Length + 1);
 
                     // On a repeated key, the first line's channels and minimum path are kept.
                     if (m_dicPropagation.ContainsKey(strKey) == false)
@@ -384,7 +383,7 @@ namespace RoutingLib
                 // A repeated key keeps its first channel text and adds no second target entry.
                 if (m_dicRMStoCMS.ContainsKey(strKey) == false)
                 {
-                    m_dicRMStoCMS.Add(strKey, arrKeyVal[1].Substring(2));
+                    m_dicRMStoCMS.Add(strKey, arrKeyVal[1].Substring(arrKeyVal[1].Split('@')[0].Length + 1));
                     List<string> lstTargets;
                     if (m_dicCMSTargetsBySource.TryGetValue(arrSrc[0], out lstTargets) == false)
                     {
@@ -399,7 +398,7 @@ namespace RoutingLib
                 arrSrcInfo = strKey.Split('/');
                 if (arrSrcInfo.Count() == 2)
                 {
-                    AddRMSChannel(arrSrcInfo[1], arrKeyVal[1].Substring(2));
+                    AddRMSChannel(arrSrcInfo[1], arrKeyVal[1].Substring(arrKeyVal[1].Split('@')[0].Length + 1));
                 }
             }
 
