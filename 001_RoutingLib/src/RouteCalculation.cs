@@ -324,7 +324,7 @@ namespace RoutingLib
             // ParseExact returns an Unspecified kind. Marking it Local makes ToUniversalTime apply
             // this machine's zone rules, including daylight saving at that date.
             dttLocal = DateTime.SpecifyKind(dttLocal, DateTimeKind.Local);
-            return dttLocal.ToUniversalTime().ToString("yyyyMMddHHmmss");
+            return dttLocal.ToUniversalTime().ToString("yyyyMMddHHmmss", CultureInfo.InvariantCulture);
         }
         /// <summary>
         /// Rebuilds the history from the database into a new dictionary and swaps it in whole, so
@@ -1266,10 +1266,11 @@ namespace RoutingLib
             {
                 bool blnCachedHold;
                 if (dicStationReceiveHold.TryGetValue(
-                    strDestinationCallsign, out blnCachedHold))
+                    strDestinationCallsign, out blnCachedHold) &&
+                    !blnCachedHold)
                 {
-                    // A cached result is returned regardless of age until LoadCallHistory clears
-                    // the cache.
+                    // A cached false is returned until LoadCallHistory clears the cache. A cached
+                    // hold is evaluated again, so it lapses once its window has passed.
                     return blnCachedHold;
                 }
 
