@@ -498,6 +498,8 @@ namespace RoutingLib
             if (IsCoLocatedRMS(strSource, strDest))
             {
                 // Fast transfer between RMS stations on the same PC or internet, not via RF
+                objB.m_strSource = strSource;
+                objB.m_strDest = strDest;
                 objB.m_dblDelay = this.m_dblHopDelayCoLocated;
                 objB.m_dblRouteCost = objB.m_dblDelay;
                 objB.m_dblTransmissionDelay = 0.1;
