@@ -219,7 +219,8 @@ namespace XMLlib
 
                     // Text in node
                     case XmlNodeType.Text:
-                        elmBase.strValue = CleanValue(xmlRead.Value, blnRemoveCrLf);
+                    case XmlNodeType.CDATA:
+                        elmBase.strValue += CleanValue(xmlRead.Value, blnRemoveCrLf);
                         break;
                 }
             }
@@ -282,7 +283,7 @@ namespace XMLlib
             sbdXml.Append(LevelSpaces() + "<" + strElementName);
             if (strAttributeName != "")
             {
-                sbdXml.Append(" " + strAttributeName + @"=""" + CleanArgument(strAttributeValue) + @"""");
+                sbdXml.Append(" " + strAttributeName + @"=""" + CleanArgument(strAttributeValue).Replace("\"", "&quot;") + @"""");
             }
             sbdXml.AppendLine(">");
             intLevel++;
@@ -436,7 +437,7 @@ namespace XMLlib
                 {
                     tmpOutput.Append("&#9;");
                 }
-                else if ((byte)chrChar > 127 || Char.IsControl(chrChar))
+                else if (!Char.IsSurrogate(chrChar) && (chrChar > 127 || Char.IsControl(chrChar)))
                 {
                     tmpOutput.Append("&#" + ((int)chrChar) + ";");
                 }
