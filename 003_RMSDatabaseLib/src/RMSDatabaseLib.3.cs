@@ -353,7 +353,10 @@ namespace RMSDatabaseLib
                     strPasswordHash = "";
 
                 if (!SetPassword(objEntry.strCallsign, strPasswordChallenge, strPasswordHash))
+                {
+                    ExecuteNonQuery("END TRANSACTION;");
                     return false;
+                }
             }
 
             cmd = new SQLiteCommand("END TRANSACTION;", objSQLconnection);
@@ -407,7 +410,10 @@ namespace RMSDatabaseLib
                 ExecuteParamNonQuery("DELETE FROM Mps WHERE (Callsign=@p0 AND MPSCallsign=@p1);", objMPS.Callsign, objMPS.MpsCallsign);
                 strSQL = "INSERT INTO Mps (Timestamp,Callsign,MPSCallsign) VALUES ('" + CurrentNetTime() + "',@p0,@p1);";
                 if (!ExecuteParamNonQuery(strSQL, objMPS.Callsign, objMPS.MpsCallsign))
+                {
+                    ExecuteNonQuery("END TRANSACTION;");
                     return false;
+                }
             }
 
             cmd = new SQLiteCommand("END TRANSACTION;", objSQLconnection);
@@ -460,7 +466,10 @@ namespace RMSDatabaseLib
                 {
                     strSQL = "INSERT INTO RadioNetworkParams (Timestamp,Callsign,Param,Value) VALUES ('" + CurrentNetTime() + "',@p0,@p1,@p2);";
                     if (!ExecuteParamNonQuery(strSQL, objParam.Callsign, objParam.Param, objParam.Value))
+                    {
+                        ExecuteNonQuery("END TRANSACTION;");
                         return false;
+                    }
                 }
             }
 
@@ -526,7 +535,10 @@ namespace RMSDatabaseLib
                         CleanQuote(objSysop.StreetAddress1), CleanQuote(objSysop.StreetAddress2), CleanQuote(objSysop.City),
                         CleanQuote(objSysop.State), CleanQuote(objSysop.Country), CleanQuote(objSysop.PostalCode), CleanQuote(objSysop.Email),
                         CleanQuote(objSysop.Phones), CleanQuote(objSysop.Website), CleanQuote(objSysop.Comments)))
+                {
+                    ExecuteNonQuery("END TRANSACTION;");
                     return false;
+                }
             }
 
             cmd = new SQLiteCommand("END TRANSACTION;", objSQLconnection);
@@ -593,6 +605,8 @@ namespace RMSDatabaseLib
                 SQLiteCommand cmd = CreateParamCommand(strSQL, aryValues);
                 SQLiteDataReader dr = cmd.ExecuteReader();
                 blnReturn = dr.HasRows;
+                dr.Close();
+                cmd.Dispose();
             }
             catch (Exception ex)
             {
@@ -924,10 +938,10 @@ namespace RMSDatabaseLib
 
         public string SetNetworkParameter(string strCallsign, string strParameter, string strValue)
         {
-            ExecuteNonQuery(@"DELETE FROM RadioNetworkParams WHERE (Callsign='" + strCallsign + "' AND Param='" + strParameter + "');", false);
+            ExecuteNonQuery(@"DELETE FROM RadioNetworkParams WHERE (Callsign='" + DoubleQuote(strCallsign ?? "") + "' AND Param='" + DoubleQuote(strParameter ?? "") + "');", false);
 
             // Save this statement to the transactions table
-            string strSQL = "INSERT INTO RadioNetworkParams (Timestamp,Callsign,Param,Value) VALUES ('" + CurrentNetTime() + "','" + strCallsign + "','" + strParameter + "','" + strValue + "');";
+            string strSQL = "INSERT INTO RadioNetworkParams (Timestamp,Callsign,Param,Value) VALUES ('" + CurrentNetTime() + "','" + DoubleQuote(strCallsign ?? "") + "','" + DoubleQuote(strParameter ?? "") + "','" + DoubleQuote(strValue ?? "") + "');";
             RecordTransaction(strSQL);
 
             var cmd = new SQLiteCommand(strSQL, objSQLconnection);
@@ -1857,7 +1871,7 @@ namespace RMSDatabaseLib
             string strSQL;
 
             if (strDestination != null && strDestination != "")
-                strSQL = @"SELECT Json FROM RelayDestinations WHERE (ForwardedTo IS NULL OR ForwardedTo='') AND MessageId=@p0 AND Destination=@p1;";
+                strSQL = (strMessageId == null || strMessageId == "") ? @"SELECT Json FROM RelayDestinations WHERE (ForwardedTo IS NULL OR ForwardedTo='') AND Destination=@p1;" : @"SELECT Json FROM RelayDestinations WHERE (ForwardedTo IS NULL OR ForwardedTo='') AND MessageId=@p0 AND Destination=@p1;";
             else
             {
                 if (strMessageId == null || strMessageId == "")
@@ -2815,7 +2829,7 @@ namespace RMSDatabaseLib
         public void DeleteOldTransactions()
         {
             // Find first transaction ID to use
-            string strQuery = @"SELECT Callsign,TransactionID FROM RMSMaster;";
+            string strQuery = @"SELECT Callsign,LastTransactionID FROM RMSMaster;";
             SQLiteCommand cmd = new SQLiteCommand(strQuery, objSQLconnection);
             SQLiteDataReader rdr = cmd.ExecuteReader();
 
@@ -2823,12 +2837,12 @@ namespace RMSDatabaseLib
             long intMinTransaction = 9223372036854775806L;
             while (rdr.Read())
             {
-                long intTransactionID = (long)rdr["TransactionID"];
+                long intTransactionID = (long)rdr["LastTransactionID"];
                 if (intTransactionID < intMinTransaction)
                     intMinTransaction = intTransactionID;
             }
 
-            ExecuteNonQuery(@"DELETE FROM RMSMaster WHERE (TransactionID <= '" + intMinTransaction.ToString() + "');");
+            ExecuteNonQuery(@"DELETE FROM Transactions WHERE (TransactionID <= '" + intMinTransaction.ToString() + "');");
         }
 
         // Return the TransactionID of the last transaction sent to a specified RMS
@@ -3288,6 +3302,7 @@ namespace RMSDatabaseLib
                 objRecord.intTactical = (long)rdr["Tactical"];
                 objRecord.intUseWhiteList = (long)rdr["UseWhiteList"];
             }
+            rdr.Close();
             return objRecord;
         }
 
