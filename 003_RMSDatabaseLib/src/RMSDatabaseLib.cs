@@ -200,7 +200,7 @@ namespace RMSDatabaseLib
             };
 
             //-- The optional SSID must be a number in the range 0 - 15.
-            if (aryParts.Length == 2 && System.Text.RegularExpressions.Regex.IsMatch(aryParts[1], @"^[0-9]*$") == false)
+            if (aryParts.Length == 2 && (System.Text.RegularExpressions.Regex.IsMatch(aryParts[1], @"^[0-9]{1,2}$") == false || Convert.ToInt32(aryParts[1]) > 15))
             {
                 return false;
             };
@@ -294,7 +294,7 @@ namespace RMSDatabaseLib
                 return "00000000000000";
             }
 
-            return dttDateTime.ToString("yyyyMMddHHmmss");
+            return dttDateTime.ToString("yyyyMMddHHmmss", System.Globalization.CultureInfo.InvariantCulture);
         }
 
         public DateTime ParseNetTime(string strNetTime, bool blnDefaultCurrent = true)
@@ -1485,7 +1485,7 @@ namespace RMSDatabaseLib
         public void PoSyncSuccess(string strCallsign)
         {
             //-- Indicate a successful PO Sync transmit session with the specified server.
-            string strTimestamp = FormatNetTime(DateTime.Now);
+            string strTimestamp = FormatNetTime(DateTime.UtcNow);
 
             string strSQL = @"UPDATE PoSyncServers SET NumTries=0,LastSuccess=@LastSuccess,LastTry='00000000000000' WHERE Callsign=@Callsign;";
 
@@ -1498,7 +1498,7 @@ namespace RMSDatabaseLib
         public void PoSyncFailed(string strCallsign)
         {
             //-- Indicate that we failed to establish a Post Office transmit session with the specified server.
-            string strTimestamp = FormatNetTime(DateTime.Now);
+            string strTimestamp = FormatNetTime(DateTime.UtcNow);
 
             string strSQL = @"UPDATE PoSyncServers SET NumTries=NumTries+1,LastTry=@LastTry WHERE Callsign=@Callsign;";
             Dictionary<string, Object> dicParameters = new Dictionary<string, object>();
@@ -1556,6 +1556,11 @@ namespace RMSDatabaseLib
 
             lock (objPoSyncDbLock)
             {
+                if (PoSyncCheckProcessedTransaction(strTransactionID) == true)
+                {
+                    return true;
+                };
+
                 long intTransactionNumber = GetNextTransactionNumber();
                 long intMimeLength = 0;
 
@@ -1748,9 +1753,9 @@ namespace RMSDatabaseLib
                         {
                             bytReturn = (byte[])reader["MIME"];
                         };
-                        reader.Close();
-                        command = null;
                     };
+                    reader.Close();
+                    command = null;
                 }
                 catch (Exception ex)
                 {
@@ -1860,6 +1865,8 @@ namespace RMSDatabaseLib
             else
             {
                 intReturn = 1;
+                reader.Close();
+                command = null;
                 strSQL = "INSERT INTO PoSync (NextTransactionNumber,Attributes) VALUES (2, '');";
                 ExecuteNonQuery(strSQL);
             }
@@ -2446,6 +2453,7 @@ namespace RMSDatabaseLib
 
             int intErrors = 0;
 
+            lock (objPoSyncDbLock)
             using (SQLiteCommand command = new SQLiteCommand(objSQLconnection))
             using (SQLiteTransaction transaction = objSQLconnection.BeginTransaction())
             {
@@ -2498,6 +2506,7 @@ namespace RMSDatabaseLib
             int intInserts = 0;
             string strCallsign = "";
 
+            lock (objPoSyncDbLock)
             using (SQLiteCommand command = new SQLiteCommand(objSQLconnection))
             using (SQLiteTransaction transaction = objSQLconnection.BeginTransaction())
             {
