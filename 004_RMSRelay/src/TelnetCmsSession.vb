@@ -308,8 +308,8 @@ Public Class TelnetCmsSession
 
     Private Sub TelnetCmsSession_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
 
-        ' Closing is refused while the Stop item is disabled.
-        If Not mnuStop.Enabled Then
+        ' Closing is refused while a connection runs, unless the session closes itself.
+        If mnuStop.Visible AndAlso Not blnShutdown Then
 
             MsgBox("Connection must be closed first...", MsgBoxStyle.Information)
             e.Cancel = True
