@@ -474,19 +474,21 @@ Public Class TelnetCmsInterface
         End Try
 
         ' All queued chunks are drained in arrival order, so one tick may handle many receives.
-        Do While queDataInput.Count > 0
-            Dim bytData() As Byte = CType(queDataInput.Dequeue, Byte())
-            ProcessReceivedData(bytData)
-        Loop
-
-        ' Restart timer only if still open and still the same timer instance
-        SyncLock objInputTimerLock
-            ' The timer restarts only if no close began during the drain and it is still the
-            ' current instance.
-            If Interlocked.CompareExchange(intInputTimerClosing, 0, 0) = 0 AndAlso tmrInput Is tmrCapture Then
-                tmrCapture.Start()
-            End If
-        End SyncLock
+        Try
+            Do While queDataInput.Count > 0
+                Dim bytData() As Byte = CType(queDataInput.Dequeue, Byte())
+                ProcessReceivedData(bytData)
+            Loop
+        Finally
+            ' Restart timer only if still open and still the same timer instance
+            SyncLock objInputTimerLock
+                ' The timer restarts only if no close began during the drain and it is still the
+                ' current instance.
+                If Interlocked.CompareExchange(intInputTimerClosing, 0, 0) = 0 AndAlso tmrInput Is tmrCapture Then
+                    tmrCapture.Start()
+                End If
+            End SyncLock
+        End Try
     End Sub
 
     Private Sub ProcessReceivedData(ByVal bytData() As Byte)
