@@ -45,7 +45,7 @@ Public Class UserStations
 		End Try
 
 		SyncLock Globals.objUserStationsLock
-			' ExpireUserEntries replaces the list whether or not it returns True; the file is
+			' ExpireUserEntries replaces the list when its pass finishes, even if it returns False; the file is
 			' rewritten only when at least one pair or callsign was dropped.
 			If ExpireUserEntries() Then
 				' must write file
@@ -270,10 +270,10 @@ Public Class UserStations
 
 		Catch ex As Exception
 			Exception("[ExpireUserEntries] " & ex.Message, False)
+			' Keep the real list when the pass did not finish.
+			Return False
 		End Try
 
-		' The field takes the new list even if the loop threw, so callsigns not yet copied when
-		' the exception happened are dropped.
 		lstUserStations = lstNewUserStations
 
 		Return blnExpiredEntries
