@@ -230,7 +230,7 @@ Public Class DialogCoLocatedRMS
 
         ' The propagation matrix prompt is skipped in PostOffice mode.
         If enmOperatingMode <> OperatingMode.PostOffice Then
-            Dim frm As New AskMakePropagationMatrix
+            Using frm As New AskMakePropagationMatrix
             frm.ShowDialog()
 
             If frm.Result = DialogResult.Yes Then
@@ -239,6 +239,7 @@ Public Class DialogCoLocatedRMS
                 SchedulePropagationUpdate(30)
                 MessageBox.Show("A propagation matrix build will start in about 30 seconds.")
             End If
+            End Using
         End If
 
         ForceRMStoCMSCheck()

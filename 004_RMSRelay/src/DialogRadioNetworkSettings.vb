@@ -160,12 +160,13 @@ Public Class DialogRadioNetworkSettings
 
                 'Offer to build the propagation matrix
                 If Not blnStartedPropBuild And enmOperatingMode <> OperatingMode.PostOffice And enmOperatingMode <> OperatingMode.LocalStore Then
-                    Dim objAsk As New AskMakePropagationMatrix
+                    Using objAsk As New AskMakePropagationMatrix
                     objAsk.ShowDialog()
                     If objAsk.Result = DialogResult.Yes Then
                         SchedulePropagationUpdate(30)
                         MessageBox.Show("A propagation matrix build will start in about 30 seconds.")
                     End If
+                    End Using
                 End If
             Else
                 MessageBox.Show("Internet isn't available, so parameter changes you've made can't be reported to a CMS.", "No Internet", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
