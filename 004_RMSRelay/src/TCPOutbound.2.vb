@@ -116,12 +116,11 @@ Public Class TCPOutbound
         blnFW = False
         strUser = ""
 
+        blnEstablished = False
         If objCMSconnection IsNot Nothing Then
             objCMSconnection.Close()
         End If
         objCMSconnection = Nothing
-
-        blnEstablished = False
 
         If blnHF Then
             DecrementHFconnections()
