@@ -173,6 +173,9 @@ Public Class MailClientTests
                     objPop.Send(strCommand)
                     Assert.StartsWith("+OK", objPop.ReadLine())
                 Next
+                ' A line too short for a command is answered, and the session goes on.
+                objPop.Send("")
+                Assert.StartsWith("-ERR", objPop.ReadLine())
                 objPop.Send("UIDL")
                 Assert.Contains(vbCrLf & "1 " & strMessageId & vbCrLf, objPop.ReadUntil("."))
                 objPop.Send("RETR 1")

@@ -67,6 +67,18 @@ Public Class MessageCodecTests
     End Sub
 
     <Fact>
+    Public Sub SizeIsKnownBeforeTheProposalAndAnOverlongSubjectIsRefused()
+        ' Route selection reads the size before any proposal is made.
+        Assert.True(NewMessage().CompressedSize > 1)
+
+        ' The frame's header length is one byte, so this subject cannot be framed.
+        Dim objLong As LocalMessage = NewMessage()
+        objLong.SetSubject(New String("x"c, 300))
+        objLong.B2Proposal()
+        Assert.Equal(1, objLong.B2Output(0).Length)
+    End Sub
+
+    <Fact>
     Public Sub CorruptedCrcIsRejectedWhenDecompressing()
         Dim objSent As LocalMessage = NewMessage()
         Dim strProposal As String = objSent.B2Proposal()

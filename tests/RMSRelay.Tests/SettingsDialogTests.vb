@@ -365,4 +365,80 @@ Public Class SettingsDialogTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub NumberThatIsNoWholeNumberIsRefusedWithoutACrash()
+        RMS_Relay.Globals.strBaseCallsign = "W1AW"
+        RMS_Relay.Globals.CloseSQLdatabase()
+        Assert.True(RMS_Relay.Globals.InitializeSQLdatabase(False))
+        Try
+            RMS_Relay.Globals.objLocalDatabase = New LocalDatabase
+            RMS_Relay.Globals.intLocalUserLifetime = 30
+            RMS_Relay.Globals.blnPoSyncEnable = False
+            RMS_Relay.Globals.dicPoSyncStations.Clear()
+
+            Using dlgUsers As New DialogLocalUsers
+                dlgUsers.Show()
+                SetText(dlgUsers, "txtTimeToLive", "1.5")
+                Press(dlgUsers, "btnSave")
+            End Using
+            Using dlgSync As New DialogPostOficeSync
+                dlgSync.Show()
+                Find(Of System.Windows.Forms.CheckBox)(dlgSync, "chkPoSyncEnable").Checked = True
+                SetText(dlgSync, "txtPoSyncPort", "abc")
+                AnsweringMessages(Sub() Press(dlgSync, "btnSave"))
+                Assert.True(dlgSync.Visible)
+            End Using
+            RMS_Relay.Globals.intMinPathQuality = 40
+            Using dlgRouting As New RoutingParameters
+                dlgRouting.Show()
+                SetText(dlgRouting, "txtMinPathQuality", "abc")
+                AnsweringMessages(Sub() Press(dlgRouting, "btnSave"))
+                Assert.True(dlgRouting.Visible)
+            End Using
+            Using dlgReports As New DialogRemoteHybrid
+                dlgReports.Show()
+                SetText(dlgReports, "txtRadioReportTime", "9h")
+                AnsweringMessages(Sub() Press(dlgReports, "btnSave"))
+                Assert.True(dlgReports.Visible)
+            End Using
+
+            Assert.Equal(30, RMS_Relay.Globals.intLocalUserLifetime)
+            Assert.Equal(40, RMS_Relay.Globals.intMinPathQuality)
+            Assert.False(RMS_Relay.Globals.blnPoSyncEnable)
+            Restart()
+            Assert.False(RMS_Relay.Globals.objINIFile.ParameterExists("Properties", "Local User Expiration"))
+            Assert.False(RMS_Relay.Globals.objINIFile.ParameterExists("Post Office Sync", "Enable"))
+            Assert.False(RMS_Relay.Globals.objINIFile.ParameterExists("Properties", "Radio Report time"))
+            Assert.False(RMS_Relay.Globals.objINIFile.ParameterExists("Properties", "Minimum Path Quality"))
+        Finally
+            RMS_Relay.Globals.objLocalDatabase = Nothing
+            RMS_Relay.Globals.CloseSQLdatabase()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub NewPeerUnderAStoredNameIsRefusedAndTheStoredPeerKept()
+        RMS_Relay.Globals.strBaseCallsign = "W1AW"
+        RMS_Relay.Globals.CloseSQLdatabase()
+        Assert.True(RMS_Relay.Globals.InitializeSQLdatabase(False))
+        Try
+            RMS_Relay.Globals.dicPoSyncStations.Clear()
+            Dim objStored As New RMSDatabaseLib.RMSDatabaseLib.PoSyncStation With {.strCallsign = "N0ABC", .strAddress = "127.0.0.1", .intPort = 8780, .blnEnable = True}
+            Assert.Equal("", RMS_Relay.Globals.objSQLdatabase.PoSyncAddStation(objStored.strCallsign, True, RMS_Relay.Globals.PackPoSyncStation(objStored)))
+            Dim strStored As String = RMS_Relay.Globals.objSQLdatabase.PoSyncGetStation("N0ABC")
+
+            ' Added as the Add item of the post office sync dialog adds one.
+            Using dlgStation As New DialogPoSyncStation(New RMSDatabaseLib.RMSDatabaseLib.PoSyncStation)
+                dlgStation.Show()
+                SetText(dlgStation, "cmbCallsign", "N0ABC")
+                SetText(dlgStation, "txtAddress", "127.0.0.2")
+                SetText(dlgStation, "txtPort", "8781")
+                Assert.Equal({"Duplicate entry"}, AnsweringMessages(Sub() Press(dlgStation, "btnSave")).ToArray)
+            End Using
+            Assert.Equal(strStored, RMS_Relay.Globals.objSQLdatabase.PoSyncGetStation("N0ABC"))
+        Finally
+            RMS_Relay.Globals.CloseSQLdatabase()
+        End Try
+    End Sub
+
 End Class
