@@ -136,7 +136,9 @@ Partial Public Class Main
                 Try
                     ' Start hands the file name to the shell, which opens it in whatever program
                     ' is associated with .log files.
-                    Start(objOpenFileDialog.FileName)
+                    For Each strFile As String In objOpenFileDialog.FileNames
+                        Start(strFile)
+                    Next
                 Catch
                     ' The inner handler covers a failure to open the chosen file, and the outer
                     ' one covers a failure to build or show the dialog.
@@ -236,7 +238,9 @@ Partial Public Class Main
 
             If objOpenFileDialog.ShowDialog() = DialogResult.OK Then
                 Try
-                    Start(objOpenFileDialog.FileName)
+                    For Each strFile As String In objOpenFileDialog.FileNames
+                        Start(strFile)
+                    Next
                 Catch
                     MsgBox(Err.Description, MsgBoxStyle.Information)
                 End Try
@@ -262,7 +266,9 @@ Partial Public Class Main
 
             If objOpenFileDialog.ShowDialog() = DialogResult.OK Then
                 Try
-                    Start(objOpenFileDialog.FileName)
+                    For Each strFile As String In objOpenFileDialog.FileNames
+                        Start(strFile)
+                    Next
                 Catch
                     MsgBox(Err.Description, MsgBoxStyle.Information)
                 End Try

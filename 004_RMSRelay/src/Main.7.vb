@@ -849,8 +849,7 @@ Partial Public Class Main
 
     ''' <summary>
     ''' Lets the operator pick a PoSync log from the logs directory and opens it with its associated
-    ''' program. Several files can be selected, but only FileName, the first selected file, is
-    ''' opened.
+    ''' program. Several files can be selected, and each is opened.
     ''' </summary>
     Private Sub mnuSyncLogs_Click(sender As Object, e As EventArgs) Handles mnuSyncLogs.Click
         Try
@@ -865,7 +864,9 @@ Partial Public Class Main
                 ' A failure to launch the file is reported in its own message box, apart from the
                 ' outer handler.
                 Try
-                    Process.Start(openFile.FileName)
+                    For Each strFile As String In openFile.FileNames
+                        Process.Start(strFile)
+                    Next
                 Catch
                     MsgBox(Err.Description, MsgBoxStyle.Information)
 
