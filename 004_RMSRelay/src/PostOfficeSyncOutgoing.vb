@@ -688,9 +688,7 @@ Public Class PostOfficeSyncOutgoing
             StartReadingRequest()
             ' The payload goes out as raw bytes with no CR; the remote's answer arrives as a line
             ' handled by ProcessTransactionSendResponse.
-            SendData(bytTransactionToSend)
-            ' Counted once SendData has been called, whether or not the send succeeded.
-            intTransactionsSent += 1
+            If SendData(bytTransactionToSend) Then intTransactionsSent += 1
         Else
             ' Remote rejected us - try the next one
             intTransactionsRejected += 1
@@ -850,6 +848,7 @@ Public Class PostOfficeSyncOutgoing
         Catch
             Exception("Outgoing: Error sending data: " & Err.Description)
             PoSyncLog("Error sending data: " & Err.Description)
+            SetFinalResult("Error sending data: " & Err.Description)
             EndSession()
             Return False
         End Try
