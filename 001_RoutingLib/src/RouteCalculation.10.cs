@@ -994,7 +994,7 @@ namespace RoutingLib
         /// </summary>
         public string FormatNetTime(DateTime dttDateTime)
         {
-            return dttDateTime.ToString("yyyyMMddHHmmss");
+            return dttDateTime.ToString("yyyyMMddHHmmss", CultureInfo.InvariantCulture);
         }
 
         /// <summary>
