@@ -475,7 +475,7 @@ Public Class PostOfficeSyncIncoming
             End SyncLock
             If Not objIncomingStation Is Nothing AndAlso Not objSQLdatabase Is Nothing Then
                 ' Update LastIncoming
-                objSQLdatabase.UpdateLastIncoming(strConnectingCallsign, Now)
+                objSQLdatabase.UpdateLastIncoming(strConnectingCallsign, Date.UtcNow)
             End If
             ' And wait for a request
             enmPoIncomingState = PoIncmingStates.WaitingForRequest
