@@ -74,6 +74,16 @@ namespace Libraries.Tests
         }
 
         [Fact]
+        public void CallsignSsidMustBeFrom0To15()
+        {
+            RMSDatabaseLib.RMSDatabaseLib objDb = OpenDatabase(out string strFolder);
+            Assert.True(objDb.IsValidCallsign("K1ABC-15"));
+            Assert.False(objDb.IsValidCallsign("K1ABC-16"));
+            Assert.False(objDb.IsValidCallsign("K1ABC-123"));
+            objDb.CloseDatabase();
+        }
+
+        [Fact]
         public void EmptySettingsAreRefused()
         {
             RMSDatabaseLib.RMSDatabaseLib objDb = new RMSDatabaseLib.RMSDatabaseLib();

@@ -20,21 +20,21 @@ namespace Libraries.Tests
             return objRouting;
         }
 
-        private static string Link(string strPath, string strFrequency, string strHour)
+        private static string Link(string strPath, string strFrequency, string strHour, string strCount = "4")
         {
-            return strPath + "!HARANNNN!10;10:4@" + strFrequency + "#4=" + string.Join("|", Enumerable.Repeat(strHour, 24));
+            return strPath + "!HARANNNN!10;10:" + strCount + "@" + strFrequency + "#4=" + string.Join("|", Enumerable.Repeat(strHour, 24));
         }
 
         // Writes the network parameters given, the channels and the propagation matrix, and loads them.
-        private static RouteCalculation LoadNetwork(string strNetworkParameters, out string strResult)
+        private static RouteCalculation LoadNetwork(string strNetworkParameters, out string strResult, string strCount = "4")
         {
             string strData = TestFolder.Create("routing-data");
             File.WriteAllText(strData + "NetworkParameters.dat", strNetworkParameters);
             File.WriteAllLines(strData + "AllChannels.dat", new[] {
                 "W1AAA|FN42|7102000|18|00-23|PUBLIC", "K2BBB|FN20|7102000|18|00-23|PUBLIC", "N3CCC|FM18|14105000|18|00-23|PUBLIC" });
             File.WriteAllLines(strData + "PropagationMatrix.dat", new[] {
-                Link("W1AAA/K2BBB", "7102000", "50;90"), Link("K2BBB/W1AAA", "7102000", "50;90"),
-                Link("K2BBB/N3CCC", "14105000", "60;95"), Link("N3CCC/K2BBB", "14105000", "60;95") });
+                Link("W1AAA/K2BBB", "7102000", "50;90", strCount), Link("K2BBB/W1AAA", "7102000", "50;90", strCount),
+                Link("K2BBB/N3CCC", "14105000", "60;95", strCount), Link("N3CCC/K2BBB", "14105000", "60;95", strCount) });
             RouteCalculation objRouting = NewRouting(strData);
             strResult = objRouting.LoadPropagationMatrix("W1AAA", "PUBLIC", "*HARANNNN");
             return objRouting;
@@ -75,6 +75,33 @@ namespace Libraries.Tests
             Assert.Equal("", objRouting.BestFirstHop("W1AAA", "N3CCC", false, ref dblRouteTime, 200, 12).m_strCallsign);
             Assert.Equal(-1, dblRouteTime);
             Assert.Equal("K2BBB", objRouting.BestFirstHop("W1AAA", "K2BBB", false, ref dblRouteTime, 200, 12).m_strCallsign);
+        }
+
+        [Fact]
+        public void AChannelCountOfTwoDigitsIsRead()
+        {
+            RouteCalculation objRouting = LoadNetwork("! no parameters", out string strResult, "12");
+            Assert.Equal("", strResult);
+            double dblRouteTime = 0;
+            Assert.Equal("K2BBB", objRouting.BestFirstHop("W1AAA", "N3CCC", true, ref dblRouteTime, 200, 12).m_strCallsign);
+        }
+
+        [Fact]
+        public void CallTimesReadBackTheSameInAnyCulture()
+        {
+            System.Globalization.CultureInfo objCulture = System.Globalization.CultureInfo.CurrentCulture;
+            try
+            {
+                System.Globalization.CultureInfo.CurrentCulture = new System.Globalization.CultureInfo("th-TH");
+                DateTime dttCall = new DateTime(2026, 3, 4, 5, 6, 7);
+                ChannelStats objStats = new ChannelStats();
+                objStats.SetLastCall(dttCall);
+                Assert.Equal(dttCall, objStats.GetLastCall());
+            }
+            finally
+            {
+                System.Globalization.CultureInfo.CurrentCulture = objCulture;
+            }
         }
 
         [Fact]

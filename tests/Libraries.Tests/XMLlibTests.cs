@@ -28,5 +28,23 @@ namespace Libraries.Tests
             Assert.Equal(4096, objBlock.dblValueOf("size", 0));
             Assert.Equal("none", objBlock.ValueOf("missing", "none"));
         }
+
+        [Fact]
+        public void QuotesCharactersOutsideTheBasicPlaneAndCdataParseBack()
+        {
+            XMLclass objXML = new XMLclass();
+            objXML.BeginRecord();
+            objXML.BeginBlock("po_sync");
+            objXML.BeginBlock("transaction", "type", "say \"hi\"");
+            objXML.AddElement("subject", "smile \U0001F600 and \u0101");
+            objXML.EndBlock();
+            objXML.EndBlock();
+            XMLelement objRoot = new XMLclass().Parse(objXML.EndRecord());
+            Assert.Equal("say \"hi\"", objRoot.AttributeOf("transaction", "type"));
+            Assert.Equal("smile \U0001F600 and \u0101", objRoot.Find("transaction").ValueOf("subject"));
+
+            // CDATA is kept as text is.
+            Assert.Equal(new XMLclass().Parse("<note>a&lt;b</note>").ValueOf(), new XMLclass().Parse("<note><![CDATA[a<b]]></note>").ValueOf());
+        }
     }
 }
