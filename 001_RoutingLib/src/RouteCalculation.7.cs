@@ -32,9 +32,9 @@ namespace RoutingLib
             int c;
             // Starts as the "no route" answer: an empty callsign and default fields. It is
             // replaced only when a usable route passes the checks below.
-            RMSnode objValance = new RMSnode();
+            RMSnode objFirstHop = new RMSnode();
 
-            objValance.m_strCallsign = "";
+            objFirstHop.m_strCallsign = "";
 
             // Set before the early returns, so -1 reaches the caller whenever no route is chosen.
             dblRouteTime = -1;
@@ -43,7 +43,7 @@ namespace RoutingLib
             // returned.
             if (strSource == strDestination)
             {
-                return (objValance);
+                return (objFirstHop);
             }
 
             #region "DEALING WITH TIME OF DAY"
@@ -81,17 +81,17 @@ namespace RoutingLib
             {
                 // Index 0 is the source itself, so index 1 is the station the message is actually
                 // sent to.
-                objValance = lstComputedRoute[1];
-                objValance.m_strSelectedRoutePath = FormatSelectedRoutePath(lstComputedRoute);
+                objFirstHop = lstComputedRoute[1];
+                objFirstHop.m_strSelectedRoutePath = FormatSelectedRoutePath(lstComputedRoute);
                 // The start delay is in minutes added to the current UTC time. A start delay of
                 // 12.5 gives a start time 12.5 minutes from now.
-                objValance.m_dttStartTime = DateTime.UtcNow.AddMinutes(objValance.m_dblStartDelay);
-                objValance.m_strFrequency = FormatDouble(lstComputedRoute[1].m_dblFreq, 7, 2, true);
+                objFirstHop.m_dttStartTime = DateTime.UtcNow.AddMinutes(objFirstHop.m_dblStartDelay);
+                objFirstHop.m_strFrequency = FormatDouble(lstComputedRoute[1].m_dblFreq, 7, 2, true);
                 // Node delays are cumulative along the route, so the last node holds the total
                 // time for the whole route.
                 dblRouteTime = lstComputedRoute[c - 1].m_dblDelay;
             }
-            return (objValance);
+            return (objFirstHop);
         }
 
         /// <summary>

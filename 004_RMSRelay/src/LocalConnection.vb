@@ -1567,14 +1567,14 @@ Public Class LocalConnection
                         End If
 
                         ' Record no portion of message accepted
-                        cllResponse.Add(-1)
+                        cllResponse.Add(conDupMessage)
                     Case "H"c
                         If Not AddAcceptanceOffset(cllResponse, sbdOffsetString) Then
                             Return Nothing
                         End If
 
                         ' Record that message was held
-                        cllResponse.Add(-3)
+                        cllResponse.Add(conHoldMessage)
                     Case "L"c, "="c, "E"c
                         If Not AddAcceptanceOffset(cllResponse, sbdOffsetString) Then
                             Return Nothing

@@ -343,11 +343,11 @@ Public Class SMTPSession
     '   and fix the message content in the same way so the client will see the message content after
     '   conversion on the client side.
     Private Function FixRadioOnlyTo(strMessage As String) As String
-        Dim foo As Integer = (vbLf & strMessage.ToLower).IndexOf(vbLf & "to: ")
-        If foo < 0 Then
+        Dim intToPos As Integer = (vbLf & strMessage.ToLower).IndexOf(vbLf & "to: ")
+        If intToPos < 0 Then
             Return strMessage
         End If
-        Dim start As Integer = foo + 4
+        Dim start As Integer = intToPos + 4
         Dim finish As Integer = strMessage.IndexOf(vbCr, start)
         If finish < 0 Then
             Return strMessage
@@ -365,14 +365,14 @@ Public Class SMTPSession
     '   Change the recipient string to remove spurious information and set the radio only
     '   flag if the TO includes a -r or -t indicator
     Private Function CheckRadioOnly(strRecipient As String) As String
-        Dim foo As Integer = strRecipient.ToLower.IndexOf("@winlink.org")
-        If foo > 0 Then
-            strRecipient = RemoveCharacters(strRecipient, foo, 12)
+        Dim intPos As Integer = strRecipient.ToLower.IndexOf("@winlink.org")
+        If intPos > 0 Then
+            strRecipient = RemoveCharacters(strRecipient, intPos, 12)
         End If
-        foo = FindRadioSuffix(strRecipient)
-        If foo > 0 Then
+        intPos = FindRadioSuffix(strRecipient)
+        If intPos > 0 Then
             blnRadioOnly = True
-            strRecipient = RemoveCharacters(strRecipient, foo, 2)
+            strRecipient = RemoveCharacters(strRecipient, intPos, 2)
         End If
         Return strRecipient
     End Function
@@ -406,17 +406,17 @@ Public Class SMTPSession
             strRecordBuffer = ""
         End If
         strNextTransparentBuffer = Right(strTransparentBuffer & strMessage, 2)
-        Dim foo As Integer
+        Dim intDotPos As Integer
         Do
-            foo = InStr(strTransparentBuffer & strMessage, vbCrLf & ".", CompareMethod.Text)
-            If foo Then
-                strRecordBuffer = strRecordBuffer & Left(strMessage, foo - 1)
-                strMessage = Right(strMessage, Len(strMessage) - foo)
+            intDotPos = InStr(strTransparentBuffer & strMessage, vbCrLf & ".", CompareMethod.Text)
+            If intDotPos Then
+                strRecordBuffer = strRecordBuffer & Left(strMessage, intDotPos - 1)
+                strMessage = Right(strMessage, Len(strMessage) - intDotPos)
                 strTransparentBuffer = "  "     ' only the line's first dot goes; the rest starts no line
             Else
                 strRecordBuffer = strRecordBuffer & strMessage
             End If
-        Loop While foo > 0
+        Loop While intDotPos > 0
         sbdInboundMessage.Append(strRecordBuffer)
         strRecordBuffer = ""
         strTransparentBuffer = strNextTransparentBuffer
