@@ -583,19 +583,19 @@ namespace RoutingLib
 
             // The engine file is checked before anything is loaded, so a missing dvoa.dll fails
             // before the busy flag is set.
-            String strilename = m_strProgramDirectory + "dvoa.dll";
+            String strFileName = m_strProgramDirectory + "dvoa.dll";
             try
             {
-                if (!File.Exists(strilename))
+                if (!File.Exists(strFileName))
                 {
-                    MatrixLog("Error: The dvoa.dll propagation prediction engine is not installed in " + strilename);
-                    return "The dvoa.dll propagation prediction engine is not installed in " + strilename;
+                    MatrixLog("Error: The dvoa.dll propagation prediction engine is not installed in " + strFileName);
+                    return "The dvoa.dll propagation prediction engine is not installed in " + strFileName;
                 }
             }
             catch (Exception ex)
             {
                 MatrixLog("Exception finding dvoa.dll: " + ex.Message);
-                return "The dvoa.dll propagation prediction engine is not installed in " + strilename;
+                return "The dvoa.dll propagation prediction engine is not installed in " + strFileName;
             }
             
             // Confirm no one else is making a propagation matrix

@@ -856,16 +856,16 @@ namespace RoutingLib
             if (strDestination == strMasterRMS)
             {
                 // Every MASTER acts as a good intermediate, but avoid MASTER that can't forward
-                bool mst = IsMasterRMS(strConnectedRMS);
-                strDecisionDetails = "Use=" + mst.ToString() + " Reason=Connected RMS master capability";
-                return mst;
+                bool blnUse = IsMasterRMS(strConnectedRMS);
+                strDecisionDetails = "Use=" + blnUse.ToString() + " Reason=Connected RMS master capability";
+                return blnUse;
             }
             if (strDestination == strHybridRMS)
             {
                 // Every HYBRID acts as a good intermediate, but avoid HYBRID that can't forward
-                bool mst = IsHybridRMS(strConnectedRMS);
-                strDecisionDetails = "Use=" + mst.ToString() + " Reason=Connected RMS hybrid capability";
-                return mst;
+                bool blnUse = IsHybridRMS(strConnectedRMS);
+                strDecisionDetails = "Use=" + blnUse.ToString() + " Reason=Connected RMS hybrid capability";
+                return blnUse;
             }
             // When auto-forwarding is required, a station that cannot auto-forward is refused only
             // for a named destination; the generic "RMS" and CMS targets are exempt.

@@ -239,9 +239,9 @@ Public Class DialogRadioNetworkSettings
     Private Sub btnMakeMPSSysopFile_Click(sender As Object, e As EventArgs) Handles btnMakeMPSSysopFile.Click
         Dim strReturn As String = ""
         ' The checkbox is inverted. Checking "Hybrid only" passes False for non-hybrid.
-        Dim booNonHybrid As Boolean = Not btnHybridOnlySysopFile.Checked
+        Dim blnNonHybrid As Boolean = Not btnHybridOnlySysopFile.Checked
 
-        strReturn = objRouting.MakeMPSSysopFile(strSiteCallsign, strServiceCodes, booNonHybrid, 8, Nothing)
+        strReturn = objRouting.MakeMPSSysopFile(strSiteCallsign, strServiceCodes, blnNonHybrid, 8, Nothing)
 
         ' An empty return means success, and the output is in MPSsysop.txt in the data directory.
         If strReturn = "" Then

@@ -16,7 +16,7 @@ Partial Public Module Globals
     Public objSQLdatabase As RMSDatabaseLib.RMSDatabaseLib
     Public blnDebug As Boolean
 
-#Region "Fields the code reads that no file declared"
+#Region "Runtime state and settings"
     Public dttNextNotifyMsgCheck As Date                    ' When pending-message notifications are next sent
     Public intNotifyCheckMinutes As Integer = 5             ' Minutes between pending-message notification passes
     Public dttPurgeOldDB As Date                            ' Local time of the last daily database purge

@@ -1393,7 +1393,7 @@ Public Class HFInterface
 
         ElseIf enmChannelSkipState <> ChannelSkipState.Idle Then
             ' Milliseconds since the current settle or check window began.
-            Dim intMilliseconds As Double = Now.Subtract(dttChannelSkip).TotalMilliseconds
+            Dim dblMilliseconds As Double = Now.Subtract(dttChannelSkip).TotalMilliseconds
 
             Select Case enmChannelSkipState
                 Case ChannelSkipState.Waiting
@@ -1401,7 +1401,7 @@ Public Class HFInterface
                     ' unknown, a new BUSY is sent and the clock restarts. With a settle time of 3
                     ' and a free time of 10, BUSY goes out after 3 seconds, and the channel is
                     ' declared free if no busy report arrives in the following 10.
-                    If intMilliseconds > (intBestChanChannelSettleTime * 1000) Then     'If the channel has had time to settle we are ready
+                    If dblMilliseconds > (intBestChanChannelSettleTime * 1000) Then     'If the channel has had time to settle we are ready
                         intChannelBusyStatus = 0    'Assume free
                         SetQuiet(False, "Interface.BeginMonitoringBusy")
                         enmChannelSkipState = ChannelSkipState.Checking
@@ -1418,7 +1418,7 @@ Public Class HFInterface
                     End If
                 Case ChannelSkipState.Checking
                     'Check if we are stuck in a loop and if so stopped listening and let's go some place else
-                    If intMilliseconds > (intBestChanFreeSeconds * 1000) Or intChannelBusyStatus <> 0 Then
+                    If dblMilliseconds > (intBestChanFreeSeconds * 1000) Or intChannelBusyStatus <> 0 Then
                         ' Checking ends at the first busy report or when the free window runs out.
                         ' A busy result calls BusyChannel; otherwise the status becomes -1 and
                         ' FreeChannel runs.

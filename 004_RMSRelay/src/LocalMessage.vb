@@ -1821,8 +1821,8 @@ Public Class LocalMessage
         Get
             ExpirationDate = dttExpirationDate
         End Get
-        Set(ByVal strExpirationDate As Date)
-            dttExpirationDate = strExpirationDate
+        Set(ByVal dttValue As Date)
+            dttExpirationDate = dttValue
         End Set
     End Property
 
@@ -2011,8 +2011,8 @@ Public Class LocalMessage
         Get
             MessageDate = dttMessageDate
         End Get
-        Set(ByVal strMessageDate As Date)
-            dttMessageDate = strMessageDate
+        Set(ByVal dttValue As Date)
+            dttMessageDate = dttValue
         End Set
     End Property
 

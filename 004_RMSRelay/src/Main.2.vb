@@ -485,8 +485,8 @@ Partial Public Class Main
             If aryFields.Length = 2 Then
                 ' An unparsable time falls back to 1990, which is more than 12 hours ago, so the
                 ' counter resets.
-                Dim strLastDate As DateTime = ParseNetworkDate(aryFields(0), #1/1/1990#, "CheckRestartLoop")
-                If (System.DateTime.UtcNow - strLastDate).TotalHours < 12 Then
+                Dim dttLastDate As DateTime = ParseNetworkDate(aryFields(0), #1/1/1990#, "CheckRestartLoop")
+                If (System.DateTime.UtcNow - dttLastDate).TotalHours < 12 Then
                     Dim intStartups As Integer = Convert.ToInt32(aryFields(1))
                     ' Thresholds add up in turn. For example, a stored count of 49 kills other
                     ' copies, defers autoupdates by 24 and writes 50. The next start, at 50, also

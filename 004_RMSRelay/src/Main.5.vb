@@ -86,10 +86,10 @@ Partial Public Class Main
     ''' </summary>
     Private Function CheckDailyPropagationUpdate() As Boolean
         ' Records how far the checks got, so the exception message shows which stage failed.
-        Dim strStage As Integer = 0
+        Dim intStage As Integer = 0
         Try
             If Not FastInternetCheck(True) Then Return False
-            strStage = 1
+            intStage = 1
             ' Every condition must hold: auto generation is on, the mode is not PostOffice, and
             ' Trimode is installed. Also, the day has changed since the last build or an update
             ' was requested, no matrix or file build is running here or in objRouting, and no HF
@@ -100,7 +100,7 @@ Partial Public Class Main
             Not objRouting.MakingPropagationFiles And
             Not HFSessionActive() And
             Not blnMakingPropagationMatrix Then
-                strStage = 2
+                intStage = 2
                 If blnTrimodeAutoControl Then
                     ' Under automatic Trimode control, the build waits until Trimode has run for
                     ' intPropagationBuildDelaySeconds. An unset start time blocks it entirely. For
@@ -108,14 +108,14 @@ Partial Public Class Main
                     ' gives False.
                     If dttTrimodeStartTime = Nothing OrElse ((DateTime.UtcNow - dttTrimodeStartTime).TotalSeconds < intPropagationBuildDelaySeconds) Then Return False
                 End If
-                strStage = 3
+                intStage = 3
                 'Only build propagation once per day and after startup
                 If (DateTime.Now.Hour * 60 + Now.Minute) >= intAutoNetFileGenTime And blnFinishedInitialization And blnReportedVersion Then
                     Return True
                 End If
             End If
         Catch
-            Exception("[CheckDailyPropagationUpdate] (" & strStage.ToString & ") exception: " & Err.Description, False)
+            Exception("[CheckDailyPropagationUpdate] (" & intStage.ToString & ") exception: " & Err.Description, False)
             ' After any exception, CheckObjReferences is called with this method's name, and the
             ' method then falls through to return False.
             CheckObjReferences("CheckDailyPropagationUpdate")
@@ -218,7 +218,7 @@ Partial Public Class Main
     ''' pending and whether to launch a session now.
     ''' </summary>
     Private Sub CheckRadioNetworkAutomaticSend()
-        Dim intMinScanSeconds As Double
+        Dim dblMinScanSeconds As Double
         Dim blnPendingSendSession As Boolean = False
         Dim blnDoAutoSend As Boolean = False
         Dim strReason As String = ""
@@ -384,14 +384,14 @@ Partial Public Class Main
                 'Scan the message queue when needed for the RMS Express-style sessions
                 If blnAutoNetworkEnable Then
                     ' Automatic networking rescans every 5 seconds, otherwise every 10 seconds.
-                    intMinScanSeconds = 5
+                    dblMinScanSeconds = 5
                 Else
-                    intMinScanSeconds = 10
+                    dblMinScanSeconds = 10
                 End If
                 tspDiff = (DateTime.UtcNow.Subtract(dttLastMessageQueueScan))
                 ' StartMessageScan only sets flags and clears pending results. The Pending* checks
                 ' below return False while the scan is running.
-                If tspDiff.TotalSeconds >= intMinScanSeconds Or blnNeedMessageQueueScan Then
+                If tspDiff.TotalSeconds >= dblMinScanSeconds Or blnNeedMessageQueueScan Then
                     'Do the scan if it is running, but Not done.
                     StartMessageScan()
                 End If
@@ -610,7 +610,7 @@ Partial Public Class Main
     ''' </summary>
     Sub CheckCoLocatedRMSforward()
         Dim enmSessionType As TelnetSessionType
-        Dim intMinScanSeconds As Double
+        Dim dblMinScanSeconds As Double
         Dim blnDoAutoSend As Boolean = False
         ' Static guard against re-entry. It is set before the scan logic and cleared on both
         ' return paths below.
@@ -635,12 +635,12 @@ Partial Public Class Main
         If RadioNetworkNode() Then
             If blnAutoNetworkEnable Then
                 ' Automatic networking rescans every 13 seconds, otherwise every 60 seconds.
-                intMinScanSeconds = 13
+                dblMinScanSeconds = 13
             Else
-                intMinScanSeconds = 60
+                dblMinScanSeconds = 60
             End If
             Dim tspDiff As TimeSpan = (DateTime.UtcNow.Subtract(dttLastMessageQueueScan))
-            If tspDiff.TotalSeconds >= intMinScanSeconds Or blnNeedMessageQueueScan Then
+            If tspDiff.TotalSeconds >= dblMinScanSeconds Or blnNeedMessageQueueScan Then
                 'Do the scan if it is running, but Not done.  Scanning might invole a CMS check
                 StartMessageScan()
                 blnBusy = False

@@ -712,8 +712,8 @@ Partial Public Class Main
     Private Sub SetupPoSyncStations()
         dicPoSyncStations.Clear()
         If objSQLdatabase Is Nothing Then Exit Sub
-        Dim gotIt As List(Of String) = objSQLdatabase.PoSyncGetAllStations
-        For Each strStationInfo As String In gotIt
+        Dim lstStationRecords As List(Of String) = objSQLdatabase.PoSyncGetAllStations
+        For Each strStationInfo As String In lstStationRecords
             Dim blnUpdateStation As Boolean = False
             Dim objStation As RMSDatabaseLib.RMSDatabaseLib.PoSyncStation = PoSyncUnpackAttributes(strStationInfo, blnUpdateStation)
             If objStation Is Nothing Then

@@ -278,8 +278,8 @@ Partial Public Class Main
             ' reporting.
             Globals.thrPostVersion.IsBackground = True
             Globals.thrPostVersion.Start(blnReportClosing)
-            Dim dblStart As Date = Now
-            Do While blnReportingVersion = True And (Now.Subtract(dblStart).TotalSeconds < intMaxWaitSeconds)
+            Dim dttStart As Date = Now
+            Do While blnReportingVersion = True And (Now.Subtract(dttStart).TotalSeconds < intMaxWaitSeconds)
                 Thread.Sleep(200)
             Loop
             Thread.Sleep(1000)
