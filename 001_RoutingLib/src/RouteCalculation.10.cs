@@ -1062,9 +1062,7 @@ namespace RoutingLib
         public string EncryptString(string plainText, string secretKey)
         {
             byte[] encryptedBytes = Encrypt(plainText, secretKey);
-            string encryptedString = ByteArrayToHexString(encryptedBytes);
-
-            return encryptedString;
+            return ByteArrayToHexString(encryptedBytes);
         }
 
         /// <summary>
@@ -1124,9 +1122,7 @@ namespace RoutingLib
             try
             {
                 var temp = new SoapHexBinary(bytInput);
-                string str = temp.ToString();
-
-                return str;
+                return temp.ToString();
             }
             catch
             {

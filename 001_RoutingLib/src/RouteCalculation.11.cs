@@ -193,8 +193,7 @@ namespace RoutingLib
             if (intClose < 0)
                 return "";
             int intLength = intClose - intOpen;
-            string strRetVal = strXML.Substring(intOpen, intLength);
-            return (strRetVal);
+            return strXML.Substring(intOpen, intLength);
         }
     }
 

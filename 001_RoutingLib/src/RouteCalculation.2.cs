@@ -543,8 +543,7 @@ namespace RoutingLib
 
             try
             {
-                ChannelStats objChannelStats = JsonSerializer<ChannelStats>.DeSerialize(strJson);
-                return objChannelStats;
+                return JsonSerializer<ChannelStats>.DeSerialize(strJson);
             }
             catch
             {

@@ -283,7 +283,7 @@ namespace RoutingLib
             {
                 ReceivingChannel DIC = dicCMSRcvLnk[strRMStoCMSChannel];
 
-                strArray = strRMStoCMSChannel.ToString().Split('@');
+                strArray = strRMStoCMSChannel.Split('@');
                 strToCallsign = strArray[0];
 
                 //Don't bother computing route to self
@@ -1125,8 +1125,7 @@ namespace RoutingLib
                 // transmitter location and power come from the inputs.
                 string strQry2 = "\"Params\": {  \"RequiredReliability\": 0.9,  \"MultipathPowerTolerance\": " + strMultipath + ",  \"Ssn\": " + m_dblSunSpotNumber.ToString(System.Globalization.CultureInfo.InvariantCulture) + ",  \"MinAngle\": 15.0,  \"ManMadeNoiseAt3MHz\": 145,  \"LongPath\": false,  \"Month\": " + intMonth.ToString() + ",  \"RequiredSnr\": " + strRevSigStr + ",  \"MaxTolerableDelay\": " + strMultDelay + ",  \"TxLoc\": {\"Lat\": " + strLatTran + ", \"Lon\": "+ strLongTran + ", \"Label\": \"Transmitter\"},  \"TxPower\": "+ strTXpower + "},\"Outputs\": [ \"SNR\", \"REL\"],\"OutputFormat\": \"voa\"}";
 
-                string strQry = strQry1 + strQry2;
-                return strQry;
+                return strQry1 + strQry2;
             }
             catch
             {

@@ -445,7 +445,7 @@ namespace RoutingLib
         public SortedDictionary<string, RMSAccess> RMSAccessibility(String strSourceRMS, string strServiceCodes)
         {
             double dblDelayMinutes;
-            SortedDictionary<string, RMSAccess> dicA;
+            SortedDictionary<string, RMSAccess> dicAccess;
             List<RMSnode> lstPath;
             int intHourOfDay;
             int intNumHops;
@@ -457,12 +457,12 @@ namespace RoutingLib
             // By accessiblie that do we they are supporting a desired service and are networked running a modern
             // version of RMS Relay (which supports network forwarding)
 
-            dicA = FullRMSList(strSourceRMS, strServiceCodes);
+            dicAccess = FullRMSList(strSourceRMS, strServiceCodes);
 
             // Every route uses the current UTC hour as its forecast start hour.
             intHourOfDay = DateTime.UtcNow.Hour;
 
-            foreach (KeyValuePair<string, RMSAccess> kvp in dicA)
+            foreach (KeyValuePair<string, RMSAccess> kvp in dicAccess)
             {
                 string strRMS = kvp.Key;
                 RMSAccess objRMSAccess = kvp.Value;
@@ -512,7 +512,7 @@ namespace RoutingLib
                 }
             }
 
-            return dicA;
+            return dicAccess;
         }
 
         /// <summary>
@@ -787,9 +787,7 @@ namespace RoutingLib
             // just before the hour turns over uses the next hour.
             if (intBaseHourOfDay < 0)
             {
-                DateTime objQuick = DateTime.UtcNow;
-                objQuick = objQuick.AddMinutes(5);
-                intBaseHourOfDay = objQuick.Hour;
+                intBaseHourOfDay = DateTime.UtcNow.AddMinutes(5).Hour;
             }
 
             objHop.m_strSource = strSource;

@@ -1367,8 +1367,7 @@ CREATE TABLE IF NOT EXISTS RelayEvent (TransactionID INTEGER PRIMARY KEY AUTOINC
             command.Parameters.AddWithValue("@Callsign", strRMSCallsign);
             int intResult = command.ExecuteNonQuery();
 
-            string strXmlReturn = objXml.EndRecord();
-            return strXmlReturn;
+            return objXml.EndRecord();
         }
 
         public string ProcessTransactionUpdates(string strXml)

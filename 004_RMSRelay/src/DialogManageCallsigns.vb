@@ -122,7 +122,7 @@ Public Class DialogManageCallsigns
             If blnInternetAvailable = True Then
                 'Remove the callsign in the Winlink system
                 strResult = objWL2KInterop.AccountRemove(strSiteCallsign, strCallsign)
-                If CStr(strResult) <> "" Then
+                If strResult <> "" Then
                     MsgBox("Error removing " & strCallsign & " from the Winlink system: " & strResult)
                 End If
             End If

@@ -636,8 +636,7 @@ Partial Public Module Globals
 
         For Each objExclude In lstExclude
             If objExclude.m_strItem = strItem Then
-                Dim dblReturn As Double = objExclude.m_dblDelay * 60
-                Return dblReturn
+                Return objExclude.m_dblDelay * 60
             End If
         Next
 

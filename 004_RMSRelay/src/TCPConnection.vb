@@ -425,7 +425,7 @@ Public Class TCPConnection
                     ' Uses the callsign after suffix removal, so "ABC-R" is cut to "ABC" and gives
                     ' no display entry.
                     If strCallsign.Length > 3 Then
-                        queUpdateConnectionsDisplay.Enqueue(strConnectionId.ToString & "|" & strCallsign)
+                        queUpdateConnectionsDisplay.Enqueue(strConnectionId & "|" & strCallsign)
                     End If
                 End If
 
@@ -433,11 +433,11 @@ Public Class TCPConnection
                 If blnHFcall Then strHFflag = "HF"
                 RoutingLog("---  Received connection from " & strRemoteCallsign & "  ---", False)
                 If blnClientConnection Then
-                    strLogMessage = strHFflag & " client connection from " & strRemoteCallsign & ", RadioNetworkRequest = " & blnRadioNetworkRequest.ToString & ", RadioOnlyRequest = " & blnRadioOnlyRequest.ToString & ", Local = " & blnLocal.ToString & ", RadioNetworkNode = " & RadioNetworkNode.ToString & ", ID = " & strConnectionId.ToString
+                    strLogMessage = strHFflag & " client connection from " & strRemoteCallsign & ", RadioNetworkRequest = " & blnRadioNetworkRequest.ToString & ", RadioOnlyRequest = " & blnRadioOnlyRequest.ToString & ", Local = " & blnLocal.ToString & ", RadioNetworkNode = " & RadioNetworkNode.ToString & ", ID = " & strConnectionId
                     RoutingLog(strLogMessage, False)
                     EventLog("", "HFconnection", strLogMessage, "", "", "", "", "", 0, 0)
                 Else
-                    strLogMessage = strHFflag & " RMS connection from " & strRemoteCallsign & ", RadioNetworkRequest = " & blnRadioNetworkRequest.ToString & ", RadioOnlyRequest = " & blnRadioOnlyRequest.ToString & ", Local = " & blnLocal.ToString & ", RadioNetworkNode = " & RadioNetworkNode.ToString & ", ID = " & strConnectionId.ToString
+                    strLogMessage = strHFflag & " RMS connection from " & strRemoteCallsign & ", RadioNetworkRequest = " & blnRadioNetworkRequest.ToString & ", RadioOnlyRequest = " & blnRadioOnlyRequest.ToString & ", Local = " & blnLocal.ToString & ", RadioNetworkNode = " & RadioNetworkNode.ToString & ", ID = " & strConnectionId
                     RoutingLog(strLogMessage, False)
                     EventLog("", "NonHFconnection", strLogMessage, "", "", "", "", "", 0, 0)
                 End If
