@@ -61,7 +61,7 @@ Public Class HFInterface
     Private strCmdReply As String = ""
     ''' <summary>
     ''' The command now awaiting its reply; TrimodeCommand logs a warning when a new command is sent
-    ''' while blnCmdPending is still set for this one.
+    ''' while intCmdPending is still set for this one.
     ''' </summary>
     Private strLastCommand As String = ""
     Private strPreviousCommand As String = ""
@@ -94,8 +94,8 @@ Public Class HFInterface
     ''' sending until a CMD or DISCONNECTED line arrives. Success is set to 1 before each command
     ''' and cleared by a FAULT line.
     ''' </summary>
-    Private blnCmdPending As Integer = 0
-    Private blnCmdSuccess As Integer = 1
+    Private intCmdPending As Integer = 0
+    Private intCmdSuccess As Integer = 1
     ''' <summary>
     ''' Set by a FAULT line containing COMMAND NOT RECOGNIZED. TrimodeCommand then fails without
     ''' logging an error, and ConnectToTrimode treats READY as unsupported.
@@ -441,7 +441,7 @@ Public Class HFInterface
 
     ''' <summary>
     ''' Tries for up to 15 seconds to connect, then waits up to 20 seconds for a CMD line to clear
-    ''' blnCmdPending, returning True when it does. If the socket drops during the wait, Linger is
+    ''' intCmdPending, returning True when it does. If the socket drops during the wait, Linger is
     ''' turned off and the next attempt starts after 500 ms. An attempt that ends without a socket
     ''' or without a connection returns False at once instead of retrying.
     ''' </summary>
@@ -487,8 +487,8 @@ Public Class HFInterface
                         ' Armed before connecting, so the wait loop below needs a CMD line to
                         ' succeed; a CMD line that arrives on connect clears pending before any
                         ' command is sent.
-                        Interlocked.Exchange(blnCmdSuccess, 1)
-                        Interlocked.Exchange(blnCmdPending, 1)
+                        Interlocked.Exchange(intCmdSuccess, 1)
+                        Interlocked.Exchange(intCmdPending, 1)
                         .Connected = True
                         Thread.Sleep(100)
                     End With
@@ -526,7 +526,7 @@ Public Class HFInterface
                         Return False
                     End If
 
-                    If Thread.VolatileRead(blnCmdPending) = 0 Then
+                    If Thread.VolatileRead(intCmdPending) = 0 Then
                         Return True
                     End If
 
@@ -1014,7 +1014,7 @@ Public Class HFInterface
 
     ''' <summary>
     ''' Sends one line and blocks, polling every 10 ms for up to 60 seconds, until the reply handler
-    ''' clears blnCmdPending. It returns False if a FAULT line cleared blnCmdSuccess first. A FAULT
+    ''' clears intCmdPending. It returns False if a FAULT line cleared intCmdSuccess first. A FAULT
     ''' without a later CMD or DISCONNECTED line leaves the command pending until the timeout.
     ''' </summary>
     Private Function TrimodeCommand(ByVal strCommand As String) As Boolean
@@ -1042,7 +1042,7 @@ Public Class HFInterface
             Exception("Trying to send command with Trimode QUIET = True: " & strCommand, False)
         End If
 
-        If Thread.VolatileRead(blnCmdPending) <> 0 And strLastCommand <> "" Then
+        If Thread.VolatileRead(intCmdPending) <> 0 And strLastCommand <> "" Then
             Exception("Trying to send command before last command finished.  Last=" & strLastCommand & ", New=" & strCommand, False)
         End If
 
@@ -1050,8 +1050,8 @@ Public Class HFInterface
         ' fields are reset before sending, so the handler records the outcome for this command
         ' only.
         strCmdReply = ""
-        Interlocked.Exchange(blnCmdSuccess, 1)
-        Interlocked.Exchange(blnCmdPending, 1)
+        Interlocked.Exchange(intCmdSuccess, 1)
+        Interlocked.Exchange(intCmdPending, 1)
         blnCmdNotRecognized = False
         strPreviousCommand = strLastCommand
         strLastCommand = strCommand
@@ -1080,20 +1080,20 @@ Public Class HFInterface
 
             System.Threading.Thread.Sleep(10)
 
-            If Threading.Thread.VolatileRead(blnCmdPending) = 0 Then
+            If Threading.Thread.VolatileRead(intCmdPending) = 0 Then
 
                 ' A not-recognized fault still returns False but is not logged here.
-                If Threading.Thread.VolatileRead(blnCmdSuccess) = 0 And blnCmdNotRecognized = False Then
-                    Exception("[TrimodeCommand] Error on cmd (E) CmdSuccess=" & Threading.Thread.VolatileRead(blnCmdSuccess).ToString & ", CmdNotRecognized=" & blnCmdNotRecognized.ToString & " : " & strCommand & " : " & strCmdReply, False)
+                If Threading.Thread.VolatileRead(intCmdSuccess) = 0 And blnCmdNotRecognized = False Then
+                    Exception("[TrimodeCommand] Error on cmd (E) CmdSuccess=" & Threading.Thread.VolatileRead(intCmdSuccess).ToString & ", CmdNotRecognized=" & blnCmdNotRecognized.ToString & " : " & strCommand & " : " & strCmdReply, False)
                 End If
 
-                Return Threading.Thread.VolatileRead(blnCmdSuccess) <> 0
+                Return Threading.Thread.VolatileRead(intCmdSuccess) <> 0
             End If
 
             ' On timeout the pending flag is cleared, the session aborted, the link failed and a
             ' background restart of the helper started.
             If Now > dttTimeout Then
-                Threading.Interlocked.Exchange(blnCmdPending, 0)
+                Threading.Interlocked.Exchange(intCmdPending, 0)
                 RoutingLog("[TrimodeCommand] Timeout sending command to Trimode. Stopping & restarting Trimode (D): " & strCommand, False)
                 AbortSession()
                 enmState = ELinkStates.LinkFailed
@@ -1130,7 +1130,7 @@ Public Class HFInterface
             Select Case strTokens(0)
                 Case "CMD"
                     'The CMD completed section of a command has been received
-                    Interlocked.Exchange(blnCmdPending, 0)
+                    Interlocked.Exchange(intCmdPending, 0)
                 ' READY TRUE only advances ProgramInitializing; later states are kept.
                 Case "READY"
                     If strTokens(1) = "TRUE" Then
@@ -1176,13 +1176,13 @@ Public Class HFInterface
                     objHFConnection.SetCallsign(strCurrentCallsign)
                     objHFConnection.SetCenterFrequency(intCenterFrequency)
 
-                ' Clears blnCmdSuccess but not blnCmdPending, so the waiting command still needs a
+                ' Clears intCmdSuccess but not intCmdPending, so the waiting command still needs a
                 ' CMD line to finish. Not-recognized faults set blnCmdNotRecognized; other faults
                 ' are queued with an F prefix.
                 Case "FAULT"
                     'Command failed
 
-                    Interlocked.Exchange(blnCmdSuccess, 0)
+                    Interlocked.Exchange(intCmdSuccess, 0)
 
                     If strReply.ToUpper.Contains("COMMAND NOT RECOGNIZED") Then
                         blnCmdNotRecognized = True
@@ -1257,9 +1257,9 @@ Public Class HFInterface
             Select Case strTokens(0)
                 Case "CMD"
                     'The CMD completed section of a command has been received
-                    Interlocked.Exchange(blnCmdPending, 0)
+                    Interlocked.Exchange(intCmdPending, 0)
 
-                ' Also clears blnCmdPending, so a DISCONNECT command still waiting for its CMD
+                ' Also clears intCmdPending, so a DISCONNECT command still waiting for its CMD
                 ' reply finishes. A disconnect while Connecting counts as a failed call. After
                 ' that point the outcome comes from the HFConnection if there is one, and
                 ' otherwise counts as a success; the time is recorded for the 5-second hold-off.
@@ -1281,7 +1281,7 @@ Public Class HFInterface
                     queTNCStatus.Enqueue("AChannel Free")
                     objHFSession.queBusyStatus.Enqueue("GChannel free")
                     blnRequestBusy = True
-                    Interlocked.Exchange(blnCmdPending, 0)
+                    Interlocked.Exchange(intCmdPending, 0)
                     ' Re-arms the 370-count timer, so OneSecondEvent counts down again after the
                     ' link ends.
                     ResetConnectTimer()
