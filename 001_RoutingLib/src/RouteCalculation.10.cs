@@ -716,10 +716,10 @@ namespace RoutingLib
         private int ChannelModeToProtocol(int intMode)
         {
             if ((intMode >= 11) && (intMode <= 20))
-                return 0x0001;
+                return intProtocolPactor;
 
             if ((intMode == 50) || (intMode == 54))
-                return 0x0010;
+                return intProtocolVara;
 
             return 0x0000;
         }
@@ -730,11 +730,11 @@ namespace RoutingLib
         /// </summary>
         private int PactorLevelToProtocol(int intLevel)
         {
-            if (intLevel == 9)
-                return 0x0010;
+            if (intLevel == intPactorLevelVara)
+                return intProtocolVara;
 
             if ((intLevel >= 2) && (intLevel <= 4))
-                return 0x0001;
+                return intProtocolPactor;
 
             return 0x0000;
         }
