@@ -3,7 +3,7 @@
  * Predict(json) with the query that CreateDVOACapQuery builds: RxLocations, Hours, Freqs [MHz] and
  * Params with Ssn, Month, RequiredSnr, TxLoc, TxPower and ManMadeNoiseAt3MHz. For every receiver,
  * frequency and hour, Predict answers with one SNR line and then one REL line, in the fixed columns
- * that RouteCalculation.6.cs reads: the value sits in columns 11-15 and the line ends in SNR or REL.
+ * that RouteCalculation.Propagation.cs reads: the value sits in columns 11-15 and the line ends in SNR or REL.
  * The values come from a simple, deterministic sky-wave model:
  *   - the great-circle path from TxLoc to the receiver, cut into hops of at most 4000 km;
  *   - the F2 critical frequency, which rises with the sunspot number and with the sun's elevation
@@ -19,7 +19,7 @@
 #include <stdlib.h>
 #include <string.h>
 
-/* RouteCalculation.11.cs binds Predict as a StdCall delegate; that matters only on 32-bit x86. */
+/* RouteCalculation.Types.cs binds Predict as a StdCall delegate; that matters only on 32-bit x86. */
 #if defined(__i386__)
 #define PREDICT_CALL __attribute__((stdcall))
 #else

@@ -57,7 +57,7 @@ Public Class SiteTests
         RMS_Relay.Globals.blnRadioOnlyEndpoint = False
         RMS_Relay.Globals.blnNoCMSForwarding = True
 
-        ' Read as tmrStartup_Tick (Main.6.vb) reads it: the delay first, then the three fields.
+        ' Read as tmrStartup_Tick (Main.StartupTick.vb) reads it: the delay first, then the three fields.
         RMS_Relay.Globals.intHopDelayExtra = CInt(Val(RMS_Relay.Globals.objINIFile.GetString("Properties", "Hop Delay", "0")))
         Dim strHopDelay As String = RMS_Relay.Globals.objINIFile.GetString("Properties", "Hop Delay", "")
         Dim strDelay() As String = strHopDelay.Split(";")
