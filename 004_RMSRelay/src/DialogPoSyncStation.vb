@@ -86,7 +86,7 @@ Public Class DialogPoSyncStation
         objPoSyncStation.blnEnable = chkEnable.Checked
         ' The name and address are checked again on the stored values, because the callsign comes
         ' from PoSyncCallsign rather than straight from the typed text.
-        objPoSyncStation.strCallsign = PoSyncCallsign(cmbCallsign.Text)
+        objPoSyncStation.strCallsign = strNewCallsign
         objPoSyncStation.strAddress = txtAddress.Text.Trim
         ' TryParse above has already confirmed that this text parses as an Integer.
         objPoSyncStation.intPort = Convert.ToInt32(txtPort.Text.Trim)
