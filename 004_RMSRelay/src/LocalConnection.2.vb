@@ -869,7 +869,8 @@ Public Class LocalConnection
                 ElseIf strLoginTokens.Length = 2 Then
                     strServerCallsign = strLoginTokens(1)
                     Dim intHash As Integer = 100000000 * Rnd(1)             ' Get an eight digit challenge
-                    Dim strChallenge As String = ";SQ: " & Format(intHash, "0000000000").Substring(2)
+                    strChallengePhrase = Format(intHash, "0000000000").Substring(2)
+                    Dim strChallenge As String = ";SQ: " & strChallengePhrase
                     Send(strChallenge, True)
                     UserSessionLog("Secure Server Login for " & strServerCallsign & " Challenge: " & strChallenge)
                     NewState(LocalConnection.States.SecureServerLogin)
@@ -895,7 +896,8 @@ Public Class LocalConnection
                 ElseIf strLoginTokens.Length = 2 Then
                     strServerCallsign = strLoginTokens(1)
                     Dim intHash As Integer = 100000000 * Rnd(1)             ' Get an eight digit challenge
-                    Dim strChallenge As String = ";SQ: " & Format(intHash, "0000000000").Substring(2)
+                    strChallengePhrase = Format(intHash, "0000000000").Substring(2)
+                    Dim strChallenge As String = ";SQ: " & strChallengePhrase
                     Send(strChallenge, True)
                     NewState(LocalConnection.States.SecureServerLogin)
                 Else
@@ -1547,7 +1549,9 @@ Public Class LocalConnection
                     If strCommand.StartsWith(";SR:") Then
                         strStage = "Getting frequency"
                         Dim strTokens() As String = strCommand.Trim.Split(" "c)
-                        If strTokens.Length = 4 Then
+                        ' The response is the challenge hashed with the password of the four-token login.
+                        If strTokens.Length = 4 AndAlso (strTokens(1) = MakeChallengeResponse(strChallengePhrase, strHamPassword) OrElse
+                            (blnMARS AndAlso strTokens(1) = MakeChallengeResponse(strChallengePhrase, strMARSPassword))) Then
                             Try
                                 intChannelFrequency = CInt(strTokens(2))
                             Catch

@@ -1166,7 +1166,8 @@ Public Class LocalConnection
 
                     ' Send challenge phrase for mod FFF
                     Dim intSecure As Integer = Globals.objWL2KInterop.RandomInt32(100000000)
-                    Dim strSecure As String = ";SQ: " & Format(intSecure, "0000000000").Substring(2)
+                    strChallengePhrase = Format(intSecure, "0000000000").Substring(2)
+                    Dim strSecure As String = ";SQ: " & strChallengePhrase
                     Send(strSecure, True)
                     Globals.UserSessionLog("Secure Server Login for " & strServerCallsign & " Challenge: " & strSecure)
                     NewState(States.SecureServerLogin)
@@ -1206,7 +1207,8 @@ Public Class LocalConnection
                     strServerCallsign = strLoginTokens(1)
 
                     Dim intSecure As Integer = Globals.objWL2KInterop.RandomInt32(100000000)
-                    Dim strSecure As String = ";SQ: " & Format(intSecure, "0000000000").Substring(2)
+                    strChallengePhrase = Format(intSecure, "0000000000").Substring(2)
+                    Dim strSecure As String = ";SQ: " & strChallengePhrase
                     Send(strSecure, True)
                     NewState(States.SecureServerLogin)
 
@@ -1947,7 +1949,9 @@ Public Class LocalConnection
                     If strCommand.StartsWith(";SR:") Then
                         strCurrent = "Getting frequency"
                         Dim strToken() As String = strCommand.Trim.Split(" ".ToCharArray)
-                        If strToken.Length = 4 Then  ' 3.2.21
+                        ' The response is the challenge hashed with the password of the four-token login.
+                        If strToken.Length = 4 AndAlso (Globals.ConstantTimeEquals(strToken(1), Globals.MakeChallengeResponse(strChallengePhrase, Globals.strHamPassword)) OrElse
+                            (blnMARS AndAlso Globals.ConstantTimeEquals(strToken(1), Globals.MakeChallengeResponse(strChallengePhrase, Globals.strMARSPassword)))) Then  ' 3.2.21
 
                             Try
                                 intChannelFrequency = CInt(strToken(2))

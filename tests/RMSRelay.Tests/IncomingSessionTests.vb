@@ -249,6 +249,21 @@ Public Class IncomingSessionTests
                 End If
             End Using
         Next
+
+        ' A server logs in with its name alone and answers the ";SQ:" challenge.
+        For Each strSecret As String In {"wrong", strHamPassword}
+            Using objClient As New SessionClient(intPort)
+                Assert.Equal("Callsign :", objClient.ReadLine())
+                objClient.Send("K1ABC W1SRV")
+                Dim strChallenge As String = objClient.ReadUntil(";SQ: ").Substring(5)
+                objClient.Send(";SR: " & MakeChallengeResponse(strChallenge, strSecret) & " 0 0")
+                If strSecret = "wrong" Then
+                    Assert.StartsWith("*** RMS Relay Secure Server login failed", objClient.ReadLine())
+                Else
+                    objClient.ReadUntil(strSiteCallsign & " RMS Relay >")
+                End If
+            End Using
+        Next
     End Sub
 
     <Fact>
