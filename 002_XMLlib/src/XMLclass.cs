@@ -371,19 +371,8 @@ namespace XMLlib
             for (int intIndex = 0; intIndex < strInput.Length; intIndex++)
             {
                 char chrChar = strInput[intIndex];
-                if (chrChar == '&')
-                {
-                    tmpOutput.Append("&amp;");
-                }
-                else if (chrChar == '<')
-                {
-                    tmpOutput.Append("&lt;");
-                }
-                else if (chrChar == '>')
-                {
-                    tmpOutput.Append("&gt;");
-                }
-                else if (chrChar == '\n')
+                // The reader has already turned entities back into characters, so they stay as they are.
+                if (chrChar == '\n')
                 {
                     if (!blnRemoveCrLf) { tmpOutput.AppendLine(); }
                 }

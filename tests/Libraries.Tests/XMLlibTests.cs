@@ -15,6 +15,7 @@ namespace Libraries.Tests
             objXML.AddElement("mid", "ABC123DEF456");
             objXML.AddElement("subject", "Weekly net report");
             objXML.AddElement("size", "4096");
+            objXML.AddElement("note", "Q&A <net>");
             objXML.EndBlock();
             objXML.EndBlock();
             string strXml = objXML.EndRecord();
@@ -26,6 +27,7 @@ namespace Libraries.Tests
             Assert.Equal("ABC123DEF456", objBlock.ValueOf("mid"));
             Assert.Equal("Weekly net report", objBlock.ValueOf("subject"));
             Assert.Equal(4096, objBlock.dblValueOf("size", 0));
+            Assert.Equal("Q&A <net>", objBlock.ValueOf("note"));
             Assert.Equal("none", objBlock.ValueOf("missing", "none"));
         }
 
