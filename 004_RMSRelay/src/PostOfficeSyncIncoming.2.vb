@@ -93,7 +93,7 @@ Public Class PostOfficeSyncIncoming
         queDataInput.Enqueue(bytData)
     End Sub
 
-    Private Sub OnSessionTimer(s As Object, e As Timers.ElapsedEventArgs) Handles tmrSessionTimer.Elapsed
+    Private Sub OnSessionTimer(s As Object, e As Timers.ElapsedEventArgs)
         Dim bytInput As Byte()
 
         If blnStopping Then Exit Sub

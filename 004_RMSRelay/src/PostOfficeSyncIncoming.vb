@@ -230,23 +230,30 @@ Public Class PostOfficeSyncIncoming
     ''' </summary>
     ''' <param name="s"></param>
     ''' <param name="e"></param>
-    Private Sub OnSessionTimer(ByVal s As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles tmrSessionTimer.Elapsed
+    Private Sub OnSessionTimer(ByVal s As Object, ByVal e As System.Timers.ElapsedEventArgs)
         ' Takes a local copy because Shutdown may set the field to Nothing on another thread
         ' during the tick.
         Dim tmr As System.Timers.Timer = tmrSessionTimer
         If blnStopping OrElse tmr Is Nothing Then Return
         Try : tmr.Stop() : Catch ex As ObjectDisposedException : Dim dispEx As ObjectDisposedException = ex : Return : End Try
-        ' Runs only while the state is still NewConnection. PromptForLogon moves it to
-        ' WaitingForLogon, so the hello is normally sent just once, from the constructor.
-        If enmPoIncomingState = PoIncmingStates.NewConnection Then
-            PromptForLogon()
-        Else
-            ' Drains every queued chunk in arrival order before the timeout check, so the read
-            ' time reflects the latest data.
-            While queDataInput.Count > 0
-                ProcessInputData(queDataInput.Dequeue())
-            End While
-        End If
+        ' An error in any step ends the session, since the timer stays stopped.
+        Try
+            ' Runs only while the state is still NewConnection. PromptForLogon moves it to
+            ' WaitingForLogon, so the hello is normally sent just once, from the constructor.
+            If enmPoIncomingState = PoIncmingStates.NewConnection Then
+                PromptForLogon()
+            Else
+                ' Drains every queued chunk in arrival order before the timeout check, so the read
+                ' time reflects the latest data.
+                While queDataInput.Count > 0
+                    ProcessInputData(queDataInput.Dequeue())
+                End While
+            End If
+        Catch ex As Exception
+            PoSyncLog($"Incoming: Exception in session with {strConnectingCallsign}: {ex.Message}", False)
+            EndSession()
+            Return
+        End Try
 
         ' Detect read time out
         If dttStartRead < Date.UtcNow.AddSeconds(-intReadTimeout) Then

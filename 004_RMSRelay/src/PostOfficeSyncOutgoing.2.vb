@@ -161,7 +161,7 @@ Public Class PostOfficeSyncOutgoing
         blnFinished = True
     End Sub
 
-    Private Sub OnSessionTimer(s As Object, e As ElapsedEventArgs) Handles tmrSessionTimer.Elapsed
+    Private Sub OnSessionTimer(s As Object, e As ElapsedEventArgs)
         If blnStopping Or IsNothing(tmrSessionTimer) Then
             Exit Sub
         End If
@@ -395,6 +395,8 @@ Public Class PostOfficeSyncOutgoing
                 If blnPoSyncTrace Then
                     PoSyncLog("Outgoing: Sending good bye to " & strStationCallsign, False)
                 End If
+                ' The far end may close as soon as it reads BYE; that is the normal end.
+                enmPoOutgoingState = PoOutgoingStates.EndingConnection
                 SendLine("BYE", True)
                 ' Gives the BYE time to go out before EndSession disconnects; this holds the timer
                 ' thread for half a second.
@@ -467,6 +469,8 @@ Public Class PostOfficeSyncOutgoing
                     PoSyncLog("Outgoing: Finished sending, but " & intRemaining.ToString & " transactions pending. Sending good bye to remote station.", False)
                 End If
             End If
+            ' The far end may close as soon as it reads BYE; that is the normal end.
+            enmPoOutgoingState = PoOutgoingStates.EndingConnection
             SendLine("BYE", True)
             Thread.Sleep(500)
             EndSession()

@@ -277,7 +277,7 @@ Public Class PostOfficeSyncOutgoing
     ''' Runs on a thread pool thread for each tick, so all line handling, state changes and sends
     ''' triggered by received data happen here rather than on the Ipport thread.
     ''' </summary>
-    Private Sub OnSessionTimer(ByVal s As Object, ByVal e As ElapsedEventArgs) Handles tmrSessionTimer.Elapsed
+    Private Sub OnSessionTimer(ByVal s As Object, ByVal e As ElapsedEventArgs)
         ' Indicates that a session timer has expired
         Dim tmrTemp As Timers.Timer = tmrSessionTimer
 
@@ -289,34 +289,42 @@ Public Class PostOfficeSyncOutgoing
             Exit Sub
         End Try
 
-        ' A handler called from here can end the session, so the loop also checks blnStopping
-        ' after every buffer.
-        Do While queDataInput.Count > 0 And blnStopping = False
-            ProcessInputData(queDataInput.Dequeue)
-        Loop
-        If blnStopping Then Exit Sub
-        Select Case enmPoOutgoingState
-            Case PoOutgoingStates.NeedToConnect
-                ConnectToPoServer()
-            Case PoOutgoingStates.Connecting
-                ' For example, with the attempt started at 0 s, a tick at 30.1 s ends the session;
-                ' ticks before 30 s keep waiting for OnConnected.
-                If (Date.UtcNow - dttStartConnectionTime).TotalSeconds >= 30 Then
-                    If blnPoSyncTrace Then PoSyncLog("Outgoing: Timeout while trying to connect to " & strStationCallsign & " at " & objPoStation.strAddress & ":" & objPoStation.intPort.ToString)
-                    SetFinalResult("Timeout while trying to connect to " & strStationCallsign & " at " & objPoStation.strAddress & ":" & objPoStation.intPort.ToString)
-                    EndSession()
-                    Exit Sub
-                End If
-        End Select
-        ' For example, a read started at 0 s and still incomplete at a tick at 61 s gives 0 < 1,
-        ' so the session ends; Date.MaxValue never satisfies the test.
-        If dttStartRead < Date.UtcNow.AddSeconds(-1 * intReadTimeout) Then
-            PoSyncLog("Outgoing: Timeout while waiting for read from " & strStationCallsign)
-            SetFinalResult("Timeout while waiting for read from " & strStationCallsign)
+        ' An error in any step ends the session, since the timer stays stopped.
+        Try
+            ' A handler called from here can end the session, so the loop also checks blnStopping
+            ' after every buffer.
+            Do While queDataInput.Count > 0 And blnStopping = False
+                ProcessInputData(queDataInput.Dequeue)
+            Loop
+            If blnStopping Then Exit Sub
+            Select Case enmPoOutgoingState
+                Case PoOutgoingStates.NeedToConnect
+                    ConnectToPoServer()
+                Case PoOutgoingStates.Connecting
+                    ' For example, with the attempt started at 0 s, a tick at 30.1 s ends the session;
+                    ' ticks before 30 s keep waiting for OnConnected.
+                    If (Date.UtcNow - dttStartConnectionTime).TotalSeconds >= 30 Then
+                        If blnPoSyncTrace Then PoSyncLog("Outgoing: Timeout while trying to connect to " & strStationCallsign & " at " & objPoStation.strAddress & ":" & objPoStation.intPort.ToString)
+                        SetFinalResult("Timeout while trying to connect to " & strStationCallsign & " at " & objPoStation.strAddress & ":" & objPoStation.intPort.ToString)
+                        EndSession()
+                        Exit Sub
+                    End If
+            End Select
+            ' For example, a read started at 0 s and still incomplete at a tick at 61 s gives 0 < 1,
+            ' so the session ends; Date.MaxValue never satisfies the test.
+            If dttStartRead < Date.UtcNow.AddSeconds(-1 * intReadTimeout) Then
+                PoSyncLog("Outgoing: Timeout while waiting for read from " & strStationCallsign)
+                SetFinalResult("Timeout while waiting for read from " & strStationCallsign)
+                EndSession()
+                Exit Sub
+
+            End If
+        Catch ex As Exception
+            PoSyncLog("Outgoing: Exception in session with " & strStationCallsign & ": " & ex.Message)
+            SetFinalResult("Exception in session with " & strStationCallsign & ": " & ex.Message)
             EndSession()
             Exit Sub
-
-        End If
+        End Try
         ' Restarts only if the session is still running and the timer was not replaced or closed
         ' during this tick.
         If blnStopping = False And tmrTemp Is tmrSessionTimer Then
@@ -516,6 +524,8 @@ Public Class PostOfficeSyncOutgoing
                 Exit Sub
             End If
             If blnPoSyncTrace Then PoSyncLog("Outgoing: Sending good bye to " & strStationCallsign)
+            ' The far end may close as soon as it reads BYE; that is the normal end.
+            enmPoOutgoingState = PoOutgoingStates.EndingConnection
             SendLine("BYE")
             ' Pauses so the BYE line can be transmitted before EndSession closes the socket.
             Threading.Thread.Sleep(500)
@@ -597,6 +607,8 @@ Public Class PostOfficeSyncOutgoing
                     PoSyncLog("Outgoing: Finished sending, but " & strTrans.Count.ToString & " transactions pending. Sending good bye to remote station.")
                 End If
             End If
+            ' The far end may close as soon as it reads BYE; that is the normal end.
+            enmPoOutgoingState = PoOutgoingStates.EndingConnection
             SendLine("BYE")
             Threading.Thread.Sleep(500)
             EndSession()

@@ -179,4 +179,44 @@ Public Class PostOfficeSyncTests
             End Sub)
     End Sub
 
+    ''' <summary>
+    ''' The "Test connection" button, against a peer that closes as soon as it reads BYE.
+    ''' </summary>
+    <Fact>
+    Public Sub TestConnectionSucceedsWhenThePeerClosesOnBye()
+        RunTwoRelays(strPassword,
+            Sub(objA, objB)
+                Dim objListener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+                objListener.Start()
+                Dim tskPeer As Threading.Tasks.Task = Threading.Tasks.Task.Run(
+                    Sub()
+                        Using objPeer As Net.Sockets.TcpClient = objListener.AcceptTcpClient()
+                            objPeer.ReceiveTimeout = 30000
+                            Dim objStream As Net.Sockets.NetworkStream = objPeer.GetStream()
+                            ' Lines end with a CR alone.
+                            Dim ReadLine As Func(Of String) = Function()
+                                                                   Dim sbdLine As New StringBuilder
+                                                                   Dim intByte As Integer = objStream.ReadByte()
+                                                                   Do While intByte >= 0 AndAlso intByte <> 13
+                                                                       sbdLine.Append(ChrW(intByte))
+                                                                       intByte = objStream.ReadByte()
+                                                                   Loop
+                                                                   Return sbdLine.ToString
+                                                               End Function
+                            Dim bytHello() As Byte = Encoding.ASCII.GetBytes("POSYNCHELLO N0PEER" & vbCr)
+                            objStream.Write(bytHello, 0, bytHello.Length)
+                            Assert.StartsWith("POSYNCLOGON ", ReadLine())
+                            Dim bytOk() As Byte = Encoding.ASCII.GetBytes("OK" & vbCr)
+                            objStream.Write(bytOk, 0, bytOk.Length)
+                            Assert.Equal("BYE", ReadLine())
+                        End Using
+                    End Sub)
+                objA.AddStation("N0PEER", CType(objListener.LocalEndpoint, Net.IPEndPoint).Port, "")
+                Dim strResult As String = objA.TestConnection("N0PEER")
+                tskPeer.Wait()
+                objListener.Stop()
+                Assert.Equal("", strResult)
+            End Sub)
+    End Sub
+
 End Class
