@@ -94,9 +94,9 @@ Public Class TelnetCmsInterface
         End If
 
         Globals.RoutingLog("Sending abort command to TelnetCmsInterface.  New state = LinkFailed", False)
-        enmState = ELinkStates.LinkFailed
 
         Close()
+        enmState = ELinkStates.LinkFailed
 
     End Sub
 

@@ -126,15 +126,16 @@ Public Class TelnetCmsInterface
     ' Forced by the client
     Public Sub Abort()
 
-        ' Both branches close the link. When already connected, the state is first set to
-        ' LinkFailed so the owner sees a failure rather than a normal end.
+        ' Both branches close the link. When already connected, Close still sees Connected and
+        ' disconnects the session and the port; the state is then set to LinkFailed so the owner
+        ' sees a failure rather than a normal end.
         If enmState <> ELinkStates.Connected Then ' abort the channel
             Close()
         Else ' abort the link after the connection is established
             RoutingLog("Sending abort command to TelnetCmsInterface.  New state = LinkFailed", False)
-            enmState = ELinkStates.LinkFailed
 
             Close()
+            enmState = ELinkStates.LinkFailed
 
         End If
 
