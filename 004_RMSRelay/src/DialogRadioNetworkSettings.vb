@@ -120,15 +120,18 @@ Public Class DialogRadioNetworkSettings
         objINIFile.WriteBoolean("Properties", "Allow diagnostic sends", blnSendDiagnosticInfo)
 
         ' Accepts "hh" or "hh:mm". "7" gives 420 and "07:30" gives 450. Split always returns at
-        ' least one element. Empty or non-numeric parts make Convert.ToInt32 throw, and then the
-        ' settings below are not saved.
+        ' least one element. Empty or non-numeric parts are refused, and the dialog stays open.
         Dim strTimeElements As String() = txtAutoNetFileGenerationTime.Text.Trim.Split(New Char() {":"c})
 
         If strTimeElements.Length >= 1 Then
-            Dim intHours As Integer = Convert.ToInt32(strTimeElements(0))
+            Dim intHours As Integer
             Dim intMinutes As Integer = 0
 
-            If strTimeElements.Length >= 2 Then intMinutes = Convert.ToInt32(strTimeElements(1))
+            If Not Integer.TryParse(strTimeElements(0), intHours) OrElse
+                (strTimeElements.Length >= 2 AndAlso Not Integer.TryParse(strTimeElements(1), intMinutes)) Then
+                MsgBox("The generation time must be entered as hours and minutes, for example 02:30")
+                Exit Sub
+            End If
 
             intAutoNetFileGenTime = (intHours * 60) + intMinutes
             ' The randomized value is what gets stored, and Load displays it the next time the

@@ -401,6 +401,12 @@ Public Class SettingsDialogTests
                 AnsweringMessages(Sub() Press(dlgReports, "btnSave"))
                 Assert.True(dlgReports.Visible)
             End Using
+            Using dlgNetwork As New DialogRadioNetworkSettings
+                dlgNetwork.Show()
+                SetText(dlgNetwork, "txtAutoNetFileGenerationTime", "2h")
+                AnsweringMessages(Sub() Press(dlgNetwork, "btnSave"))
+                Assert.True(dlgNetwork.Visible)
+            End Using
 
             Assert.Equal(30, RMS_Relay.Globals.intLocalUserLifetime)
             Assert.Equal(40, RMS_Relay.Globals.intMinPathQuality)
@@ -410,6 +416,7 @@ Public Class SettingsDialogTests
             Assert.False(RMS_Relay.Globals.objINIFile.ParameterExists("Post Office Sync", "Enable"))
             Assert.False(RMS_Relay.Globals.objINIFile.ParameterExists("Properties", "Radio Report time"))
             Assert.False(RMS_Relay.Globals.objINIFile.ParameterExists("Properties", "Minimum Path Quality"))
+            Assert.False(RMS_Relay.Globals.objINIFile.ParameterExists("Properties", "Auto generate network files time"))
         Finally
             RMS_Relay.Globals.objLocalDatabase = Nothing
             RMS_Relay.Globals.CloseSQLdatabase()
