@@ -79,14 +79,15 @@ Public Class MQTT
         End Try
     End Function
     ''' <summary>
-    ''' Returns "" on success and also when not connected. Otherwise it returns the exception text.
-    ''' Messages go out at QoS 1 and are not retained.
+    ''' Returns "" on success; otherwise it says that the broker is not connected, or gives the
+    ''' exception text. Messages go out at QoS 1 and are not retained.
     ''' </summary>
     Public Function Publish(ByVal strTopic As String, strMessage As String) As String
         Dim Data As Byte() = System.Text.Encoding.UTF8.GetBytes(strMessage)
         Try
             SyncLock mqttLock
-                If IsConnected() Then client.Publish(strTopic, Data, 1, False)
+                If Not IsConnected() Then Return "Not connected to MQTT server"
+                client.Publish(strTopic, Data, 1, False)
             End SyncLock
         Catch ex As Exception
             Return "Exception publishing: " & ex.Message
