@@ -99,15 +99,22 @@ Public Class PostOfficeSyncIncoming
         If blnStopping Then Exit Sub
         tmrSessionTimer.Stop()
 
-        If enmPoIncomingState = PoIncmingStates.NewConnection Then
-            'Send initial logon prompt.
-            PromptForLogon()
-        Else
-            Do While queDataInput.Count > 0
-                bytInput = queDataInput.Dequeue
-                ProcessInputData(bytInput)
-            Loop
-        End If
+        ' An error in any step ends the session, since the timer stays stopped.
+        Try
+            If enmPoIncomingState = PoIncmingStates.NewConnection Then
+                'Send initial logon prompt.
+                PromptForLogon()
+            Else
+                Do While queDataInput.Count > 0
+                    bytInput = queDataInput.Dequeue
+                    ProcessInputData(bytInput)
+                Loop
+            End If
+        Catch ex As Exception
+            PoSyncLog("Incoming: Exception in session with " & strConnectingCallsign & ": " & ex.Message, False)
+            EndSession()
+            Exit Sub
+        End Try
         If dttStartRead < DateTime.UtcNow.AddSeconds(-intReadTimeout) Then
             'Peer is not sending required data. Probably dead link. Terminate session.
             PoSyncLog("Incoming: Timeout while waiting for read from " & strConnectingCallsign, False)

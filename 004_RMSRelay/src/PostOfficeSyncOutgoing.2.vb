@@ -169,43 +169,51 @@ Public Class PostOfficeSyncOutgoing
         ' the next tick. It is restarted at the end only if the session is still running.
         tmrSessionTimer.Stop()
 
-        ' Queued input is handled before the state and timeout checks, so a reply received in this
-        ' tick advances the state first. Draining stops as soon as a handler ends the session.
-        Do While queDataInput.Count > 0 And (Not blnStopping)
-            Dim bytInput = DirectCast(queDataInput.Dequeue, Byte())
-            ProcessInputData(bytInput)
-        Loop
+        ' An error in any step ends the session, since the timer stays stopped.
+        Try
+            ' Queued input is handled before the state and timeout checks, so a reply received in this
+            ' tick advances the state first. Draining stops as soon as a handler ends the session.
+            Do While queDataInput.Count > 0 And (Not blnStopping)
+                Dim bytInput = DirectCast(queDataInput.Dequeue, Byte())
+                ProcessInputData(bytInput)
+            Loop
 
-        If blnStopping Then
-            Exit Sub
-        End If
+            If blnStopping Then
+                Exit Sub
+            End If
 
-        Select Case enmPoOutgoingState
-            Case PoOutgoingStates.NeedToConnect
-                ConnectToPoServer()
-            Case PoOutgoingStates.SendNextTransaction
-                SendNextTransaction()
-            Case PoOutgoingStates.Connecting
-                ' The 30 second limit is counted from ConnectToPoServer and is enforced here,
-                ' separately from the component's own Timeout.
-                If (System.DateTime.UtcNow - dttStartConnectionTime).TotalSeconds >= 30 Then
-                    If blnPoSyncTrace Then
-                        PoSyncLog("Outgoing: Timeout while trying to connect to " & strStationCallsign & " at " & objPoStation.strAddress & ":" & objPoStation.intPort.ToString, False)
+            Select Case enmPoOutgoingState
+                Case PoOutgoingStates.NeedToConnect
+                    ConnectToPoServer()
+                Case PoOutgoingStates.SendNextTransaction
+                    SendNextTransaction()
+                Case PoOutgoingStates.Connecting
+                    ' The 30 second limit is counted from ConnectToPoServer and is enforced here,
+                    ' separately from the component's own Timeout.
+                    If (System.DateTime.UtcNow - dttStartConnectionTime).TotalSeconds >= 30 Then
+                        If blnPoSyncTrace Then
+                            PoSyncLog("Outgoing: Timeout while trying to connect to " & strStationCallsign & " at " & objPoStation.strAddress & ":" & objPoStation.intPort.ToString, False)
+                        End If
+                        SetFinalResult("Timeout while trying to connect to " & strStationCallsign & " at " & objPoStation.strAddress & ":" & objPoStation.intPort.ToString)
+                        EndSession()
+                        Exit Sub
                     End If
-                    SetFinalResult("Timeout while trying to connect to " & strStationCallsign & " at " & objPoStation.strAddress & ":" & objPoStation.intPort.ToString)
-                    EndSession()
-                    Exit Sub
-                End If
-        End Select
+            End Select
 
-        ' With intReadTimeout at 60, a reply awaited since time T times out on the first tick
-        ' after T plus 60 seconds.
-        If dttStartRead < System.DateTime.UtcNow.AddSeconds(-intReadTimeout) Then
-            PoSyncLog("Outgoing: Timeout while waiting for read from " & strStationCallsign, False)
-            SetFinalResult("Timeout while waiting for read from " & strStationCallsign)
+            ' With intReadTimeout at 60, a reply awaited since time T times out on the first tick
+            ' after T plus 60 seconds.
+            If dttStartRead < System.DateTime.UtcNow.AddSeconds(-intReadTimeout) Then
+                PoSyncLog("Outgoing: Timeout while waiting for read from " & strStationCallsign, False)
+                SetFinalResult("Timeout while waiting for read from " & strStationCallsign)
+                EndSession()
+                Exit Sub
+            End If
+        Catch ex As Exception
+            PoSyncLog("Outgoing: Exception in session with " & strStationCallsign & ": " & ex.Message, False)
+            SetFinalResult("Exception in session with " & strStationCallsign & ": " & ex.Message)
             EndSession()
             Exit Sub
-        End If
+        End Try
 
         ' The session can be ended from a connection event at any moment, so a failure to restart
         ' is ignored and the timer simply stays stopped.
