@@ -232,24 +232,6 @@ Public Class CmsConnectionTests
         Return objLocalDatabase.GetPendingMessageIdList(New ArrayList From {strUser}, True).Values.Cast(Of String).ToList
     End Function
 
-    ''' <summary>
-    ''' Reads CR-ended lines from a telnet connection.
-    ''' </summary>
-    Private Shared Function ReadLine(objStream As Net.Sockets.NetworkStream) As String
-        Dim sbdLine As New StringBuilder
-        Do
-            Dim intByte As Integer = objStream.ReadByte()
-            If intByte < 0 Then Return Nothing
-            If intByte = 13 Then Return sbdLine.ToString
-            If intByte <> 10 Then sbdLine.Append(ChrW(intByte))
-        Loop
-    End Function
-
-    Private Shared Sub SendLine(objStream As Net.Sockets.NetworkStream, strLine As String)
-        Dim bytLine() As Byte = objLatin1.GetBytes(strLine & vbCr)
-        objStream.Write(bytLine, 0, bytLine.Length)
-    End Sub
-
 #End Region
 
     <Fact>

@@ -193,22 +193,10 @@ Public Class PostOfficeSyncTests
                         Using objPeer As Net.Sockets.TcpClient = objListener.AcceptTcpClient()
                             objPeer.ReceiveTimeout = 30000
                             Dim objStream As Net.Sockets.NetworkStream = objPeer.GetStream()
-                            ' Lines end with a CR alone.
-                            Dim ReadLine As Func(Of String) = Function()
-                                                                   Dim sbdLine As New StringBuilder
-                                                                   Dim intByte As Integer = objStream.ReadByte()
-                                                                   Do While intByte >= 0 AndAlso intByte <> 13
-                                                                       sbdLine.Append(ChrW(intByte))
-                                                                       intByte = objStream.ReadByte()
-                                                                   Loop
-                                                                   Return sbdLine.ToString
-                                                               End Function
-                            Dim bytHello() As Byte = Encoding.ASCII.GetBytes("POSYNCHELLO N0PEER" & vbCr)
-                            objStream.Write(bytHello, 0, bytHello.Length)
-                            Assert.StartsWith("POSYNCLOGON ", ReadLine())
-                            Dim bytOk() As Byte = Encoding.ASCII.GetBytes("OK" & vbCr)
-                            objStream.Write(bytOk, 0, bytOk.Length)
-                            Assert.Equal("BYE", ReadLine())
+                            SendLine(objStream, "POSYNCHELLO N0PEER")
+                            Assert.StartsWith("POSYNCLOGON ", ReadLine(objStream))
+                            SendLine(objStream, "OK")
+                            Assert.Equal("BYE", ReadLine(objStream))
                         End Using
                     End Sub)
                 objA.AddStation("N0PEER", CType(objListener.LocalEndpoint, Net.IPEndPoint).Port, "")

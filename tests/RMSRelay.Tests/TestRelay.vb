@@ -1,5 +1,6 @@
 ''' <summary>
-''' What several test classes set up alike: a free loopback port, and a relay's own folder.
+''' What several test classes set up alike: a free loopback port, a relay's own folder, and
+''' CR-ended lines on a connection.
 ''' </summary>
 Friend Module TestRelay
 
@@ -28,6 +29,24 @@ Friend Module TestRelay
         For Each strFolder As String In {RMS_Relay.Globals.strDataDirectory, RMS_Relay.Globals.strMessageDirectory, RMS_Relay.Globals.strLogsDirectory}
             Directory.CreateDirectory(strFolder)
         Next
+    End Sub
+
+    ''' <summary>
+    ''' Reads CR-ended lines from a telnet or sync connection.
+    ''' </summary>
+    Friend Function ReadLine(objStream As Net.Sockets.NetworkStream) As String
+        Dim sbdLine As New StringBuilder
+        Do
+            Dim intByte As Integer = objStream.ReadByte()
+            If intByte < 0 Then Return Nothing
+            If intByte = 13 Then Return sbdLine.ToString
+            If intByte <> 10 Then sbdLine.Append(ChrW(intByte))
+        Loop
+    End Function
+
+    Friend Sub SendLine(objStream As Net.Sockets.NetworkStream, strLine As String)
+        Dim bytLine() As Byte = Encoding.GetEncoding(28591).GetBytes(strLine & vbCr)
+        objStream.Write(bytLine, 0, bytLine.Length)
     End Sub
 
 End Module
